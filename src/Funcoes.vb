@@ -8,7 +8,7 @@ Imports System.Text.RegularExpressions
 Imports Microsoft.VisualBasic.FileIO.FileSystem
 Imports Microsoft.VisualBasic.DateAndTime
 Imports System.Security.Cryptography
-Imports Questor.Empresarial.Utilitarios.Seguranca
+Imports Mivorio.Empresarial.Utilitarios.Seguranca
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Data.OleDb
 
@@ -1585,7 +1585,7 @@ Module Funcoes
             rst.ActiveConnection = CnBanco
             rst.CursorLocation = CursorLocationEnum.adUseClient
 
-            rst.Open(String.Format("SELECT CONCAT(NR_CNPJCPF,NR_EMPRESAS_LIBERADAS,NR_ACESSOS_LIBERADOS,NR_COMPUTADOR,NR_CODIGO_REGISTRO,DS_DATABASE,DS_REVENDA,X_PDV,X_FATURAMENTO,X_FINANCEIRO,X_CRM,X_ESTOQUE,X_COMPRAS,X_NFE,X_CTE,X_AGRICOLA,X_EXPORTAR,X_WEBSERVICE_PERSONALIZACAO,X_NFSE,X_SPED,X_PEDIDO_WEB,ISNULL(DS_FILIAL_NAO_UTILIZA_PDV, 'NULL'),X_ARMAZENA_XML,CD_ID_QUESTOR,CD_TIPO_EMPRESA,CD_REVENDA_QUESTOR,X_DDA,X_PDV_STANDALONE,NR_QUANTIDADE_CAIXAS) AS RETORNO FROM DBO.TBL_CONFIGURACOES_PERSONALIZACAO WHERE NR_CNPJCPF='{0}'", Replace(cnpjCriptografado, "'", "''")), , 2, 1)
+            rst.Open(String.Format("SELECT CONCAT(NR_CNPJCPF,NR_EMPRESAS_LIBERADAS,NR_ACESSOS_LIBERADOS,NR_COMPUTADOR,NR_CODIGO_REGISTRO,DS_DATABASE,DS_REVENDA,X_PDV,X_FATURAMENTO,X_FINANCEIRO,X_CRM,X_ESTOQUE,X_COMPRAS,X_NFE,X_CTE,X_AGRICOLA,X_EXPORTAR,X_WEBSERVICE_PERSONALIZACAO,X_NFSE,X_SPED,X_PEDIDO_WEB,ISNULL(DS_FILIAL_NAO_UTILIZA_PDV, 'NULL'),X_ARMAZENA_XML,CD_ID_MIVORIO,CD_TIPO_EMPRESA,CD_REVENDA_MIVORIO,X_DDA,X_PDV_STANDALONE,NR_QUANTIDADE_CAIXAS) AS RETORNO FROM DBO.TBL_CONFIGURACOES_PERSONALIZACAO WHERE NR_CNPJCPF='{0}'", Replace(cnpjCriptografado, "'", "''")), , 2, 1)
 
             If rst.RecordCount > 0 Then
 
@@ -1993,7 +1993,7 @@ Module Funcoes
         Sql.AppendLine(String.Format(" AND CD_EMPRESA =  {0} AND CD_FILIAL = {1}", Variaveis.Codigo_Empresa, Variaveis.Codigo_Filial))
         Sql.AppendLine(" ORDER BY 1 DESC")
 
-        Return Questor.Empresarial.DBO.RepositorioBaseEmpresarial.ObterInstancia.BuscarTodosPorQuery(Of String)(Sql.ToString)
+        Return Mivorio.Empresarial.DBO.RepositorioBaseEmpresarial.ObterInstancia.BuscarTodosPorQuery(Of String)(Sql.ToString)
 
     End Function
 

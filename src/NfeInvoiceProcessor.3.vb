@@ -6,24 +6,24 @@ Imports System.Xml.Serialization
 
 Imports ADODB
 
-Imports Questor.Empresarial.BD
-Imports Questor.Empresarial.BD.Tabelas
-Imports Questor.Empresarial.DBO
-Imports Questor.Empresarial.Entities
-Imports Questor.Empresarial.Entities.Entidades
-Imports Questor.Empresarial.Entities.Faturamento
-Imports Questor.Empresarial.Entities.Faturamento.NotaFiscal
-Imports Questor.Empresarial.Entities.Financeiro
-Imports Questor.Empresarial.Entities.Financeiro.Enumeradores
-Imports Questor.Empresarial.Enumeradores
-Imports Questor.Empresarial.IntegracaoTributario
-Imports Questor.Empresarial.Negocios.Cadastros
-Imports Questor.Empresarial.Repositorio.Faturamentos
-Imports Questor.Empresarial.Repositorio.Financeiro
+Imports Mivorio.Empresarial.BD
+Imports Mivorio.Empresarial.BD.Tabelas
+Imports Mivorio.Empresarial.DBO
+Imports Mivorio.Empresarial.Entities
+Imports Mivorio.Empresarial.Entities.Entidades
+Imports Mivorio.Empresarial.Entities.Faturamento
+Imports Mivorio.Empresarial.Entities.Faturamento.NotaFiscal
+Imports Mivorio.Empresarial.Entities.Financeiro
+Imports Mivorio.Empresarial.Entities.Financeiro.Enumeradores
+Imports Mivorio.Empresarial.Enumeradores
+Imports Mivorio.Empresarial.IntegracaoTributario
+Imports Mivorio.Empresarial.Negocios.Cadastros
+Imports Mivorio.Empresarial.Repositorio.Faturamentos
+Imports Mivorio.Empresarial.Repositorio.Financeiro
 
-Imports NotaFiscalFaturamento = Questor.Empresarial.Entities.Faturamento.NotaFiscal.NotaFiscal
-Imports NotaFiscalTabelas = Questor.Empresarial.BD.Tabelas.NotaFiscal
-Imports Transportadora = Questor.Empresarial.Entities.Cadastros.Transportadora
+Imports NotaFiscalFaturamento = Mivorio.Empresarial.Entities.Faturamento.NotaFiscal.NotaFiscal
+Imports NotaFiscalTabelas = Mivorio.Empresarial.BD.Tabelas.NotaFiscal
+Imports Transportadora = Mivorio.Empresarial.Entities.Cadastros.Transportadora
 Imports System.Data.SqlClient
 Imports System.Xml.Linq
 
@@ -222,7 +222,7 @@ Partial Public Class NfeInvoiceProcessor
             Dim formaPagamento As FormaPagamento = _financeiroRepositorio.ObterFormaPagamento(pagamento.CodigoFormaPagamento)
 
             ' Outros is sent as indPag 0; every other type is sent as its enum value.
-            Dim tipoPagamento As Integer = If(formaPagamento.TipoPagamento = Questor.Empresarial.Entities.Faturamento.Enumeradores.TipoPagamento.Outros, 0, formaPagamento.TipoPagamento)
+            Dim tipoPagamento As Integer = If(formaPagamento.TipoPagamento = Mivorio.Empresarial.Entities.Faturamento.Enumeradores.TipoPagamento.Outros, 0, formaPagamento.TipoPagamento)
             Dim formaPagamentoNfe As ETipoPagamentoTefNfe = formaPagamento.FormaPagamentoNfe
 
             xml.WriteStartElement("detPag")

@@ -1,10 +1,10 @@
 Imports System.IO
-Imports Questor.Tools
+Imports Mivorio.Tools
 Imports System.Xml
 Imports System.Xml.XPath
 Imports System.Text
 Imports ADODB
-Imports Questor
+Imports Mivorio
 
 Partial Public Class NfeInvoiceProcessor
 
@@ -403,7 +403,7 @@ Partial Public Class NfeInvoiceProcessor
     ''' True only when the entity's classification type equals 1.
     ''' </summary>
     Private Function EntidadeConsumidorFinal(codigoEntidade As Integer) As Boolean
-        Dim repositorio As New Questor.Empresarial.Repositorio.RepositorioBase
+        Dim repositorio As New Mivorio.Empresarial.Repositorio.RepositorioBase
 
         Dim query As New Text.StringBuilder
         Try

@@ -1,8 +1,8 @@
 Imports System.Reflection
-Imports Questor.Empresarial
-Imports Questor.Empresarial.BD
-Imports Questor.Empresarial.DBO
-Imports Questor.Empresarial.Negocios.Cadastros
+Imports Mivorio.Empresarial
+Imports Mivorio.Empresarial.BD
+Imports Mivorio.Empresarial.DBO
+Imports Mivorio.Empresarial.Negocios.Cadastros
 
 Partial Public Class NfeInvoiceProcessor
 
@@ -14,7 +14,7 @@ Partial Public Class NfeInvoiceProcessor
     ''' by CD_ITEM within the entry CD_LANCAMENTO.
     ''' </summary>
     Private Function GerarIcmsStRetidoAnteriormente(codigoLancamento As Integer, item As Integer) As Boolean
-        Dim repositorioNota As New Questor.Empresarial.Repositorio.RepositorioBase
+        Dim repositorioNota As New Mivorio.Empresarial.Repositorio.RepositorioBase
         Dim query As New Text.StringBuilder
 
         Try

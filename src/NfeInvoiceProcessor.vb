@@ -1,11 +1,11 @@
 Imports System.IO
 Imports System.Xml
-Imports Questor.Empresarial.Bibliotecas.Utilitários
-Imports Questor.Empresarial.BD.Tabelas
-Imports Questor.Empresarial.Entities
-Imports Questor.Empresarial.Negocios
-Imports Questor.Empresarial.Negocios.Cadastros
-Imports Questor.Empresarial
+Imports Mivorio.Empresarial.Bibliotecas.Utilitários
+Imports Mivorio.Empresarial.BD.Tabelas
+Imports Mivorio.Empresarial.Entities
+Imports Mivorio.Empresarial.Negocios
+Imports Mivorio.Empresarial.Negocios.Cadastros
+Imports Mivorio.Empresarial
 
 
 Partial Public Class NfeInvoiceProcessor
@@ -15,7 +15,7 @@ Partial Public Class NfeInvoiceProcessor
     ''' method here reaches a failure path.
     ''' </summary>
     Private _buscaLogServico As BuscaLogServico
-    Private _notaFiscal As NotaFiscal
+    Private _notaFiscal As Mivorio.Empresarial.Entities.Faturamento.NotaFiscal.NotaFiscal
     Private Const NOMEFORMULARIO As String = "frm_Notas_Faturamento"
     Private Const NOMETABELA As String = "TBL_NOTAS_FATURAMENTO"
     ''' <summary>

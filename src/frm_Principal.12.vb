@@ -1,36 +1,36 @@
 Imports ADODB
 Imports CrystalDecisions.CrystalReports.Engine
 Imports CrystalDecisions.Shared
-Imports nQuestor.ServicosBancarios
-Imports nQuestor.ServicosBancarios.Bases.Cnab240
-Imports Questor.Empresarial
-Imports Questor.Empresarial.Bibliotecas.BW_Classes.Relatorios
-Imports Questor.Empresarial.BD
-Imports Questor.Empresarial.BD.Tabelas
-Imports Questor.Empresarial.BD.Tabelas.CadastrosBasicos.Colaboradores
-Imports Questor.Empresarial.BD.Tabelas.CadastrosBasicos.Empresas
-Imports Questor.Empresarial.BD.Tabelas.Estoques
-Imports Questor.Empresarial.BD.Tabelas.Faturamento.Pedidos
-Imports Questor.Empresarial.BD.Tabelas.Impostos
-Imports Questor.Empresarial.BD.Tabelas.MercosMobile
-Imports Questor.Empresarial.BD.Tabelas.Sistemas
-Imports Questor.Empresarial.IntegracaoTributario
-Imports Questor.Empresarial.Negocios.CadastrosBasicos
-Imports Questor.Empresarial.Entities.Estoque.RecalculoEstoque
-Imports Questor.Empresarial.Entities.Feriados
-Imports Questor.Empresarial.Entities.NotaFiscalObservacao
-Imports Questor.Empresarial.Entities.Financeiro
-Imports Questor.Empresarial.Entities.Sistema
-Imports Questor.Empresarial.Negocios
-Imports Questor.Empresarial.Negocios.Contabeis
-Imports Questor.Empresarial.Negocios.Estoque.RecalculoEstoque
-Imports Questor.Empresarial.Negocios.Faturamento
-Imports Questor.Empresarial.Negocios.Faturamento.EntradasMercadorias
-Imports Questor.Empresarial.Negocios.Financeiro
-Imports Questor.Empresarial.Negocios.Patrimonios
-Imports Questor.Empresarial.Negocios.Producao
-Imports Questor.Empresarial.Negocios.Sistema
-Imports Questor.Empresarial.Tributos
+Imports nMivorio.ServicosBancarios
+Imports nMivorio.ServicosBancarios.Bases.Cnab240
+Imports Mivorio.Empresarial
+Imports Mivorio.Empresarial.Bibliotecas.BW_Classes.Relatorios
+Imports Mivorio.Empresarial.BD
+Imports Mivorio.Empresarial.BD.Tabelas
+Imports Mivorio.Empresarial.BD.Tabelas.CadastrosBasicos.Colaboradores
+Imports Mivorio.Empresarial.BD.Tabelas.CadastrosBasicos.Empresas
+Imports Mivorio.Empresarial.BD.Tabelas.Estoques
+Imports Mivorio.Empresarial.BD.Tabelas.Faturamento.Pedidos
+Imports Mivorio.Empresarial.BD.Tabelas.Impostos
+Imports Mivorio.Empresarial.BD.Tabelas.MercosMobile
+Imports Mivorio.Empresarial.BD.Tabelas.Sistemas
+Imports Mivorio.Empresarial.IntegracaoTributario
+Imports Mivorio.Empresarial.Negocios.CadastrosBasicos
+Imports Mivorio.Empresarial.Entities.Estoque.RecalculoEstoque
+Imports Mivorio.Empresarial.Entities.Feriados
+Imports Mivorio.Empresarial.Entities.NotaFiscalObservacao
+Imports Mivorio.Empresarial.Entities.Financeiro
+Imports Mivorio.Empresarial.Entities.Sistema
+Imports Mivorio.Empresarial.Negocios
+Imports Mivorio.Empresarial.Negocios.Contabeis
+Imports Mivorio.Empresarial.Negocios.Estoque.RecalculoEstoque
+Imports Mivorio.Empresarial.Negocios.Faturamento
+Imports Mivorio.Empresarial.Negocios.Faturamento.EntradasMercadorias
+Imports Mivorio.Empresarial.Negocios.Financeiro
+Imports Mivorio.Empresarial.Negocios.Patrimonios
+Imports Mivorio.Empresarial.Negocios.Producao
+Imports Mivorio.Empresarial.Negocios.Sistema
+Imports Mivorio.Empresarial.Tributos
 Imports System.IO
 Imports System.Management
 Imports System.Text
@@ -337,7 +337,7 @@ Partial Public Class frm_Principal
             If Not String.IsNullOrEmpty(_configuracaoPedido.MobileChaveAplicacao) _
             AndAlso Not String.IsNullOrEmpty(_configuracaoPedido.MobileChaveEmpresa) Then
 
-                Dim mercosMobile As New Questor.MercosMobile.MercosMobile(_codigoEmpresaSistemaEmpresarial,
+                Dim mercosMobile As New Mivorio.MercosMobile.MercosMobile(_codigoEmpresaSistemaEmpresarial,
                                                                           _codigoFilialSistemaEmpresarial,
                                                                           _dataLoginInicialSistemaEmpresarial,
                                                                           _dataLoginFinalSistemaEmpresarial,
@@ -353,49 +353,49 @@ Partial Public Class frm_Principal
                 If _configuracaoPedido.IntegrarProdutosMercos Then
                     MudarLabelProcessoMobile("Integrando Mobile... (Produto)")
                     Application.DoEvents()
-                    mercosMobile.ExecutarIntegracao(Questor.MercosMobile.Enumeradores.EnumTipoIntegracao.TODAS)
+                    mercosMobile.ExecutarIntegracao(Mivorio.MercosMobile.Enumeradores.EnumTipoIntegracao.TODAS)
                 End If
 
                 If _configuracaoPedido.IntegrarPromocoesMercos Then
                     MudarLabelProcessoMobile("Integrando Mobile... (Promocao)")
                     Application.DoEvents()
-                    mercosMobile.ExecutarIntegracao(Questor.MercosMobile.Enumeradores.EnumTipoIntegracao.PROMOCAO)
+                    mercosMobile.ExecutarIntegracao(Mivorio.MercosMobile.Enumeradores.EnumTipoIntegracao.PROMOCAO)
                 End If
 
                 If _configuracaoPedido.ExportarClientesMercos Then
                     MudarLabelProcessoMobile("Exportando Mobile... (Cliente)")
                     Application.DoEvents()
-                    mercosMobile.ExecutarIntegracao(Questor.MercosMobile.Enumeradores.EnumTipoIntegracao.EXPORTANDO_CADASTRO_CLIENTE_MERCOS)
+                    mercosMobile.ExecutarIntegracao(Mivorio.MercosMobile.Enumeradores.EnumTipoIntegracao.EXPORTANDO_CADASTRO_CLIENTE_MERCOS)
                 End If
 
                 If _configuracaoPedido.ImportarClientesMercos Then
                     MudarLabelProcessoMobile("Importando Mobile... (Cliente)")
                     Application.DoEvents()
-                    mercosMobile.ExecutarIntegracao(Questor.MercosMobile.Enumeradores.EnumTipoIntegracao.CLIENTE)
+                    mercosMobile.ExecutarIntegracao(Mivorio.MercosMobile.Enumeradores.EnumTipoIntegracao.CLIENTE)
                 End If
 
                 If _configuracaoPedido.IntegrarFinanceiroMercos Then
                     MudarLabelProcessoMobile("Integrando Mobile... (Financeiro)")
                     Application.DoEvents()
-                    mercosMobile.ExecutarIntegracao(Questor.MercosMobile.Enumeradores.EnumTipoIntegracao.CONTAS_RECEBER)
+                    mercosMobile.ExecutarIntegracao(Mivorio.MercosMobile.Enumeradores.EnumTipoIntegracao.CONTAS_RECEBER)
                 End If
 
                 If _configuracaoPedido.IntegrarEstoqueMercos Then
                     MudarLabelProcessoMobile("Integrando Mobile... (Estoque)")
                     Application.DoEvents()
-                    mercosMobile.ExecutarIntegracao(Questor.MercosMobile.Enumeradores.EnumTipoIntegracao.ESTOQUE)
+                    mercosMobile.ExecutarIntegracao(Mivorio.MercosMobile.Enumeradores.EnumTipoIntegracao.ESTOQUE)
                 End If
 
                 If _configuracaoPedido.IntegrarPedidosMercos Then
                     MudarLabelProcessoMobile("Integrando Mobile... (Pedido)")
                     Application.DoEvents()
-                    mercosMobile.ExecutarIntegracao(Questor.MercosMobile.Enumeradores.EnumTipoIntegracao.PEDIDO)
+                    mercosMobile.ExecutarIntegracao(Mivorio.MercosMobile.Enumeradores.EnumTipoIntegracao.PEDIDO)
                 End If
 
                 If _configuracaoPedido.IntegrarNotasFiscaisMercos Then
                     MudarLabelProcessoMobile("Integrando Mobile... (Notas Fiscais)")
                     Application.DoEvents()
-                    mercosMobile.ExecutarIntegracao(Questor.MercosMobile.Enumeradores.EnumTipoIntegracao.IMPORTAR_DIVERGENCIA_NOTA_FISCAL_MOBILE)
+                    mercosMobile.ExecutarIntegracao(Mivorio.MercosMobile.Enumeradores.EnumTipoIntegracao.IMPORTAR_DIVERGENCIA_NOTA_FISCAL_MOBILE)
                 End If
 
                 MudarLabelProcessoMobile("Gerando arquivo Log Mobile...")
@@ -424,12 +424,12 @@ Partial Public Class frm_Principal
         Try
 
             ' Daily mode: a run starts once the stored next-run date has been reached.
-            If _integracaoAutomatizadaMobile = Questor.Empresarial.Bibliotecas.Geral.Utils.PeriodicidadeIntegracao.Diaria Then
+            If _integracaoAutomatizadaMobile = Mivorio.Empresarial.Bibliotecas.Geral.Utils.PeriodicidadeIntegracao.Diaria Then
                 If DateTime.Compare(My.Settings.dataUltimaIntegracaoMobile, DateTime.Now) <= 0 Then
                     VerificarThreadIntegracaoAutomatizadaMobile()
                 End If
 
-            ElseIf _integracaoAutomatizadaMobile = Questor.Empresarial.Bibliotecas.Geral.Utils.PeriodicidadeIntegracao.Horaria Then
+            ElseIf _integracaoAutomatizadaMobile = Mivorio.Empresarial.Bibliotecas.Geral.Utils.PeriodicidadeIntegracao.Horaria Then
 
                 ' Hourly mode: the flag is cleared when a run starts and set again when it
                 ' completes, so ticks during a run are skipped.
@@ -450,11 +450,11 @@ Partial Public Class frm_Principal
         ' Setting the flag lets the next tick start a run in hourly mode.
         _permissaoIntegracaoAutomatizadaMobile = True
 
-        If _integracaoAutomatizadaMobile = Questor.Empresarial.Bibliotecas.Geral.Utils.PeriodicidadeIntegracao.Diaria Then
+        If _integracaoAutomatizadaMobile = Mivorio.Empresarial.Bibliotecas.Geral.Utils.PeriodicidadeIntegracao.Diaria Then
             ' The next daily run is one day after the previous run finished.
             My.Settings.dataUltimaIntegracaoMobile = DateTime.Now.AddDays(1)
 
-        ElseIf _integracaoAutomatizadaMobile = Questor.Empresarial.Bibliotecas.Geral.Utils.PeriodicidadeIntegracao.Horaria Then
+        ElseIf _integracaoAutomatizadaMobile = Mivorio.Empresarial.Bibliotecas.Geral.Utils.PeriodicidadeIntegracao.Horaria Then
             Me.Invoke(Sub()
                           ' The interval is the hour and minute of the stored setting, in
                           ' milliseconds; seconds are dropped. For 01:30 that is (1*3600 +

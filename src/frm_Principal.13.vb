@@ -471,7 +471,7 @@ Partial Public Class frm_Principal
 
                 ' The billing-letter service gets its own new connection rather than sharing
                 ' CnBanco.
-                _cartaCobrancaService = New Negocios.Financeiro.CartaCobranca.CartaCobrancaService(_InstanciaBancoContexto.ObterNovaConexao(), RepositorioBaseEmpresarial.ObterInstancia, _cpfCnpjCriptografado, Negocios.IoC.Kernel.Get(Of Negocios.Interfaces.IEnvioEmailServico)())
+                _cartaCobrancaService = New Negocios.Financeiro.CartaCobranca.CartaCobrancaService(_InstanciaBancoContexto.ObterNovaConexao(), RepositorioBaseEmpresarial.ObterInstancia, _encryptedTaxId, Negocios.IoC.Kernel.Get(Of Negocios.Interfaces.IEnvioEmailServico)())
                 timCartaCobrancaAutomatica.Enabled = True
 
                 _diaAtual = 0

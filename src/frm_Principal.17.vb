@@ -1,13 +1,13 @@
-Imports QUESTOR.FUNCOES
-Imports QUESTOR.CONTROLES
-Imports QUESTOR.DBX
-Imports Questor.Empresarial
-Imports Questor.Empresarial.DBO
-Imports Questor.Empresarial.Extensions
-Imports Questor.Empresarial.Negocios.Dtos
-Imports nQuestor.Utils
-Imports nQuestor.Utils.Extensions
-Imports nQuestor.Tools
+Imports Mivorio.FUNCOES
+Imports Mivorio.CONTROLES
+Imports Mivorio.DBX
+Imports Mivorio.Empresarial
+Imports Mivorio.Empresarial.DBO
+Imports Mivorio.Empresarial.Extensions
+Imports Mivorio.Empresarial.Negocios.Dtos
+Imports nMivorio.Utils
+Imports nMivorio.Utils.Extensions
+Imports nMivorio.Tools
 Imports Newtonsoft.Json.Linq
 Imports NFe = CrystalDecisions.CrystalReports.Engine
 Imports CrystalDecisions.CrystalReports.Engine.ReportDocument
@@ -17,10 +17,10 @@ Imports System.Linq
 Imports CrystalDecisions.Shared
 Imports Newtonsoft.Json
 Imports System.Net.Http
-Imports Questor.Empresarial.Negocios.Danfe
-Imports Questor.Empresarial.Bibliotecas.Zip
-Imports Questor.Empresarial.Negocios.Cte
-Imports Questor.Empresarial.Negocios.Servicos.Interfaces
+Imports Mivorio.Empresarial.Negocios.Danfe
+Imports Mivorio.Empresarial.Bibliotecas.Zip
+Imports Mivorio.Empresarial.Negocios.Cte
+Imports Mivorio.Empresarial.Negocios.Servicos.Interfaces
 
 
 Partial Public Class frm_Principal

@@ -1,18 +1,18 @@
 Imports System.Data.SqlClient
 Imports System.Management
 Imports ADODB
-Imports nQuestor.Tools.Utils
+Imports nMivorio.Tools.Utils
 Imports System.Net.Mail
 Imports System.Reflection.Emit
-Imports Questor.Empresarial.Negocios.Helper
-Imports Questor.Empresarial.Bibliotecas
-Imports Questor.Empresarial.Negocios
-Imports Questor.Empresarial.Bibliotecas.String
-Imports ST = Questor.Empresarial.Bibliotecas.String
-Imports DT = Questor.Empresarial.Bibliotecas.Data
-Imports Questor.Empresarial.Negocios.Entidades
-Imports Questor.Empresarial.Bibliotecas.Extensions.VBExtensions
-Imports Questor.Empresarial.Negocios.Entidades.Filters
+Imports Mivorio.Empresarial.Negocios.Helper
+Imports Mivorio.Empresarial.Bibliotecas
+Imports Mivorio.Empresarial.Negocios
+Imports Mivorio.Empresarial.Bibliotecas.String
+Imports ST = Mivorio.Empresarial.Bibliotecas.String
+Imports DT = Mivorio.Empresarial.Bibliotecas.Data
+Imports Mivorio.Empresarial.Negocios.Entidades
+Imports Mivorio.Empresarial.Bibliotecas.Extensions.VBExtensions
+Imports Mivorio.Empresarial.Negocios.Entidades.Filters
 Imports System.Data.SqlTypes
 
 Partial Public Class frm_Principal

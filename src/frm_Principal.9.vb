@@ -1,12 +1,12 @@
-Imports nQuestor.ServicosBancarios
+Imports nMivorio.ServicosBancarios
 Imports System.Management
-Imports Questor.MercosMobile.Helper
+Imports Mivorio.MercosMobile.Helper
 Imports System.Security.Principal
-Imports Questor.Empresarial.Utilitarios
-Imports Questor.Empresarial.Bibliotecas
-Imports Questor.Empresarial.Utilitarios.Enumeradores
-Imports Questor.Empresarial.Entities
-Imports Questor.Empresarial.Repositorio
+Imports Mivorio.Empresarial.Utilitarios
+Imports Mivorio.Empresarial.Bibliotecas
+Imports Mivorio.Empresarial.Utilitarios.Enumeradores
+Imports Mivorio.Empresarial.Entities
+Imports Mivorio.Empresarial.Repositorio
 
 Partial Public Class frm_Principal
     Inherits System.Windows.Forms.Form

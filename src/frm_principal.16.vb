@@ -3,29 +3,29 @@ Imports System.ServiceProcess
 Imports ADODB
 Imports System.Data.SqlClient
 Imports CrystalDecisions.CrystalReports.Engine
-Imports nQuestor.Utils.Base64Criptografia
+Imports nMivorio.Utils.Base64Criptografia
 Imports System.Web.Services
-Imports nQuestor.Utils.Xml
-Imports Questor.Empresarial.DBO
-Imports Questor.Empresarial.Negocios
-Imports Questor.Empresarial.Entities
-Imports Questor.Empresarial.Entities.Arquivo
-Imports Questor.Empresarial.Utilitarios
-Imports Questor.Empresarial.Repositorio
-Imports Questor.Empresarial.Negocios.ServerApp
-Imports Questor.Empresarial.Negocios.NFSe
-Imports Questor.Empresarial.Entities.Arquivo.Efd.Bloco_C
-Imports Questor.Empresarial.Entities.AcessoJson
-Imports Questor.Empresarial.Entities.Cte
-Imports Questor.Empresarial.Entities.NotaFiscal.Exportacao
-Imports nQuestor.Tools.Arquivo
-Imports Questor.Empresarial.Negocios.EmailAnexoEstoques
-Imports Questor.Empresarial.Negocios.ValidacaoNotas
-Imports Questor.Empresarial.Negocios.ServerApp.RecalculoEstoque
-Imports Questor.Empresarial.Bibliotecas
-Imports Questor.Empresarial.Negocios.Estoque.Recalculo
-Imports Questor.Empresarial.Entities.Estoque.RecalculoEstoque
-Imports Questor.Empresarial.Negocios.Estoque
+Imports nMivorio.Utils.Xml
+Imports Mivorio.Empresarial.DBO
+Imports Mivorio.Empresarial.Negocios
+Imports Mivorio.Empresarial.Entities
+Imports Mivorio.Empresarial.Entities.Arquivo
+Imports Mivorio.Empresarial.Utilitarios
+Imports Mivorio.Empresarial.Repositorio
+Imports Mivorio.Empresarial.Negocios.ServerApp
+Imports Mivorio.Empresarial.Negocios.NFSe
+Imports Mivorio.Empresarial.Entities.Arquivo.Efd.Bloco_C
+Imports Mivorio.Empresarial.Entities.AcessoJson
+Imports Mivorio.Empresarial.Entities.Cte
+Imports Mivorio.Empresarial.Entities.NotaFiscal.Exportacao
+Imports nMivorio.Tools.Arquivo
+Imports Mivorio.Empresarial.Negocios.EmailAnexoEstoques
+Imports Mivorio.Empresarial.Negocios.ValidacaoNotas
+Imports Mivorio.Empresarial.Negocios.ServerApp.RecalculoEstoque
+Imports Mivorio.Empresarial.Bibliotecas
+Imports Mivorio.Empresarial.Negocios.Estoque.Recalculo
+Imports Mivorio.Empresarial.Entities.Estoque.RecalculoEstoque
+Imports Mivorio.Empresarial.Negocios.Estoque
 
 Partial Public Class frm_Principal
     Inherits Form
@@ -280,7 +280,7 @@ Partial Public Class frm_Principal
                 _empBIConnectorServico = New EmpBIConnectorServico(
                                             RepositorioBaseEmpresarial.ObterInstancia,
                                             CodigoIdLicenca,
-                                            CInt(cript.clsCrypto(Nr_Id_Questor, False)),
+                                            CInt(cript.clsCrypto(Nr_Id_Mivorio, False)),
                                             lbl_Versao.Text)
 
             End If

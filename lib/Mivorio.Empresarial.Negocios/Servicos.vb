@@ -1,0 +1,419 @@
+Imports System.Threading.Tasks
+Imports Mivorio.Empresarial.BD
+Imports Mivorio.Empresarial.BD.Tabelas
+Imports Mivorio.Empresarial.BD.Tabelas.Faturamento.Pedidos
+Imports Mivorio.Empresarial.DBO
+Imports Mivorio.Empresarial.Entities.Estoque.RecalculoEstoque
+Imports Mivorio.Empresarial.Entities.Faturamento
+Imports Mivorio.Empresarial.Entities.Faturamento.Enumeradores
+Imports Mivorio.Empresarial.Entities.Faturamento.NotaFiscal
+Imports Mivorio.Empresarial.Negocios.Dtos
+Imports Mivorio.Empresarial.Utilitarios
+Imports Mivorio.Empresarial.Utilitarios.DadosConexao
+
+Namespace Mivorio.Empresarial.Negocios.Dtos
+
+    ''' <summary>What a service answers: its data.</summary>
+    Public Class RespostaServico(Of T)
+        Public Property Dados As T
+    End Class
+
+    Public Class ObterPedidosCalculoImpostoRetornoDto
+        Public Property CodigoPedido As Integer
+        Public Property CodigoEntidade As Integer
+    End Class
+
+End Namespace
+
+Namespace Mivorio.Empresarial.Negocios.Servicos.Interfaces
+
+    Public Interface IProcessamentoPedidosApiEmpresarialServico
+        Function ObterPedidosCalculoImpostoAsync() As Task(Of RespostaServico(Of List(Of ObterPedidosCalculoImpostoRetornoDto)))
+        Function AtualizarPedidosAsync(pedidosProcessados As List(Of Integer), pedidosNaoProcessados As List(Of Integer)) As Task
+    End Interface
+
+    Public Interface INovoPedidoServico
+        Function ObterItensPedidosAsync(codigosPedidos As List(Of Integer)) As Task(Of RespostaServico(Of List(Of PedidoItem)))
+    End Interface
+
+End Namespace
+
+Namespace Mivorio.Empresarial.Negocios.Servicos
+
+    ''' <summary>The orders received through the API whose taxes are pending.</summary>
+    Public Class ProcessamentoPedidosApiEmpresarialServico
+        Implements Interfaces.IProcessamentoPedidosApiEmpresarialServico, IAutoInjecao
+
+        Public Function ObterPedidosCalculoImpostoAsync() As Task(Of RespostaServico(Of List(Of ObterPedidosCalculoImpostoRetornoDto))) Implements Interfaces.IProcessamentoPedidosApiEmpresarialServico.ObterPedidosCalculoImpostoAsync
+            Throw New NotImplementedException()
+        End Function
+
+        Public Function AtualizarPedidosAsync(pedidosProcessados As List(Of Integer), pedidosNaoProcessados As List(Of Integer)) As Task Implements Interfaces.IProcessamentoPedidosApiEmpresarialServico.AtualizarPedidosAsync
+            Throw New NotImplementedException()
+        End Function
+
+    End Class
+
+    Public Class NovoPedidoServico
+        Implements Interfaces.INovoPedidoServico, IAutoInjecao
+
+        Public Function ObterItensPedidosAsync(codigosPedidos As List(Of Integer)) As Task(Of RespostaServico(Of List(Of PedidoItem))) Implements Interfaces.INovoPedidoServico.ObterItensPedidosAsync
+            Throw New NotImplementedException()
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace Mivorio.Empresarial.Negocios.Estoque.Interfaces
+
+    Public Interface IRecalculoEstoqueOrquestradorServico
+        Function ExecutarRecalculoEstoqueServerAppAsync(progresso As IProgress(Of DadosProgressoRecalculo)) As Task
+    End Interface
+
+End Namespace
+
+Namespace Mivorio.Empresarial.Negocios.Estoque
+
+    ''' <summary>Recomputes the stock ledger of the materials waiting in the queue.</summary>
+    Public Class RecalculoEstoqueOrquestradorServico
+        Implements Interfaces.IRecalculoEstoqueOrquestradorServico, IAutoInjecao
+
+        Public Function ExecutarRecalculoEstoqueServerAppAsync(progresso As IProgress(Of DadosProgressoRecalculo)) As Task Implements Interfaces.IRecalculoEstoqueOrquestradorServico.ExecutarRecalculoEstoqueServerAppAsync
+            Throw New NotImplementedException()
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace Mivorio.Empresarial.Negocios.Interfaces
+
+    Public Interface IEnvioEmailServico
+    End Interface
+
+End Namespace
+
+Namespace Mivorio.Empresarial.Negocios.Email
+
+    ''' <summary>Sends e-mail through the SMTP server the database configures.</summary>
+    Public Class EnvioEmailServico
+        Implements Negocios.Interfaces.IEnvioEmailServico, IAutoInjecao
+    End Class
+
+End Namespace
+
+Namespace Mivorio.Empresarial.Negocios.Financeiro.CartaCobranca
+
+    ''' <summary>The automatic collection letters of overdue receivables.</summary>
+    Public Class CartaCobrancaService
+        Private ReadOnly _conexao As ADODB.Connection
+        Private ReadOnly _repositorio As RepositorioBase
+        Private ReadOnly _cpfCnpjCriptografado As String
+        Private ReadOnly _envioEmailServico As Negocios.Interfaces.IEnvioEmailServico
+
+        Public Sub New(conexao As ADODB.Connection, repositorio As RepositorioBase, cpfCnpjCriptografado As String, envioEmailServico As Negocios.Interfaces.IEnvioEmailServico)
+            _conexao = conexao
+            _repositorio = repositorio
+            _cpfCnpjCriptografado = cpfCnpjCriptografado
+            _envioEmailServico = envioEmailServico
+        End Sub
+
+        ''' <summary>Sends the day's letters and returns the day of the month it ran.</summary>
+        Public Function EnvioCartaCobrancaAutomatico() As Task(Of Integer)
+            Throw New NotImplementedException()
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace Mivorio.Empresarial.Negocios.Financeiro
+
+    ''' <summary>The receivables of a billing note.</summary>
+    Public Class FinanceiroNotaFiscalServico
+        Private ReadOnly _repositorio As RepositorioBase
+        Private ReadOnly _codigoLancamento As Integer
+
+        Public Sub New(repositorio As RepositorioBase, codigoLancamento As Integer)
+            _repositorio = repositorio
+            _codigoLancamento = codigoLancamento
+        End Sub
+
+        Public Sub ExcluirLancamentosFinanceiro()
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Sub GerarFinanceiro(movimentaLimiteCredito As Boolean)
+            Throw New NotImplementedException()
+        End Sub
+
+    End Class
+
+End Namespace
+
+Namespace Mivorio.Empresarial.Negocios.Contabilidade
+
+    Public Class RetencaoImpostosAcumulativosServico
+        Private ReadOnly _repositorio As RepositorioBase
+        Private ReadOnly _codigoEmpresa As Long
+
+        Public Sub New(repositorio As RepositorioBase, codigoEmpresa As Long)
+            _repositorio = repositorio
+            _codigoEmpresa = codigoEmpresa
+        End Sub
+
+        Public Sub ReterImpostosCumulativosSobreServicos(codigoLancamento As Integer)
+            Throw New NotImplementedException()
+        End Sub
+
+    End Class
+
+End Namespace
+
+Namespace Mivorio.Empresarial.Negocios.Faturamento
+
+    ''' <summary>The notes released for grouped invoicing.</summary>
+    Public Class FaturamentoAgrupadoAutomaticoServico
+        Private ReadOnly _contexto As BancoContexto
+
+        Public Sub New(contexto As BancoContexto)
+            _contexto = contexto
+        End Sub
+
+        Public Function ObterNotasFiscais() As List(Of NotaFiscal)
+            Throw New NotImplementedException()
+        End Function
+
+        Public Function VerificaNotaFaturada(notaFiscal As NotaFiscal) As LancamentosSerie
+            Throw New NotImplementedException()
+        End Function
+
+        Public Sub GeraMensagens(codigoLancamento As Integer)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Function ObterNotasFaturamentoItens(codigoLancamento As Integer) As IEnumerable(Of NotaFiscalItem)
+            Throw New NotImplementedException()
+        End Function
+
+        Public Function AtualizarStatusNotaFiscal(notaFiscal As NotaFiscal) As NotaFiscal
+            Throw New NotImplementedException()
+        End Function
+
+    End Class
+
+    ''' <summary>The payment and parcels of an order or note.</summary>
+    Public Class PagamentoLancamentoServico
+        Private ReadOnly _origem As OrigemPagamento
+        Private ReadOnly _tipo As TipoPagamento
+        Private ReadOnly _codigoLancamento As Integer
+
+        Public Sub New(origem As OrigemPagamento, tipo As TipoPagamento, codigoLancamento As Integer)
+            _origem = origem
+            _tipo = tipo
+            _codigoLancamento = codigoLancamento
+        End Sub
+
+        Public Sub GerarPagamento()
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Sub GerarParcelasAutomaticamente()
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Sub ExcluirPagamento()
+            Throw New NotImplementedException()
+        End Sub
+
+    End Class
+
+    Public Class PedidoServico
+        Private ReadOnly _repositorio As RepositorioBase
+        Private ReadOnly _contexto As BancoContexto
+
+        Public Sub New(repositorio As RepositorioBase, contexto As BancoContexto)
+            _repositorio = repositorio
+            _contexto = contexto
+        End Sub
+
+        Public Function BuscarConfiguracaoPedido(codigoEmpresa As Integer, codigoFilial As Integer) As ConfiguracaoPedido
+            Throw New NotImplementedException()
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace Mivorio.Empresarial.Negocios.Cadastros
+
+    ''' <summary>Writes a form's log rows (TBL_LOG).</summary>
+    Public Class BuscaLogServico
+        Private ReadOnly _contexto As BancoContexto
+        Private ReadOnly _nomeBanco As String
+
+        Public Sub New(contexto As BancoContexto, nomeBanco As String)
+            _contexto = contexto
+            _nomeBanco = nomeBanco
+        End Sub
+
+        Public Sub InserirLog(nomeFormulario As String, nomeTabela As String, codigoUsuario As Integer, codigoLancamento As Integer, mensagem As String)
+            Throw New NotImplementedException()
+        End Sub
+
+    End Class
+
+End Namespace
+
+Namespace Mivorio.Empresarial.Negocios.Configuracoes
+
+    Public Class ControleServerAppAtualizacaoServico
+        Private ReadOnly _repositorio As RepositorioBase
+
+        Public Sub New(repositorio As RepositorioBase)
+            _repositorio = repositorio
+        End Sub
+
+        Public Sub AtualizarSoliticacaoFechamento(solicitado As Boolean)
+            Throw New NotImplementedException()
+        End Sub
+
+    End Class
+
+End Namespace
+
+Namespace Mivorio.Empresarial.Negocios.ReformaTributaria
+
+    ''' <summary>The totals of an order's or note's header.</summary>
+    Public Class ReformaTributariaServico
+        Private ReadOnly _repositorio As RepositorioBase
+        Private ReadOnly _contexto As BancoContexto
+
+        Public Sub New(repositorio As RepositorioBase, contexto As BancoContexto)
+            _repositorio = repositorio
+            _contexto = contexto
+        End Sub
+
+        Public Sub CalcularTotaisCabecalho(tabela As String, codigo As String, codigoEntidade As String)
+            Throw New NotImplementedException()
+        End Sub
+
+    End Class
+
+End Namespace
+
+Namespace Mivorio.Empresarial.Negocios.Danfe
+
+    ''' <summary>Exports the authorised NF-e XML and DANFE to the configured folder.</summary>
+    Public Class DanfeServico
+        Private ReadOnly _repositorio As RepositorioBase
+        Private ReadOnly _codigoUsuario As Long
+        Private ReadOnly _conexaoDados As ConexaoDados
+
+        Public Sub New(repositorio As RepositorioBase, codigoUsuario As Long, conexaoDados As ConexaoDados)
+            _repositorio = repositorio
+            _codigoUsuario = codigoUsuario
+            _conexaoDados = conexaoDados
+        End Sub
+
+        Public Sub ExportarXmlNFe(servico As DanfeServico)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Sub ExportarXmlDanfeNFe(servico As DanfeServico)
+            Throw New NotImplementedException()
+        End Sub
+
+    End Class
+
+End Namespace
+
+Namespace Mivorio.Empresarial.Negocios.Cte
+
+    ''' <summary>Exports the authorised CT-e XML to the configured folder.</summary>
+    Public Class ExportarXmlCteServico
+        Private ReadOnly _conexao As ADODB.Connection
+
+        Public Sub New(conexao As ADODB.Connection)
+            _conexao = conexao
+        End Sub
+
+        Public Sub ExportarXmlCte(servico As ExportarXmlCteServico)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Sub ExportarXmlCteAutorizada(servico As ExportarXmlCteServico)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Sub ExportarXmlCteAutorizadas(servico As ExportarXmlCteServico)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Sub ExportarXmlEDanfeCteAutorizadas(servico As ExportarXmlCteServico, danfeServico As Danfe.DanfeServico)
+            Throw New NotImplementedException()
+        End Sub
+
+    End Class
+
+End Namespace
+
+Namespace Mivorio.Empresarial.Negocios.ServerApp
+
+    ''' <summary>Registers this installation with the BI service and sends it the ERP's data sets.</summary>
+    Public Class EmpBIConnectorServico
+        Private ReadOnly _repositorio As RepositorioBase
+        Private ReadOnly _codigoIdLicenca As Integer
+        Private ReadOnly _idMivorio As Integer
+        Private ReadOnly _versao As String
+
+        Public Sub New(repositorio As RepositorioBase, codigoIdLicenca As Integer, idMivorio As Integer, versao As String)
+            _repositorio = repositorio
+            _codigoIdLicenca = codigoIdLicenca
+            _idMivorio = idMivorio
+            _versao = versao
+        End Sub
+
+        Public Function InicializacaoAsync() As Task(Of Boolean)
+            Throw New NotImplementedException()
+        End Function
+
+        Public Function IniciarExtracaoAsync() As Task
+            Throw New NotImplementedException()
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace Mivorio.Empresarial.Negocios.BancoDados
+
+    Public Class AjustesBancoDadosServico
+        Private ReadOnly _repositorio As RepositorioBase
+
+        Public Sub New(repositorio As RepositorioBase)
+            _repositorio = repositorio
+        End Sub
+
+        Public Sub ExecutarAjustesAutomaticos()
+            Throw New NotImplementedException()
+        End Sub
+
+    End Class
+
+    ''' <summary>Backs the database up into the configured folder.</summary>
+    Public Class BackupBancoDadosServico
+        Private ReadOnly _repositorio As RepositorioBase
+
+        Public Sub New(repositorio As RepositorioBase)
+            _repositorio = repositorio
+        End Sub
+
+        Public Sub RealizarBackupAutomatico()
+            Throw New NotImplementedException()
+        End Sub
+
+    End Class
+
+End Namespace

@@ -1,0 +1,125 @@
+Imports System.Windows.Forms
+Imports Mivorio.Empresarial.DBO
+
+Namespace nMivorio.IntegradorAccera
+
+    ''' <summary>The Accera sell-out integration (Bayer), from the ERP's sales and stock.</summary>
+    Public Class GeradorAccera
+
+        Public Sub ExecutarIntegracaoAutomatica(repositorio As RepositorioBase)
+            Throw New NotImplementedException()
+        End Sub
+
+    End Class
+
+End Namespace
+
+Namespace Mivorio.MercosMobile.Enumeradores
+
+    Public Enum EnumTipoIntegracao
+        TODAS
+        PROMOCAO
+        EXPORTANDO_CADASTRO_CLIENTE_MERCOS
+        CLIENTE
+        CONTAS_RECEBER
+        ESTOQUE
+        PEDIDO
+        IMPORTAR_DIVERGENCIA_NOTA_FISCAL_MOBILE
+    End Enum
+
+End Namespace
+
+Namespace Mivorio.MercosMobile
+
+    ''' <summary>The Mercos mobile integration of one company and branch.</summary>
+    Public Class MercosMobile
+        Private ReadOnly _codigoEmpresa As Integer
+        Private ReadOnly _codigoFilial As Integer
+        Private ReadOnly _dataInicial As Date
+        Private ReadOnly _dataFinal As Date
+        Private ReadOnly _codigoUsuario As Long
+        Private ReadOnly _chaveAplicacao As String
+        Private ReadOnly _chaveEmpresa As String
+        Private ReadOnly _conexao As ADODB.Connection
+        Private ReadOnly _automatizada As Boolean
+
+        Public Sub New(codigoEmpresa As Integer, codigoFilial As Integer, dataInicial As Date, dataFinal As Date,
+                       codigoUsuario As Long, chaveAplicacao As String, chaveEmpresa As String,
+                       conexao As ADODB.Connection, automatizada As Boolean)
+            _codigoEmpresa = codigoEmpresa
+            _codigoFilial = codigoFilial
+            _dataInicial = dataInicial
+            _dataFinal = dataFinal
+            _codigoUsuario = codigoUsuario
+            _chaveAplicacao = chaveAplicacao
+            _chaveEmpresa = chaveEmpresa
+            _conexao = conexao
+            _automatizada = automatizada
+        End Sub
+
+        Public Sub ExecutarIntegracao(tipo As Enumeradores.EnumTipoIntegracao)
+            Throw New NotImplementedException()
+        End Sub
+
+    End Class
+
+End Namespace
+
+Namespace nMivorioEmpresarial
+
+    Public Module Funcoes
+
+        ''' <summary>Computes the taxes of one order item from the rates of its CME, material and company.</summary>
+        Public Sub Regra_Calculo_Impostos_ServerApp(formulario As Form, codigoPedido As Integer, codigoItem As Integer, tipo As Integer, connectionString As String)
+            Throw New NotImplementedException()
+        End Sub
+
+    End Module
+
+End Namespace
+
+Namespace nMivorioEmpresarial_Arquivos.Contabilizacao
+
+    Public Enum OrigemContabilizacao
+        NotaFiscalDeVenda = 1
+    End Enum
+
+    ''' <summary>The accounting entries of one document.</summary>
+    Public Class Contabilizacao
+        Private ReadOnly _conexao As ADODB.Connection
+        Private ReadOnly _origem As OrigemContabilizacao
+        Private ReadOnly _codigoLancamento As String
+
+        Public Sub New(conexao As ADODB.Connection, origem As OrigemContabilizacao, codigoLancamento As String)
+            _conexao = conexao
+            _origem = origem
+            _codigoLancamento = codigoLancamento
+        End Sub
+
+        Public Sub ProcessarLancamento()
+            Throw New NotImplementedException()
+        End Sub
+
+    End Class
+
+End Namespace
+
+Namespace ExportBoleto
+
+    ''' <summary>The bank slip of a billing note.</summary>
+    Public Class Boleto
+        Private ReadOnly _notaFiscal As Mivorio.Empresarial.Entities.Faturamento.NotaFiscal.NotaFiscal
+
+        Public Sub New(notaFiscal As Mivorio.Empresarial.Entities.Faturamento.NotaFiscal.NotaFiscal)
+            _notaFiscal = notaFiscal
+        End Sub
+
+        Public Function Gerar_Boleto_Bancario(codigoConvenio As String, nossoNumero As String, quantidadeVias As Integer,
+                                              gravarBanco As Boolean, visualizar As Boolean, codigoLancamento As Integer,
+                                              codigoParcela As Integer, enviarEmail As Boolean, reimpressao As Boolean) As Boolean
+            Throw New NotImplementedException()
+        End Function
+
+    End Class
+
+End Namespace

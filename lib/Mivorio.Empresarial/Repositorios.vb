@@ -1,0 +1,185 @@
+Imports Mivorio.Empresarial.BD
+Imports Mivorio.Empresarial.BD.Tabelas
+
+Imports Mivorio.Empresarial.BD.Tabelas.Nfe
+Imports Mivorio.Empresarial.BD.Tabelas.ServerApp
+Imports Mivorio.Empresarial.BD.Tabelas.Sistemas
+Imports Mivorio.Empresarial.DBO
+Imports Mivorio.Empresarial.Entities.Entidades
+Imports Mivorio.Empresarial.Entities.Faturamento
+Imports Mivorio.Empresarial.Entities.Filial
+Imports Mivorio.Empresarial.Entities.Financeiro
+
+Namespace Mivorio.Empresarial.Repositorio.Faturamentos
+
+    Public Class FaturamentoRepositorio
+
+        Public Function ObterPagamentoParcelaNotaFiscal(codigoLancamento As Integer) As List(Of PagamentoParcela)
+            Throw New NotImplementedException()
+        End Function
+
+        Public Function ObterFormaPagamento(codigoFormaPagamento As Integer) As FormaPagamento
+            Throw New NotImplementedException()
+        End Function
+
+        Public Sub AtualizarQuantidadeDeParcelas(codigoLancamento As Integer, quantidade As Integer)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Function ObterLancamento(origem As OrigemPagamento, codigoLancamento As Integer) As ILancamentoFiscal
+            Throw New NotImplementedException()
+        End Function
+
+        Public Function ObterLancamento(Of T)(codigoLancamento As Integer) As T
+            Throw New NotImplementedException()
+        End Function
+
+        Public Function BuscarEntidadeLancamento(codigoEntidade As Integer) As Entidade
+            Throw New NotImplementedException()
+        End Function
+
+        Public Function BuscarPagamentosAtivos(origem As OrigemPagamento, codigoLancamento As Integer) As List(Of Pagamento)
+            Throw New NotImplementedException()
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace Mivorio.Empresarial.Repositorio.Financeiro
+
+    Public Class FinanceiroRepositorio
+        Private ReadOnly _repositorio As RepositorioBase
+
+        Public Sub New(repositorio As RepositorioBase)
+            _repositorio = repositorio
+        End Sub
+
+        Public Function ObterConfiguracoesFaturamento(codigoEmpresa As Integer, codigoFilial As Integer) As FaturamentoConfiguracao
+            Throw New NotImplementedException()
+        End Function
+
+        Public Function ObterCarteira(codigoCarteira As Integer) As Carteira
+            Throw New NotImplementedException()
+        End Function
+
+        Public Function ObterConvenio(codigoConvenio As Integer) As Convenio
+            Throw New NotImplementedException()
+        End Function
+
+        Public Function ObterFormaPagamento(codigoFormaPagamento As Integer) As FormaPagamento
+            Throw New NotImplementedException()
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace Mivorio.Empresarial.Repositorio.ConfiguracoesEmpresa
+
+    Public Class EmpresaRepositorio
+        Private ReadOnly _contexto As BancoContexto
+
+        Public Sub New(contexto As BancoContexto)
+            _contexto = contexto
+        End Sub
+
+        Public Function BuscarEmpresa(codigoEmpresa As Integer) As Empresa
+            Throw New NotImplementedException()
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace Mivorio.Empresarial.Repositorio.Padroes
+
+    Public Class PadroesRepositorio
+        Private ReadOnly _repositorio As RepositorioBase
+
+        Public Sub New(repositorio As RepositorioBase)
+            _repositorio = repositorio
+        End Sub
+
+        Public Function ObterConfiguracoesPadraoSistema() As ConfiguracoesPadraoSistema
+            Throw New NotImplementedException()
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace Mivorio.Empresarial.Repositorio.FilialRepositorio
+
+    Public Class FilialRepositorio
+        Private ReadOnly _repositorio As RepositorioBase
+
+        Public Sub New()
+            Me.New(RepositorioBaseEmpresarial.ObterInstancia())
+        End Sub
+
+        Public Sub New(repositorio As RepositorioBase)
+            _repositorio = repositorio
+        End Sub
+
+        Public Function ObterSerieNota(codigoSerie As Integer) As SerieNota
+            Throw New NotImplementedException()
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace Mivorio.Empresarial.Repositorio.ServerApp
+
+    Public Class BuscarServerAppServico
+        Private ReadOnly _contexto As BancoContexto
+
+        Public Sub New(contexto As BancoContexto)
+            _contexto = contexto
+        End Sub
+
+        Public Function ObterConfiguracao() As ConfiguracoesServerApp
+            Throw New NotImplementedException()
+        End Function
+
+        Public Function ObterConfiguracaoServerApp() As ConfiguracoesServerApp
+            Return ObterConfiguracao()
+        End Function
+
+        Public Sub AtualizarConfiguracoesServerApp(configuracoes As ConfiguracoesServerApp)
+            Throw New NotImplementedException()
+        End Sub
+
+    End Class
+
+End Namespace
+
+Namespace Mivorio.Empresarial.Repositorio.Nfe.Configuracoes
+
+    Public Class BuscarNfeConfiguracaoServico
+        Private ReadOnly _contexto As BancoContexto
+
+        Public Sub New(contexto As BancoContexto)
+            _contexto = contexto
+        End Sub
+
+        Public Function BuscarConfiguracoesNfe(codigoFilial As Integer) As ConfiguracoesNfe
+            Throw New NotImplementedException()
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace Mivorio.Empresarial.Repositorio.Materiais
+
+    Public Class MaterialRepositorio
+        Private ReadOnly _repositorio As RepositorioBase
+
+        Public Sub New(repositorio As RepositorioBase)
+            _repositorio = repositorio
+        End Sub
+    End Class
+
+End Namespace
