@@ -42,7 +42,10 @@ Partial Public Class frm_Principal
 
             If X_Fechar = True Then
 
-                Application.Exit()
+                ' Application.Exit raises this event again for every form; under Mono it does
+                ' not guard that re-entry, so it is only called when the close did not come
+                ' from it.
+                If e.CloseReason <> CloseReason.ApplicationExitCall Then Application.Exit()
 
             Else
                 Me.Hide()

@@ -1,6 +1,7 @@
 Imports System.IO
 Imports Xunit
 
+<Collection("Programa")>
 Public Class InicioTests
 
     <Fact>

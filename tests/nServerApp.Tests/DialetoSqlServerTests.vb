@@ -1,0 +1,51 @@
+Imports Xunit
+
+''' <summary>The SQL Server forms that the program's own helpers send, run on the tests' database.</summary>
+<Collection("Programa")>
+Public Class DialetoSqlServerTests
+
+    <Fact>
+    Public Sub BuscaDataHoraServidor_LeOGetDate()
+        Conectar()
+
+        Dim agora = Busca_DataHora_Servidor(4)
+
+        Assert.InRange(agora, Now.AddMinutes(-1), Now.AddMinutes(1))
+    End Sub
+
+    <Fact>
+    Public Sub VerificaDateFormat_LeODbccUserOptions()
+        Conectar()
+        Dim principal As New frm_Principal
+
+        Chamar(principal, "Verifica_DateFormat")
+
+        Assert.Equal("dmy", CStr(Campo(principal, "Ds_DateFormat")))
+    End Sub
+
+    <Fact>
+    Public Sub VerificarCheckSum_ConcatenaComIsNullNoEsquemaDbo()
+        Executar("DELETE FROM TBL_CONFIGURACOES_PERSONALIZACAO")
+        Executar("INSERT INTO TBL_CONFIGURACOES_PERSONALIZACAO (NR_CNPJCPF, NR_COMPUTADOR) VALUES ('CNPJ-A', 'PC1')")
+
+        Dim comFilialNula = VerificarCheckSum("cnpj-a")
+        Executar("UPDATE TBL_CONFIGURACOES_PERSONALIZACAO SET DS_FILIAL_NAO_UTILIZA_PDV = 'NULL'")
+
+        Assert.NotNull(comFilialNula)
+        Assert.Equal(comFilialNula, VerificarCheckSum("CNPJ-A"))
+        Assert.Null(VerificarCheckSum("OUTRO"))
+    End Sub
+
+    <Fact>
+    Public Sub AbrirRecordSet_AcrescentaNoLockAntesDoWhere()
+        Executar("DELETE FROM TBL_LOG")
+        Executar("INSERT INTO TBL_LOG (CD_USUARIO, DS_FORMULARIO, DT_LOG) VALUES (7, 'Teste', GETDATE())")
+        Dim tabela As New ADODB.Recordset With {.ActiveConnection = CnBanco, .CursorLocation = ADODB.CursorLocationEnum.adUseClient}
+
+        Abrir_RecordSet("Teste", "Teste", 0, tabela, "SELECT CD_USUARIO FROM DBO.TBL_LOG WHERE DS_FORMULARIO = 'teste'")
+
+        Assert.Equal(1, tabela.RecordCount)
+        Assert.Equal(7, CInt(tabela.Fields("CD_USUARIO").Value))
+    End Sub
+
+End Class
