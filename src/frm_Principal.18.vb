@@ -1,3 +1,4 @@
+Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Xml
 Imports ADODB
@@ -45,14 +46,79 @@ Partial Public Class frm_Principal
         End Try
     End Function
 
-    ''' <summary>Asks the licence server for this company's licence and stores it.</summary>
-    Private Sub Get_Licenca(ByVal X_Mostrar_MsgBox As Boolean)
-        Throw New NotImplementedException()
+    ''' <summary>
+    ''' Asks the licence server for the licence of this company's CNPJ/CPF and writes it into
+    ''' TBL_CONFIGURACOES_PERSONALIZACAO. It asks at most once in 20 days: callers that need it now
+    ''' backdate My.Settings.DataUltimaAtualizacao first. When the server can't be reached or has
+    ''' no licence for the company, it says so, logs it and writes nothing.
+    ''' </summary>
+    Friend Sub Get_Licenca(ByVal X_Mostrar_MsgBox As Boolean)
+        If DateDiff(DateInterval.Day, My.Settings.DataUltimaAtualizacao, Now) < 20 Then Exit Sub
+
+        Try
+            MudarLabeMenu("Aguarde... Obtendo Licença do Sistema.")
+            Dim crypto As New Cryptografia
+            Dim cnpjCriptografado As String = If(String.IsNullOrEmpty(_encryptedTaxId), crypto.clsCrypto(frm_Licenciamento.txt_NrCNPJ.Text, True), _encryptedTaxId)
+
+            VerificarEInstanciarConexao()
+            Dim licenca As New DataTable
+            Using comando As New SqlCommand("SELECT * FROM TBL_CONFIGURACOES_PERSONALIZACAO WHERE NR_CNPJCPF = @NR_CNPJCPF", cnBancoLiberacoes)
+                comando.Parameters.AddWithValue("@NR_CNPJCPF", cnpjCriptografado)
+                licenca.Load(comando.ExecuteReader())
+            End Using
+            cnBancoLiberacoes.Close()
+            If licenca.Rows.Count = 0 Then Throw New Exception("Nenhuma licença para este CNPJ/CPF.")
+
+            Dim colunas = licenca.Columns.Cast(Of DataColumn).Where(Function(coluna) coluna.ColumnName.ToUpper() <> "CD_ID").ToList()
+            Dim inserir As New ADODB.Command With {.ActiveConnection = CnBanco,
+                .CommandText = "INSERT INTO DBO.TBL_CONFIGURACOES_PERSONALIZACAO (" & String.Join(", ", colunas.Select(Function(coluna) coluna.ColumnName)) & ") VALUES (" & String.Join(", ", colunas.Select(Function(coluna) "?")) & ")"}
+            For Each coluna In colunas
+                inserir.Parameters.AddWithValue(coluna.ColumnName, licenca.Rows(0)(coluna))
+            Next
+            CnBanco.BeginTrans()
+            CnBanco.Execute("DELETE FROM DBO.TBL_CONFIGURACOES_PERSONALIZACAO")
+            inserir.Execute()
+            CnBanco.CommitTrans()
+
+            My.Settings.DataUltimaAtualizacao = Now
+            My.Settings.Save()
+            MudarLabeMenu("Pronto.")
+        Catch ex As Exception
+            Dim mensagem As String = "Não foi Possível Obter a Licença no Servidor de Licenças: " & ex.Message
+            If X_Mostrar_MsgBox = True Then
+                MsgBox(mensagem, MsgBoxStyle.Exclamation, My.Application.Info.Title)
+            Else
+                lbl_Mensagens.Text = mensagem
+            End If
+            GravarLog(mensagem)
+        End Try
     End Sub
 
+    ''' <summary>The licensed connections: the count part of the decrypted NR_ACESSOS_LIBERADOS.</summary>
     Private Function GetTotaisConexoesLicenciadas() As String
-        Throw New NotImplementedException()
+        Return Mid(txt_NrConexoes.Text, 1, 3)
     End Function
+
+    ''' <summary>"Atualizar ou Obter Licença de Uso": asks the licence server now and checks again.</summary>
+    Private Sub btn_Licenca_Click(sender As Object, e As EventArgs) Handles btn_Licenca.Click
+        My.Settings.DataUltimaAtualizacao = DateTime.Now.AddDays(-20)
+        My.Settings.Save()
+        Get_Licenca(True)
+        If Verifica_Licenca_Server(True) Then Get_Personalizacao(txt_Empresa.Text)
+    End Sub
+
+    ''' <summary>
+    ''' Every 30 minutes the licence is checked again, silently; when it no longer holds or has
+    ''' expired, the server is marked inactive and the program ends.
+    ''' </summary>
+    Private Sub tLicenca_Tick(sender As Object, e As EventArgs) Handles tLicenca.Tick
+        If Verifica_Licenca_Server(False) AndAlso CDate(Busca_DataHora_Servidor(1)) <= CDate(txt_DtExpiracao.Text) Then Exit Sub
+
+        Dim X_Crypto As New Cryptografia
+        CnBanco.Execute("UPDATE DBO.TBL_CONFIGURACOES_SERVER_APP SET X_SERVER_ATIVO = '" & X_Crypto.clsCrypto("0", True) & "'")
+        X_Fechar = True
+        Application.Exit()
+    End Sub
 
     Private Sub CarregarConfiguracoesIniciaisEmpresarial()
         Throw New NotImplementedException()

@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Reflection
+Imports System.Windows.Forms
 
 ''' <summary>
 ''' The tests' database (made by tests/run with database/create.sh) and the program's connection
@@ -36,6 +37,26 @@ Friend Module BancoTeste
     Public Sub Executar(sql As String)
         Conectar()
         CnBanco.Execute(sql)
+    End Sub
+
+    ''' <summary>
+    ''' The main window behind the licence check (shared/DESIGN.md): the default instance with its
+    ''' handles made, connected as Abre_Link does and joined to the framework.
+    ''' </summary>
+    Public Function PorTrasDaLicenca() As frm_Principal
+        Dim principal = Global.nServerApp.My.MyProject.Forms.frm_Principal
+        CriarHandles(principal)
+        Conectar()
+        Chamar(principal, "InjetarDependencias", CnBanco.ConnectionString)
+        Chamar(principal, "ResolverDependencias")
+        Return principal
+    End Function
+
+    Private Sub CriarHandles(controle As Control)
+        Dim handle = controle.Handle
+        For Each filho As Control In controle.Controls
+            CriarHandles(filho)
+        Next
     End Sub
 
     ''' <summary>Calls a member of the program that only the program itself calls.</summary>

@@ -1,19 +1,23 @@
+Imports System.Reflection
 Imports System.Threading
 Imports System.Windows.Forms
 
 ''' <summary>
-''' Runs a piece of the program on a UI thread of its own and answers every dialog it opens:
-''' each form other than the ones the test made is recorded by its title and closed.
+''' Runs a piece of the program on a UI thread of its own and answers every dialog it opens: each
+''' modal form is recorded as "title: message" (the message of a message box) and closed, or given
+''' to the answer registered for its title.
 ''' </summary>
 Public Class Dialogos
 
     Public ReadOnly Property Titulos As New List(Of String)
+    Public ReadOnly Property Respostas As New Dictionary(Of String, Action(Of Form))
+    Private ReadOnly _vistos As New HashSet(Of Form)
 
-    Public Sub Executar(acao As Action, ParamArray formsDoTeste As Form())
+    Public Sub Executar(acao As Action)
         Dim falha As Exception = Nothing
         Dim thread As New Thread(Sub()
                                      Dim timer As New System.Windows.Forms.Timer With {.Interval = 200}
-                                     AddHandler timer.Tick, Sub() FecharDialogos()
+                                     AddHandler timer.Tick, Sub() Responder()
                                      timer.Start()
                                      Try
                                          acao()
@@ -21,6 +25,9 @@ Public Class Dialogos
                                          falha = ex
                                      Finally
                                          timer.Stop()
+                                         For Each form In Application.OpenForms.Cast(Of Form)().ToList()
+                                             form.Dispose()
+                                         Next
                                      End Try
                                  End Sub)
         thread.SetApartmentState(ApartmentState.STA)
@@ -29,11 +36,21 @@ Public Class Dialogos
         If falha IsNot Nothing Then Throw New Exception(falha.Message, falha)
     End Sub
 
-    Private Sub FecharDialogos()
+    Public Function Contem(trecho As String) As Boolean
+        Return Titulos.Any(Function(titulo) titulo.Contains(trecho))
+    End Function
+
+    Private Sub Responder()
         For Each form In Application.OpenForms.Cast(Of Form)().ToList()
-            If form.Modal Then
-                Titulos.Add(form.Text)
-                form.Close()
+            If form.Modal AndAlso _vistos.Add(form) Then
+                Dim mensagem = form.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)
+                Titulos.Add(form.Text & If(mensagem Is Nothing, "", ": " & CStr(mensagem.GetValue(form))))
+                Dim resposta As Action(Of Form) = Nothing
+                If Respostas.TryGetValue(form.Text, resposta) Then
+                    form.BeginInvoke(resposta, form)
+                Else
+                    form.BeginInvoke(New Action(AddressOf form.Close))
+                End If
             End If
         Next
     End Sub
