@@ -58,7 +58,11 @@ CREATE TABLE TBL_CONFIGURACOES_SERVER_APP (
     NR_LINHAS_PROCESSAMENTO_NULO integer,
     X_SERVIDOR_STANDALONE        smallint NOT NULL DEFAULT 0,
     X_ELIMINAR_DUPLICACAO_KARDEX smallint NOT NULL DEFAULT 0,
-    CD_SERIE                     integer
+    CD_SERIE                     integer,
+    NR_SEGUNDOS                  integer,
+    CD_METODO_CAL_CUSTO_MEDIO    integer,
+    X_MATERIAL_ESTOQUE_AUDITADO  integer,
+    DT_MATERIAL_ESTOQUE_AUDITADO timestamp
 );
 
 CREATE TABLE TBL_CONFIGURACOES_PADRAO_SISTEMA (
@@ -70,7 +74,51 @@ CREATE TABLE TBL_CONFIGURACOES_PADRAO_SISTEMA (
     NR_HORA_EXECUTAR_BACKUP             integer,
     X_AJUSTEIDENTITY                    smallint NOT NULL DEFAULT 0,
     DT_INTERVALO_GERACAO_ARQUIVOS       timestamp,
-    DS_DIRETORIO_GERACAO_ARQUIVOS_DANFE citext
+    DS_DIRETORIO_GERACAO_ARQUIVOS_DANFE citext,
+    X_CONTABILIZAR                      smallint NOT NULL DEFAULT 0,
+    X_FECHAR_SERVER_APP                 smallint NOT NULL DEFAULT 0
+);
+
+CREATE TABLE TBL_EMPRESAS_CONFIGURACOES_INTEGRACAO (
+    CD_ID                     serial PRIMARY KEY,
+    CD_EMPRESA                integer,
+    X_INTEGRACAO_AUTOMATIZADA smallint NOT NULL DEFAULT 0
+);
+
+-- Order settings of a company's branch, the Mercos integration's included.
+CREATE TABLE TBL_PEDIDOS_CONFIGURACOES (
+    CD_ID                               serial PRIMARY KEY,
+    CD_EMPRESA                          integer,
+    CD_FILIAL                           integer,
+    DS_MOBILE_CHAVE_APLICACAO           citext,
+    DS_MOBILE_CHAVE_EMPRESA             citext,
+    X_INTEGRAR_PRODUTOS_MERCOS          smallint NOT NULL DEFAULT 0,
+    X_INTEGRAR_PROMOCOES_MERCOS         smallint NOT NULL DEFAULT 0,
+    X_EXPORTAR_CLIENTES_MERCOS          smallint NOT NULL DEFAULT 0,
+    X_IMPORTAR_CLIENTES_MERCOS          smallint NOT NULL DEFAULT 0,
+    X_INTEGRAR_FINANCEIRO_MERCOS        smallint NOT NULL DEFAULT 0,
+    X_INTEGRAR_ESTOQUE_MERCOS           smallint NOT NULL DEFAULT 0,
+    X_INTEGRAR_PEDIDOS_MERCOS           smallint NOT NULL DEFAULT 0,
+    X_INTEGRAR_NOTAS_FISCAIS_MERCOS     smallint NOT NULL DEFAULT 0,
+    NR_INTEGRACAO_AUTOMATIZADA          integer,
+    HR_INTEGRACAO_AUTOMATIZADA_MERCOS   timestamp
+);
+
+-- Stock ledger: one row per movement of a material.
+CREATE TABLE TBL_MATERIAIS_KARDEX_ESTOQUE (
+    CD_ID          serial PRIMARY KEY,
+    CD_EMPRESA     integer,
+    CD_FILIAL      integer,
+    CD_ORIGEM      integer,
+    CD_LANCAMENTO  integer,
+    CD_ITEM        integer,
+    CD_MATERIAL    integer,
+    DT_LANCAMENTO  timestamp,
+    NR_ANTERIOR    numeric,
+    NR_ENTRADA     numeric,
+    NR_SAIDA       numeric,
+    NR_SALDO       numeric,
+    CD_CONTADOR    integer
 );
 
 CREATE TABLE TBL_LOG (

@@ -121,15 +121,19 @@ Partial Public Class frm_Principal
     End Sub
 
     Private Sub CarregarConfiguracoesIniciaisEmpresarial()
-        Throw New NotImplementedException()
+        DefinirConfiguracoesBaseEmpresarial()
     End Sub
 
+    ''' <summary>Starts the stock update when the previous run is done.</summary>
     Private Sub VerificarThreadAtualizacaoEstoque()
-        Throw New NotImplementedException()
+        If IsThreadLivre(_processoAtualizacaoEstoque) Then
+            _processoAtualizacaoEstoque = Atualiza_Estoque()
+        End If
     End Sub
 
     Private Sub HabilitarBI(habilitar As Boolean, minutos As Integer)
-        Throw New NotImplementedException()
+        timEmpBIConnector.Interval = minutos * 60000
+        timEmpBIConnector.Enabled = habilitar
     End Sub
 
     Private Function ObterConexaoRelatorio() As ConexaoDados

@@ -238,8 +238,27 @@ Namespace Mivorio.Empresarial.Negocios.Faturamento
             _contexto = contexto
         End Sub
 
+        ''' <summary>The order settings of the company's branch, or Nothing when it has none.</summary>
         Public Function BuscarConfiguracaoPedido(codigoEmpresa As Integer, codigoFilial As Integer) As ConfiguracaoPedido
-            Throw New NotImplementedException()
+            Dim linha = _repositorio.BuscarPorQuery("SELECT * FROM TBL_PEDIDOS_CONFIGURACOES WHERE CD_EMPRESA = ? AND CD_FILIAL = ?", codigoEmpresa, codigoFilial)
+            If linha Is Nothing Then Return Nothing
+            Return New ConfiguracaoPedido With {
+                .MobileChaveAplicacao = Texto(linha.DS_MOBILE_CHAVE_APLICACAO),
+                .MobileChaveEmpresa = Texto(linha.DS_MOBILE_CHAVE_EMPRESA),
+                .IntegrarProdutosMercos = CBool(linha.X_INTEGRAR_PRODUTOS_MERCOS),
+                .IntegrarPromocoesMercos = CBool(linha.X_INTEGRAR_PROMOCOES_MERCOS),
+                .ExportarClientesMercos = CBool(linha.X_EXPORTAR_CLIENTES_MERCOS),
+                .ImportarClientesMercos = CBool(linha.X_IMPORTAR_CLIENTES_MERCOS),
+                .IntegrarFinanceiroMercos = CBool(linha.X_INTEGRAR_FINANCEIRO_MERCOS),
+                .IntegrarEstoqueMercos = CBool(linha.X_INTEGRAR_ESTOQUE_MERCOS),
+                .IntegrarPedidosMercos = CBool(linha.X_INTEGRAR_PEDIDOS_MERCOS),
+                .IntegrarNotasFiscaisMercos = CBool(linha.X_INTEGRAR_NOTAS_FISCAIS_MERCOS),
+                .IntegracaoAutomatizada = If(IsDBNull(linha.NR_INTEGRACAO_AUTOMATIZADA), CType(Nothing, Integer?), CInt(linha.NR_INTEGRACAO_AUTOMATIZADA)),
+                .HoraIntegracaoAutomatizadaMercos = If(IsDBNull(linha.HR_INTEGRACAO_AUTOMATIZADA_MERCOS), CType(Nothing, Date?), CDate(linha.HR_INTEGRACAO_AUTOMATIZADA_MERCOS))}
+        End Function
+
+        Private Shared Function Texto(valor As Object) As String
+            Return If(IsDBNull(valor), Nothing, CStr(valor))
         End Function
 
     End Class
@@ -275,8 +294,9 @@ Namespace Mivorio.Empresarial.Negocios.Configuracoes
             _repositorio = repositorio
         End Sub
 
+        ''' <summary>Sets or clears the request that the running server close itself.</summary>
         Public Sub AtualizarSoliticacaoFechamento(solicitado As Boolean)
-            Throw New NotImplementedException()
+            _repositorio.ExecutarComando("UPDATE TBL_CONFIGURACOES_PADRAO_SISTEMA SET X_FECHAR_SERVER_APP = ?", solicitado)
         End Sub
 
     End Class

@@ -20,26 +20,33 @@ Namespace Mivorio.Empresarial.DBO
             Return cn
         End Function
 
-        Public Sub ExecutarComando(sql As String)
+        ''' <summary>Runs SQL; its "?" placeholders take the parameters in order.</summary>
+        Public Sub ExecutarComando(sql As String, ParamArray parametros As Object())
             Dim cn = AbrirConexao()
             Try
-                cn.Execute(sql)
+                Comando(cn, sql, parametros).Execute()
             Finally
                 cn.Close()
             End Try
         End Sub
 
+        Private Shared Function Comando(cn As ADODB.Connection, sql As String, parametros As Object()) As ADODB.Command
+            Dim cmd As New ADODB.Command With {.ActiveConnection = cn, .CommandText = sql}
+            For i = 0 To parametros.Length - 1
+                cmd.Parameters.AddWithValue("p" & i, parametros(i))
+            Next
+            Return cmd
+        End Function
+
         Public Sub Query(sql As String)
             ExecutarComando(sql)
         End Sub
 
-        Private Function Consultar(sql As String) As List(Of Dictionary(Of String, Object))
+        Private Function Consultar(sql As String, parametros As Object()) As List(Of Dictionary(Of String, Object))
             Dim linhas As New List(Of Dictionary(Of String, Object))
             Dim cn = AbrirConexao()
             Try
-                Dim rs As New ADODB.Recordset
-                rs.CursorLocation = ADODB.CursorLocationEnum.adUseClient
-                rs.Open(sql, cn, ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockReadOnly)
+                Dim rs = Comando(cn, sql, parametros).Execute()
                 Do While Not rs.EOF
                     Dim linha As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
                     For i = 0 To rs.Fields.Count - 1
@@ -61,25 +68,25 @@ Namespace Mivorio.Empresarial.DBO
         End Function
 
         ''' <summary>The first column of the first row, or Nothing when there is no row.</summary>
-        Public Function BuscarPorQuery(Of T)(sql As String) As T
-            Dim linhas = Consultar(sql)
+        Public Function BuscarPorQuery(Of T)(sql As String, ParamArray parametros As Object()) As T
+            Dim linhas = Consultar(sql, parametros)
             If linhas.Count = 0 Then Return Nothing
             Return Converter(Of T)(linhas(0).Values.First())
         End Function
 
         ''' <summary>The first row, its columns read as members, or Nothing when there is no row.</summary>
-        Public Function BuscarPorQuery(sql As String) As Object
-            Return BuscarTodosPorQuery(sql).FirstOrDefault()
+        Public Function BuscarPorQuery(sql As String, ParamArray parametros As Object()) As Object
+            Return BuscarTodosPorQuery(sql, parametros).FirstOrDefault()
         End Function
 
         ''' <summary>The first column of every row.</summary>
-        Public Function BuscarTodosPorQuery(Of T)(sql As String) As IEnumerable(Of T)
-            Return Consultar(sql).Select(Function(linha) Converter(Of T)(linha.Values.First())).ToList()
+        Public Function BuscarTodosPorQuery(Of T)(sql As String, ParamArray parametros As Object()) As IEnumerable(Of T)
+            Return Consultar(sql, parametros).Select(Function(linha) Converter(Of T)(linha.Values.First())).ToList()
         End Function
 
         ''' <summary>Every row, its columns read as members.</summary>
-        Public Function BuscarTodosPorQuery(sql As String) As IEnumerable(Of Object)
-            Return Consultar(sql).Select(Function(linha) CObj(New LinhaConsulta(linha))).ToList()
+        Public Function BuscarTodosPorQuery(sql As String, ParamArray parametros As Object()) As IEnumerable(Of Object)
+            Return Consultar(sql, parametros).Select(Function(linha) CObj(New LinhaConsulta(linha))).ToList()
         End Function
 
     End Class

@@ -49,9 +49,9 @@ End Namespace
 Namespace Mivorio.Empresarial.Repositorio.Financeiro
 
     Public Class FinanceiroRepositorio
-        Private ReadOnly _repositorio As RepositorioBase
+        Private ReadOnly _repositorio As DBO.RepositorioBase
 
-        Public Sub New(repositorio As RepositorioBase)
+        Public Sub New(repositorio As DBO.RepositorioBase)
             _repositorio = repositorio
         End Sub
 
@@ -95,14 +95,16 @@ End Namespace
 Namespace Mivorio.Empresarial.Repositorio.Padroes
 
     Public Class PadroesRepositorio
-        Private ReadOnly _repositorio As RepositorioBase
+        Private ReadOnly _repositorio As DBO.RepositorioBase
 
-        Public Sub New(repositorio As RepositorioBase)
+        Public Sub New(repositorio As DBO.RepositorioBase)
             _repositorio = repositorio
         End Sub
 
         Public Function ObterConfiguracoesPadraoSistema() As ConfiguracoesPadraoSistema
-            Throw New NotImplementedException()
+            Dim linha = _repositorio.BuscarPorQuery("SELECT X_CONTABILIZAR, X_FECHAR_SERVER_APP FROM TBL_CONFIGURACOES_PADRAO_SISTEMA ORDER BY CD_ID")
+            If linha Is Nothing Then Return New ConfiguracoesPadraoSistema()
+            Return New ConfiguracoesPadraoSistema With {.Contabilizar = CBool(linha.X_CONTABILIZAR), .FecharApp = CBool(linha.X_FECHAR_SERVER_APP)}
         End Function
 
     End Class
@@ -112,13 +114,13 @@ End Namespace
 Namespace Mivorio.Empresarial.Repositorio.FilialRepositorio
 
     Public Class FilialRepositorio
-        Private ReadOnly _repositorio As RepositorioBase
+        Private ReadOnly _repositorio As DBO.RepositorioBase
 
         Public Sub New()
             Me.New(RepositorioBaseEmpresarial.ObterInstancia())
         End Sub
 
-        Public Sub New(repositorio As RepositorioBase)
+        Public Sub New(repositorio As DBO.RepositorioBase)
             _repositorio = repositorio
         End Sub
 
@@ -175,9 +177,9 @@ End Namespace
 Namespace Mivorio.Empresarial.Repositorio.Materiais
 
     Public Class MaterialRepositorio
-        Private ReadOnly _repositorio As RepositorioBase
+        Private ReadOnly _repositorio As DBO.RepositorioBase
 
-        Public Sub New(repositorio As RepositorioBase)
+        Public Sub New(repositorio As DBO.RepositorioBase)
             _repositorio = repositorio
         End Sub
     End Class

@@ -82,7 +82,9 @@ Namespace Mivorio.Empresarial.IntegracaoTributario
     Public Class Log
 
         Public Shared Sub GravarLog(texto As String)
-            Throw New NotImplementedException()
+            DBO.RepositorioBaseEmpresarial.ObterInstancia().ExecutarComando(
+                "INSERT INTO TBL_LOG (CD_USUARIO, CD_CHAVE_TABELA, CD_FORMULARIO, DS_FORMULARIO, DS_NOMEFORM, DT_LOG, DS_CAMPO, DS_DADOS_ATUAIS, DS_DADOS_ANTERIORES, DS_TABELA) " &
+                "VALUES (0, 0, 0, 'ServerAPP', '', GETDATE(), '', ?, '', '')", texto)
         End Sub
 
     End Class

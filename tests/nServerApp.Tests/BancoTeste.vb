@@ -28,6 +28,7 @@ Friend Module BancoTeste
 
     ''' <summary>Opens ConexaoBd.CnBanco on the tests' database, as the connection dialog's test does.</summary>
     Public Sub Conectar()
+        If CnBanco Is Nothing Then CnBanco = New ADODB.Connection
         If CnBanco.State = ADODB.ObjectStateEnum.adStateOpen Then CnBanco.Close()
         CnBanco.CursorLocation = ADODB.CursorLocationEnum.adUseClient
         CnBanco.ConnectionString = "Provider=SQLOLEDB.1;Password = " & Senha & ";Persist Security Info = True; User ID = " & Usuario & " ;Initial Catalog = " & Banco & "; Data Source = " & Servidor

@@ -28,6 +28,10 @@ Public Class Dialogos
                                          For Each form In Application.OpenForms.Cast(Of Form)().ToList()
                                              form.Dispose()
                                          Next
+                                         Dim formularios = Global.nServerApp.My.MyProject.Forms
+                                         For Each padrao In formularios.GetType().GetProperties().Where(Function(p) GetType(Form).IsAssignableFrom(p.PropertyType))
+                                             padrao.SetValue(formularios, Nothing)
+                                         Next
                                      End Try
                                  End Sub)
         thread.SetApartmentState(ApartmentState.STA)
