@@ -118,8 +118,181 @@ CREATE TABLE TBL_MATERIAIS_KARDEX_ESTOQUE (
     NR_ENTRADA     numeric,
     NR_SAIDA       numeric,
     NR_SALDO       numeric,
-    CD_CONTADOR    integer
+    CD_CONTADOR    integer,
+    X_ESTOQUE      smallint NOT NULL DEFAULT 1,
+    DT_HORA_LCTO   timestamp
 );
+
+-- Cost ledger: the same movements, numbered on their own.
+CREATE TABLE TBL_MATERIAIS_KARDEX_CUSTO (LIKE TBL_MATERIAIS_KARDEX_ESTOQUE INCLUDING DEFAULTS);
+ALTER TABLE TBL_MATERIAIS_KARDEX_CUSTO ALTER COLUMN CD_ID SET DEFAULT nextval(pg_get_serial_sequence('TBL_MATERIAIS_KARDEX_ESTOQUE', 'cd_id'));
+ALTER TABLE TBL_MATERIAIS_KARDEX_CUSTO ADD PRIMARY KEY (CD_ID);
+
+-- Stock of a material at a branch.
+CREATE TABLE TBL_MATERIAIS_ESTOQUE (
+    CD_EMPRESA            integer,
+    CD_FILIAL             integer,
+    CD_MATERIAL           integer,
+    NR_ESTOQUE_DISPONIVEL numeric NOT NULL DEFAULT 0,
+    X_CALCESTOQUE         smallint NOT NULL DEFAULT 0,
+    DT_ATUALIZACAO        timestamp,
+    DS_MD5_ESTOQUE        citext,
+    DS_MD5_CD_MATERIAL    citext,
+    DS_MD5_DT_MOVKARDEX   citext,
+    PRIMARY KEY (CD_EMPRESA, CD_FILIAL, CD_MATERIAL)
+);
+
+-- Document items waiting for the stock recalculation.
+CREATE TABLE TBL_MATERIAIS_ESTOQUE_FILA (
+    CD_ID                 serial PRIMARY KEY,
+    CD_EMPRESA            integer,
+    CD_FILIAL             integer,
+    CD_ORIGEM             integer,
+    CD_LANCAMENTO         integer,
+    CD_ID_ITEM_LANCAMENTO integer,
+    CD_MATERIAL           integer,
+    DT_CADASTRO           timestamp DEFAULT getdate(),
+    DT_MOVKARDEX          timestamp,
+    DT_HORA_LCTO          timestamp,
+    X_OK                  smallint NOT NULL DEFAULT 0,
+    DT_PROCESSAMENTO      timestamp
+);
+
+-- Purchases (origin 1) and billing notes (origin 41), the documents that move stock here.
+CREATE TABLE TBL_COMPRAS_NOTAFISCAL_ENTRADA (
+    CD_ENTRADA      serial PRIMARY KEY,
+    CD_EMPRESA      integer,
+    CD_FILIAL       integer,
+    DT_ENTRADA      timestamp,
+    DT_CANCELAMENTO timestamp
+);
+
+CREATE TABLE TBL_COMPRAS_NOTAFISCAL_ENTRADA_ITENS (
+    CD_ID        serial PRIMARY KEY,
+    CD_ENTRADA   integer,
+    CD_MATERIAL  integer,
+    NR_QUANTIDADE numeric
+);
+
+CREATE TABLE TBL_NOTAS_FATURAMENTO (
+    CD_LANCAMENTO   serial PRIMARY KEY,
+    CD_EMPRESA      integer,
+    CD_FILIAL       integer,
+    DT_EMISSAO      timestamp,
+    DT_CANCELAMENTO timestamp
+);
+
+CREATE TABLE TBL_NOTAS_FATURAMENTO_ITENS (
+    CD_ID            serial PRIMARY KEY,
+    CD_LANCAMENTO    integer,
+    CD_MATERIAL      integer,
+    NR_QUANTIDADE    numeric,
+    CD_LOTE          integer,
+    CD_ALMOXARIFADO  integer
+);
+
+-- Notes issued outside billing: operation 1 enters stock, 2 leaves it.
+CREATE TABLE TBL_NOTAS_EMITIDAS (
+    CD_NOTA         serial PRIMARY KEY,
+    CD_EMPRESA      integer,
+    CD_FILIAL       integer,
+    CD_OPERACAO     integer,
+    DT_EMISSAO      timestamp,
+    DT_CANCELAMENTO timestamp
+);
+
+CREATE TABLE TBL_NOTAS_EMITIDAS_ITENS (
+    CD_ID           serial PRIMARY KEY,
+    CD_NOTA         integer,
+    CD_MATERIAL     integer,
+    NR_QUANTIDADE   numeric,
+    CD_LOTE         integer,
+    CD_ALMOXARIFADO integer
+);
+
+-- The stock movements of each origin, as PROCEDURE_CALCULA_ESTOQUE writes them to the ledgers.
+CREATE VIEW SEL_CALCULA_ESTOQUE_COMPRAS_NOTAFISCAL_ENTRADA AS
+SELECT N.CD_ENTRADA, N.CD_ENTRADA AS CD_LANCAMENTO, I.CD_ID, N.CD_EMPRESA, N.CD_FILIAL, I.CD_MATERIAL,
+       N.DT_ENTRADA AS DT_LANCAMENTO, I.NR_QUANTIDADE AS NR_ENTRADA, 0::numeric AS NR_SAIDA
+FROM TBL_COMPRAS_NOTAFISCAL_ENTRADA N JOIN TBL_COMPRAS_NOTAFISCAL_ENTRADA_ITENS I ON I.CD_ENTRADA = N.CD_ENTRADA
+WHERE N.DT_CANCELAMENTO IS NULL;
+
+CREATE VIEW SEL_CALCULA_ESTOQUE_NOTAS_FATURAMENTO AS
+SELECT N.CD_LANCAMENTO, I.CD_ID, N.CD_EMPRESA, N.CD_FILIAL, I.CD_MATERIAL,
+       N.DT_EMISSAO AS DT_LANCAMENTO, 0::numeric AS NR_ENTRADA, I.NR_QUANTIDADE AS NR_SAIDA
+FROM TBL_NOTAS_FATURAMENTO N JOIN TBL_NOTAS_FATURAMENTO_ITENS I ON I.CD_LANCAMENTO = N.CD_LANCAMENTO
+WHERE N.DT_CANCELAMENTO IS NULL;
+
+CREATE VIEW SEL_CALCULA_ESTOQUE_NOTAS_EMITIDAS_ENTRADAS AS
+SELECT N.CD_NOTA, N.CD_NOTA AS CD_LANCAMENTO, I.CD_ID, N.CD_EMPRESA, N.CD_FILIAL, I.CD_MATERIAL,
+       N.DT_EMISSAO AS DT_LANCAMENTO, I.NR_QUANTIDADE AS NR_ENTRADA, 0::numeric AS NR_SAIDA
+FROM TBL_NOTAS_EMITIDAS N JOIN TBL_NOTAS_EMITIDAS_ITENS I ON I.CD_NOTA = N.CD_NOTA
+WHERE N.DT_CANCELAMENTO IS NULL AND N.CD_OPERACAO = 1;
+
+CREATE VIEW SEL_CALCULA_ESTOQUE_NOTAS_EMITIDAS_SAIDAS AS
+SELECT N.CD_NOTA, N.CD_NOTA AS CD_LANCAMENTO, I.CD_ID, N.CD_EMPRESA, N.CD_FILIAL, I.CD_MATERIAL,
+       N.DT_EMISSAO AS DT_LANCAMENTO, 0::numeric AS NR_ENTRADA, I.NR_QUANTIDADE AS NR_SAIDA
+FROM TBL_NOTAS_EMITIDAS N JOIN TBL_NOTAS_EMITIDAS_ITENS I ON I.CD_NOTA = N.CD_NOTA
+WHERE N.DT_CANCELAMENTO IS NULL AND N.CD_OPERACAO = 2;
+
+-- Writes a document item's rows in both ledgers anew, without counters, from its origin's view
+-- (none when the document is cancelled), and refreshes the material's available stock.
+CREATE PROCEDURE PROCEDURE_CALCULA_ESTOQUE(p_empresa integer, p_origem integer, p_lancamento integer, p_item integer,
+                                           p_data text, p_filial integer, p_material integer)
+LANGUAGE plpgsql AS $$
+DECLARE
+    v_view text := CASE p_origem WHEN 1 THEN 'sel_calcula_estoque_compras_notafiscal_entrada'
+                                 WHEN 2 THEN 'sel_calcula_estoque_notas_emitidas_entradas'
+                                 WHEN 41 THEN 'sel_calcula_estoque_notas_faturamento'
+                                 WHEN 43 THEN 'sel_calcula_estoque_notas_emitidas_saidas' END;
+    v_ledger text;
+BEGIN
+    FOREACH v_ledger IN ARRAY ARRAY['tbl_materiais_kardex_estoque', 'tbl_materiais_kardex_custo'] LOOP
+        EXECUTE format('DELETE FROM %I WHERE cd_origem = $1 AND cd_lancamento = $2 AND cd_item = $3 AND cd_material = $4', v_ledger)
+            USING p_origem, p_lancamento, p_item, p_material;
+        IF v_view IS NOT NULL THEN
+            EXECUTE format('INSERT INTO %I (cd_empresa, cd_filial, cd_origem, cd_lancamento, cd_item, cd_material, dt_lancamento, dt_hora_lcto, nr_entrada, nr_saida)
+                            SELECT cd_empresa, cd_filial, $1, cd_lancamento, cd_id, cd_material, dt_lancamento, getdate(), nr_entrada, nr_saida
+                            FROM %I WHERE cd_lancamento = $2 AND cd_id = $3 AND cd_material = $4', v_ledger, v_view)
+                USING p_origem, p_lancamento, p_item, p_material;
+        END IF;
+    END LOOP;
+    INSERT INTO tbl_materiais_estoque (cd_empresa, cd_filial, cd_material) VALUES (p_empresa, p_filial, p_material)
+        ON CONFLICT DO NOTHING;
+    UPDATE tbl_materiais_estoque
+       SET nr_estoque_disponivel = coalesce((SELECT sum(nr_entrada) - sum(nr_saida) FROM tbl_materiais_kardex_estoque K
+                                             WHERE K.cd_empresa = p_empresa AND K.cd_filial = p_filial AND K.cd_material = p_material AND K.x_estoque = 1), 0),
+           dt_atualizacao = getdate()
+     WHERE cd_empresa = p_empresa AND cd_filial = p_filial AND cd_material = p_material;
+END $$;
+
+-- Lot and warehouse balances of a material, from the stock ledger's lot and warehouse rows.
+CREATE TABLE TBL_MATERIAIS_KARDEX_ESTOQUE_LOTES (
+    CD_ID serial PRIMARY KEY, CD_LOTE integer, CD_MATERIAL integer, CD_ORIGEM integer, CD_LANCAMENTO integer,
+    CD_FILIAL integer, NR_ENTRADA numeric, NR_SAIDA numeric);
+CREATE TABLE TBL_MATERIAIS_KARDEX_ESTOQUE_ALMOXARIFADO (
+    CD_ID serial PRIMARY KEY, CD_ALMOXARIFADO integer, CD_MATERIAL integer, CD_ORIGEM integer, CD_LANCAMENTO integer,
+    CD_FILIAL integer, NR_ENTRADA numeric, NR_SAIDA numeric);
+CREATE TABLE TBL_MATERIAIS_LOTES (
+    CD_LOTE integer, CD_MATERIAL integer, NR_SALDO numeric NOT NULL DEFAULT 0, PRIMARY KEY (CD_LOTE, CD_MATERIAL));
+CREATE TABLE TBL_MATERIAIS_ALMOXARIFADOS (
+    CD_ALMOXARIFADO integer, CD_MATERIAL integer, NR_SALDO numeric NOT NULL DEFAULT 0, PRIMARY KEY (CD_ALMOXARIFADO, CD_MATERIAL));
+
+CREATE PROCEDURE SP_CALCULA_ESTOQUE_LOTES(p_lote integer, p_material integer)
+LANGUAGE sql AS $$
+    INSERT INTO tbl_materiais_lotes (cd_lote, cd_material, nr_saldo)
+    SELECT p_lote, p_material, coalesce(sum(nr_entrada) - sum(nr_saida), 0) FROM tbl_materiais_kardex_estoque_lotes
+     WHERE cd_lote = p_lote AND cd_material = p_material
+    ON CONFLICT (cd_lote, cd_material) DO UPDATE SET nr_saldo = excluded.nr_saldo;
+$$;
+
+CREATE PROCEDURE SP_CALCULA_ESTOQUE_ALMOXARIFADO(p_almoxarifado integer, p_material integer)
+LANGUAGE sql AS $$
+    INSERT INTO tbl_materiais_almoxarifados (cd_almoxarifado, cd_material, nr_saldo)
+    SELECT p_almoxarifado, p_material, coalesce(sum(nr_entrada) - sum(nr_saida), 0) FROM tbl_materiais_kardex_estoque_almoxarifado
+     WHERE cd_almoxarifado = p_almoxarifado AND cd_material = p_material
+    ON CONFLICT (cd_almoxarifado, cd_material) DO UPDATE SET nr_saldo = excluded.nr_saldo;
+$$;
 
 CREATE TABLE TBL_LOG (
     CD_LOG              serial PRIMARY KEY,
@@ -143,3 +316,9 @@ CREATE TABLE TBL_HISTORICO_ERROS (
     DS_ERRO_ADICIONAL citext,
     DT_CADASTRO       timestamp DEFAULT getdate()
 );
+
+-- Materials queued for a ledger audit, and the audit's results.
+CREATE TABLE TMP_MATERIAIS_AUDITORIA_AUXILIAR (
+    CD_ID serial PRIMARY KEY, CD_MATERIAL integer, CD_FILIAL integer);
+CREATE TABLE TMP_MATERIAIS_MANUTENCAO_ESTOQUE_AUDITADO (
+    CD_ID serial PRIMARY KEY, CD_MATERIAL integer, CD_FILIAL integer, X_EXECUTOU_AUDITORIA smallint NOT NULL DEFAULT 0);

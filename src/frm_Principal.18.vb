@@ -144,16 +144,38 @@ Partial Public Class frm_Principal
         Throw New NotImplementedException()
     End Function
 
+    ''' <summary>The items of cancelled issued notes whose stock movement is still in the ledger.</summary>
     Private Function RetornarComandoSqlNotasEmitidasCanceladas() As String
-        Throw New NotImplementedException()
+        Return "SELECT CAST(N.DT_CANCELAMENTO AS DATE) AS DataEmissaoCancelamento, CAST(N.DT_EMISSAO AS DATE) AS DataEmissaoNota, N.CD_OPERACAO AS CodigoOperacao, " &
+               "N.CD_EMPRESA AS CodigoEmpresa, N.CD_NOTA AS CodigoNota, I.CD_ID AS CodigoIdItem, N.CD_FILIAL AS CodigoFilial, I.CD_MATERIAL AS CodigoMaterial, " &
+               "I.CD_LOTE AS CodigoLote, I.CD_ALMOXARIFADO AS CodigoAlmoxarifado " &
+               "FROM TBL_NOTAS_EMITIDAS N JOIN TBL_NOTAS_EMITIDAS_ITENS I ON I.CD_NOTA = N.CD_NOTA " &
+               "WHERE N.DT_CANCELAMENTO IS NOT NULL AND EXISTS (SELECT 1 FROM TBL_MATERIAIS_KARDEX_ESTOQUE K " &
+               "WHERE K.CD_ORIGEM IN (2, 43) AND K.CD_LANCAMENTO = N.CD_NOTA AND K.CD_ITEM = I.CD_ID)"
     End Function
 
+    ''' <summary>The items of cancelled billing notes whose stock movement is still in the ledger.</summary>
     Private Function RetornarComandoSqlNotasFaturamentoCanceladas() As String
-        Throw New NotImplementedException()
+        Return "SELECT CAST(N.DT_CANCELAMENTO AS DATE) AS DataEmissaoCancelamento, CAST(N.DT_EMISSAO AS DATE) AS DataEmissaoNota, " &
+               "N.CD_EMPRESA AS CodigoEmpresa, N.CD_LANCAMENTO AS CodigoNota, I.CD_ID AS CodigoIdItem, N.CD_FILIAL AS CodigoFilial, I.CD_MATERIAL AS CodigoMaterial, " &
+               "I.CD_LOTE AS CodigoLote, I.CD_ALMOXARIFADO AS CodigoAlmoxarifado " &
+               "FROM TBL_NOTAS_FATURAMENTO N JOIN TBL_NOTAS_FATURAMENTO_ITENS I ON I.CD_LANCAMENTO = N.CD_LANCAMENTO " &
+               "WHERE N.DT_CANCELAMENTO IS NOT NULL AND EXISTS (SELECT 1 FROM TBL_MATERIAIS_KARDEX_ESTOQUE K " &
+               "WHERE K.CD_ORIGEM = 41 AND K.CD_LANCAMENTO = N.CD_LANCAMENTO AND K.CD_ITEM = I.CD_ID)"
     End Function
 
+    Private Shared Function Consultar(conexaoBanco As Connection, sql As String, ParamArray valores As Object()) As Recordset
+        Dim comando As New Command With {.ActiveConnection = conexaoBanco, .CommandText = sql}
+        For Each valor In valores
+            comando.Parameters.AddWithValue("", valor)
+        Next
+        Return comando.Execute()
+    End Function
+
+    ''' <summary>Audits the two ledgers once in the audit hour.</summary>
     Private Sub Verifica_Estoque_Kardex(ByRef cn As Connection)
-        Throw New NotImplementedException()
+        Auditoria_Produto(cn)
+        X_Conferir_Estoque = False
     End Sub
 
     Private Function Atualiza_Custo(ByRef conexaoBanco As Connection,
@@ -166,7 +188,36 @@ Partial Public Class frm_Principal
                                     ByVal Cd_Id_Item_lancamento As Long,
                                     Optional ByVal Cd_ContadorAuxiliar As Long = 0,
                                     Optional ByVal X_Saldo_Diferente As Boolean = False) As Boolean
-        Throw New NotImplementedException()
+        ' The cost-ledger twin of Atualiza_Estoque_Produto: numbers the document item's pending rows
+        ' of TBL_MATERIAIS_KARDEX_CUSTO after the material's last counter, with running balances.
+        Try
+            MudarLabeMenu("BUSCANDO VALORES INICIAIS - CUSTO.")
+            Dim ultimo = Consultar(conexaoBanco, "SELECT TOP 1 CD_CONTADOR, NR_SALDO FROM DBO.TBL_MATERIAIS_KARDEX_CUSTO WHERE CD_EMPRESA = ? AND CD_FILIAL = ? AND CD_MATERIAL = ? AND CD_CONTADOR IS NOT NULL ORDER BY CD_CONTADOR DESC", Cd_Empresa, Cd_Filial, Cd_Material)
+            Dim contador As Long = 0, saldo As Double = 0
+            If ultimo.RecordCount > 0 Then
+                contador = If(Cd_ContadorAuxiliar = 0, CLng(ultimo.Fields("CD_CONTADOR").Value), Cd_ContadorAuxiliar - 1)
+                saldo = ultimo.Fields("NR_SALDO").Value
+            End If
+
+            Dim pendentes = Consultar(conexaoBanco, "SELECT CD_ID, CD_ORIGEM, NR_ENTRADA, NR_SAIDA, X_ESTOQUE FROM DBO.TBL_MATERIAIS_KARDEX_CUSTO WHERE CD_CONTADOR IS NULL AND CD_ORIGEM = ? AND CD_LANCAMENTO = ? AND CD_EMPRESA = ? AND CD_FILIAL = ? AND CD_MATERIAL = ? AND CD_ITEM = ? ORDER BY CD_ID",
+                                      Cd_Origem, Cd_Lancamento, Cd_Empresa, Cd_Filial, Cd_Material, Cd_Id_Item_lancamento)
+            While Not pendentes.EOF
+                Dim anterior = saldo
+                If pendentes.Fields("X_ESTOQUE").Value Then
+                    saldo = If(pendentes.Fields("CD_ORIGEM").Value = 99, pendentes.Fields("NR_ENTRADA").Value, saldo + pendentes.Fields("NR_ENTRADA").Value - pendentes.Fields("NR_SAIDA").Value)
+                End If
+                contador += 1
+                MudarLabeMenu("ATUALIZANDO CUSTO.")
+                Consultar(conexaoBanco, "UPDATE DBO.TBL_MATERIAIS_KARDEX_CUSTO SET CD_CONTADOR = ?, NR_ANTERIOR = ?, NR_SALDO = ? WHERE CD_ID = ?", contador, anterior, saldo, pendentes.Fields("CD_ID").Value)
+                pendentes.MoveNext()
+            End While
+            pendentes.Close()
+            Return True
+        Catch ex As Exception
+            conexaoBanco.Execute("INSERT INTO DBO.TBL_HISTORICO_ERROS(CD_USUARIO, DS_FORM, DS_ERRO, DS_ERRO_ADICIONAL) VALUES (0, 'Server App - Custo', '" & Replace(ex.Message, "'", "") & " - Natureza do Evento: " & System.Reflection.MethodInfo.GetCurrentMethod().Name & "','')")
+            MudarLabeMenu("Ocorreu Erro. Verifique o Tabela de Log. " & ex.Message)
+            Return False
+        End Try
     End Function
 
 End Class

@@ -79,8 +79,27 @@ Namespace Mivorio.Empresarial.Negocios.Estoque
     Public Class RecalculoEstoqueOrquestradorServico
         Implements Interfaces.IRecalculoEstoqueOrquestradorServico, IAutoInjecao
 
+        ''' <summary>
+        ''' Writes the ledger rows of each document item waiting in TBL_MATERIAIS_ESTOQUE_FILA
+        ''' (PROCEDURE_CALCULA_ESTOQUE) and marks it processed; the program's audit of rows without
+        ''' a counter then numbers them.
+        ''' </summary>
         Public Function ExecutarRecalculoEstoqueServerAppAsync(progresso As IProgress(Of DadosProgressoRecalculo)) As Task Implements Interfaces.IRecalculoEstoqueOrquestradorServico.ExecutarRecalculoEstoqueServerAppAsync
-            Throw New NotImplementedException()
+            Return Task.Run(Sub()
+                                Dim repositorio = RepositorioBaseEmpresarial.ObterInstancia()
+                                Dim fila = repositorio.BuscarTodosPorQuery("SELECT * FROM TBL_MATERIAIS_ESTOQUE_FILA WHERE X_OK = 0 AND DT_PROCESSAMENTO IS NULL ORDER BY CD_ID").ToList()
+                                For indice = 0 To fila.Count - 1
+                                    Dim item = fila(indice)
+                                    progresso.Report(New DadosProgressoRecalculo With {
+                                        .DescricaoProgesso = "RECALCULANDO ESTOQUE.",
+                                        .CodigoRegistroAtual = CStr(indice + 1),
+                                        .QuantidadeRegistro = fila.Count,
+                                        .DescricaoRegistro = "PRODUTO: " & item.CD_MATERIAL & "   FILIAL: " & item.CD_FILIAL & ". LANCAMENTO : " & item.CD_LANCAMENTO & " ORIGEM: " & item.CD_ORIGEM})
+                                    repositorio.ExecutarComando("EXEC PROCEDURE_CALCULA_ESTOQUE ?, ?, ?, ?, ?, ?, ?", item.CD_EMPRESA, item.CD_ORIGEM, item.CD_LANCAMENTO,
+                                                                item.CD_ID_ITEM_LANCAMENTO, Format(item.DT_MOVKARDEX, "yyyy-MM-dd"), item.CD_FILIAL, item.CD_MATERIAL)
+                                    repositorio.ExecutarComando("UPDATE TBL_MATERIAIS_ESTOQUE_FILA SET X_OK = 1, DT_PROCESSAMENTO = GETDATE() WHERE CD_ID = ?", item.CD_ID)
+                                Next
+                            End Sub)
         End Function
 
     End Class

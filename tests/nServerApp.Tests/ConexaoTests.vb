@@ -101,17 +101,21 @@ Public Class ConexaoTests
 
     <Fact>
     Public Sub BuscaProgramaAberto_FalsoQuandoOutraCopiaEstaAberta()
-        Dim principal As New frm_Principal
         Dim travaArquivo = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "nServerApp.lock")
         Dim outraCopia = Process.Start(New ProcessStartInfo("python3", "-c ""import fcntl,sys,time; f=open(sys.argv[1],'a+'); fcntl.lockf(f, fcntl.LOCK_EX, 1, 0); print('ok', flush=True); time.sleep(30)"" """ & travaArquivo & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        Try
-            outraCopia.StandardOutput.ReadLine()
-            Assert.False(CBool(Chamar(principal, "Busca_Programa_Aberto")))
-        Finally
-            outraCopia.Kill()
-            outraCopia.WaitForExit()
-        End Try
-        Assert.True(CBool(Chamar(principal, "Busca_Programa_Aberto")))
+        Dim comOutraCopia, semOutraCopia As Boolean
+
+        Call New Dialogos().Executar(Sub()
+                                         Dim principal As New frm_Principal
+                                         outraCopia.StandardOutput.ReadLine()
+                                         comOutraCopia = CBool(Chamar(principal, "Busca_Programa_Aberto"))
+                                         outraCopia.Kill()
+                                         outraCopia.WaitForExit()
+                                         semOutraCopia = CBool(Chamar(principal, "Busca_Programa_Aberto"))
+                                     End Sub)
+
+        Assert.False(comOutraCopia)
+        Assert.True(semOutraCopia)
     End Sub
 
 End Class

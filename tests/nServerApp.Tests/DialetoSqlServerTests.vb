@@ -16,11 +16,15 @@ Public Class DialetoSqlServerTests
     <Fact>
     Public Sub VerificaDateFormat_LeODbccUserOptions()
         Conectar()
-        Dim principal As New frm_Principal
+        Dim formato As String = Nothing
 
-        Chamar(principal, "Verifica_DateFormat")
+        Call New Dialogos().Executar(Sub()
+                                         Dim principal As New frm_Principal
+                                         Chamar(principal, "Verifica_DateFormat")
+                                         formato = CStr(Campo(principal, "Ds_DateFormat"))
+                                     End Sub)
 
-        Assert.Equal("dmy", CStr(Campo(principal, "Ds_DateFormat")))
+        Assert.Equal("dmy", formato)
     End Sub
 
     <Fact>

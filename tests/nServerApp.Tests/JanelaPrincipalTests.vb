@@ -17,7 +17,7 @@ Public Class JanelaPrincipalTests
     End Function
 
     Private Shared Function AbrirSessao(programa As String) As Process
-        Dim info As New ProcessStartInfo("psql", "-h " & Servidor & " -U " & Usuario & " -d " & Banco & " -c ""SELECT pg_sleep(30)""") With {.UseShellExecute = False}
+        Dim info As New ProcessStartInfo("psql", "-h " & Servidor & " -U " & Usuario & " -d " & Banco & " -c ""SELECT pg_sleep(30)""") With {.UseShellExecute = False, .RedirectStandardError = True}
         info.EnvironmentVariables("PGPASSWORD") = Senha
         info.EnvironmentVariables("PGAPPNAME") = programa
         info.EnvironmentVariables("LC_ALL") = "C"
