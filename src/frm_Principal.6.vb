@@ -97,7 +97,7 @@ Partial Public Class frm_Principal
                                     MudarLabelProcesso("99 - AUDITORIA")
                                     Application.DoEvents()
 
-                                    Auditoria_Produto_Anteriores(.Fields("CD_MATERIAL").Value, .Fields("CD_FILIAL").Value, 0)
+                                    Auditoria_Produto_Anteriores(conexaoBanco, .Fields("CD_MATERIAL").Value, .Fields("CD_FILIAL").Value)
 
                                     'fim paliativo nulos fora da fila
                                     With rsMaterial

@@ -107,4 +107,23 @@ Public Class EstoqueTests
         Assert.Equal(10, CInt(Consultar("SELECT NR_ESTOQUE_DISPONIVEL FROM TBL_MATERIAIS_ESTOQUE WHERE CD_MATERIAL = 7")))
     End Sub
 
+    <Fact>
+    Public Sub MaterialNaAuditoriaAuxiliar_ComContadorRepetido_ERenumeradoESaiDaLista()
+        Limpar()
+        Executar("DELETE FROM TMP_MATERIAIS_AUDITORIA_AUXILIAR")
+        Enfileirar(1, 10, "2026-12-01")
+        Enfileirar(41, 20, "2026-12-02")
+
+        Processar(Sub(principal) Return,
+                  Sub(principal)
+                      Executar("UPDATE TBL_MATERIAIS_KARDEX_ESTOQUE SET CD_CONTADOR = 1")
+                      Executar("UPDATE TBL_MATERIAIS_KARDEX_CUSTO SET CD_CONTADOR = 1")
+                      Executar("INSERT INTO TMP_MATERIAIS_AUDITORIA_AUXILIAR (CD_MATERIAL, CD_FILIAL) VALUES (7, 1)")
+                  End Sub)
+
+        Assert.Equal("1:1:10 41:2:6", Livro("TBL_MATERIAIS_KARDEX_ESTOQUE"))
+        Assert.Equal(0, CInt(Consultar("SELECT COUNT(*) FROM TMP_MATERIAIS_AUDITORIA_AUXILIAR")))
+        Assert.Equal(0, CInt(Consultar("SELECT COUNT(*) FROM TBL_HISTORICO_ERROS")))
+    End Sub
+
 End Class
