@@ -59,6 +59,7 @@ CREATE TABLE TBL_CONFIGURACOES_SERVER_APP (
     X_SERVIDOR_STANDALONE        smallint NOT NULL DEFAULT 0,
     X_ELIMINAR_DUPLICACAO_KARDEX smallint NOT NULL DEFAULT 0,
     CD_SERIE                     integer,
+    X_FINALIZOU_AUDITORIA        smallint NOT NULL DEFAULT 0,
     NR_SEGUNDOS                  integer,
     CD_METODO_CAL_CUSTO_MEDIO    integer,
     X_MATERIAL_ESTOQUE_AUDITADO  integer,
@@ -160,6 +161,7 @@ CREATE TABLE TBL_MATERIAIS_ESTOQUE_FILA (
 
 -- Purchases (origin 1) and billing notes (origin 41), the documents that move stock here.
 CREATE TABLE TBL_COMPRAS_NOTAFISCAL_ENTRADA (
+    CD_STATUS       integer NOT NULL DEFAULT 1,
     CD_ENTRADA      serial PRIMARY KEY,
     CD_EMPRESA      integer,
     CD_FILIAL       integer,
@@ -175,6 +177,7 @@ CREATE TABLE TBL_COMPRAS_NOTAFISCAL_ENTRADA_ITENS (
 );
 
 CREATE TABLE TBL_NOTAS_FATURAMENTO (
+    CD_STATUS       integer NOT NULL DEFAULT 1,
     CD_LANCAMENTO   serial PRIMARY KEY,
     CD_EMPRESA      integer,
     CD_FILIAL       integer,
@@ -193,6 +196,7 @@ CREATE TABLE TBL_NOTAS_FATURAMENTO_ITENS (
 
 -- Notes issued outside billing: operation 1 enters stock, 2 leaves it.
 CREATE TABLE TBL_NOTAS_EMITIDAS (
+    CD_STATUS       integer NOT NULL DEFAULT 1,
     CD_NOTA         serial PRIMARY KEY,
     CD_EMPRESA      integer,
     CD_FILIAL       integer,
@@ -235,6 +239,55 @@ SELECT N.CD_NOTA, N.CD_NOTA AS CD_LANCAMENTO, I.CD_ID, N.CD_EMPRESA, N.CD_FILIAL
 FROM TBL_NOTAS_EMITIDAS N JOIN TBL_NOTAS_EMITIDAS_ITENS I ON I.CD_NOTA = N.CD_NOTA
 WHERE N.DT_CANCELAMENTO IS NULL AND N.CD_OPERACAO = 2;
 
+-- Point-of-sale sales (origin 44).
+CREATE TABLE TBL_PDV (
+    CD_PDV          serial PRIMARY KEY,
+    CD_STATUS       integer NOT NULL DEFAULT 1,
+    CD_EMPRESA      integer,
+    CD_FILIAL       integer,
+    DT_EMISSAO      timestamp,
+    DT_CANCELAMENTO timestamp
+);
+
+CREATE TABLE TBL_PDV_ITENS (
+    CD_ID         serial PRIMARY KEY,
+    CD_PDV        integer,
+    CD_MATERIAL   integer,
+    NR_QUANTIDADE numeric
+);
+
+CREATE VIEW SEL_CALCULA_ESTOQUE_PDV AS
+SELECT N.CD_PDV AS CD_LANCAMENTO, I.CD_ID, N.CD_EMPRESA, N.CD_FILIAL, I.CD_MATERIAL,
+       N.DT_EMISSAO AS DT_LANCAMENTO, 0::numeric AS NR_ENTRADA, I.NR_QUANTIDADE AS NR_SAIDA
+FROM TBL_PDV N JOIN TBL_PDV_ITENS I ON I.CD_PDV = N.CD_PDV
+WHERE N.DT_CANCELAMENTO IS NULL;
+
+-- Each origin's movements by issue date, for the hourly audit of the day's documents.
+CREATE VIEW SEL_MATERIAIS_AUDITORIA_ESTOQUE_MOVIMENTACAO_NFC AS
+SELECT CD_EMPRESA, CD_FILIAL, CD_LANCAMENTO, DT_LANCAMENTO AS DT_EMISSAO, CD_MATERIAL, CD_ID, 1 AS CD_ORIGEM FROM SEL_CALCULA_ESTOQUE_COMPRAS_NOTAFISCAL_ENTRADA;
+CREATE VIEW SEL_MATERIAIS_AUDITORIA_ESTOQUE_MOVIMENTACAO_ENTRADAS_NFO AS
+SELECT CD_EMPRESA, CD_FILIAL, CD_LANCAMENTO, DT_LANCAMENTO AS DT_EMISSAO, CD_MATERIAL, CD_ID, 2 AS CD_ORIGEM FROM SEL_CALCULA_ESTOQUE_NOTAS_EMITIDAS_ENTRADAS;
+CREATE VIEW SEL_MATERIAIS_AUDITORIA_ESTOQUE_MOVIMENTACAO_NFV AS
+SELECT CD_EMPRESA, CD_FILIAL, CD_LANCAMENTO, DT_LANCAMENTO AS DT_EMISSAO, CD_MATERIAL, CD_ID, 41 AS CD_ORIGEM FROM SEL_CALCULA_ESTOQUE_NOTAS_FATURAMENTO;
+CREATE VIEW SEL_MATERIAIS_AUDITORIA_ESTOQUE_MOVIMENTACAO_SAIDAS_NFO AS
+SELECT CD_EMPRESA, CD_FILIAL, CD_LANCAMENTO, DT_LANCAMENTO AS DT_EMISSAO, CD_MATERIAL, CD_ID, 43 AS CD_ORIGEM FROM SEL_CALCULA_ESTOQUE_NOTAS_EMITIDAS_SAIDAS;
+CREATE VIEW SEL_MATERIAIS_AUDITORIA_ESTOQUE_MOVIMENTACAO_PDV AS
+SELECT CD_EMPRESA, CD_FILIAL, CD_LANCAMENTO, DT_LANCAMENTO AS DT_EMISSAO, CD_MATERIAL, CD_ID, 44 AS CD_ORIGEM FROM SEL_CALCULA_ESTOQUE_PDV;
+
+-- The ledgers' balances as each audit found them.
+CREATE TABLE TBL_MATERIAIS_ESTOQUE_AUDITADO (
+    CD_ID               serial PRIMARY KEY,
+    CD_EMPRESA          integer,
+    CD_FILIAL           integer,
+    CD_MATERIAL         integer,
+    DT_AUDITORIA        timestamp,
+    DT_POSICAO          timestamp,
+    CD_CONTADOR_CUSTO   integer,
+    NR_SALDO_CUSTO      numeric,
+    CD_CONTADOR_ESTOQUE integer,
+    NR_SALDO_ESTOQUE    numeric
+);
+
 -- Writes a document item's rows in both ledgers anew, without counters, from its origin's view
 -- (none when the document is cancelled), and refreshes the material's available stock.
 CREATE PROCEDURE PROCEDURE_CALCULA_ESTOQUE(p_empresa integer, p_origem integer, p_lancamento integer, p_item integer,
@@ -244,7 +297,8 @@ DECLARE
     v_view text := CASE p_origem WHEN 1 THEN 'sel_calcula_estoque_compras_notafiscal_entrada'
                                  WHEN 2 THEN 'sel_calcula_estoque_notas_emitidas_entradas'
                                  WHEN 41 THEN 'sel_calcula_estoque_notas_faturamento'
-                                 WHEN 43 THEN 'sel_calcula_estoque_notas_emitidas_saidas' END;
+                                 WHEN 43 THEN 'sel_calcula_estoque_notas_emitidas_saidas'
+                                 WHEN 44 THEN 'sel_calcula_estoque_pdv' END;
     v_ledger text;
 BEGIN
     FOREACH v_ledger IN ARRAY ARRAY['tbl_materiais_kardex_estoque', 'tbl_materiais_kardex_custo'] LOOP
