@@ -13,7 +13,7 @@ DROP DATABASE IF EXISTS "$db" WITH (FORCE);
 DO \$\$ BEGIN
   IF NOT EXISTS (SELECT FROM pg_roles WHERE rolname = '$user') THEN CREATE ROLE "$user" LOGIN; END IF;
 END \$\$;
-ALTER ROLE "$user" WITH LOGIN PASSWORD '$password';
+ALTER ROLE "$user" WITH LOGIN CREATEDB PASSWORD '$password';
 CREATE DATABASE "$db" OWNER "$user";
 SQL
 PGPASSWORD=$password psql -h 127.0.0.1 -U "$user" -d "$db" -v ON_ERROR_STOP=1 -q \

@@ -77,7 +77,8 @@ CREATE TABLE TBL_CONFIGURACOES_PADRAO_SISTEMA (
     DT_INTERVALO_GERACAO_ARQUIVOS       timestamp,
     DS_DIRETORIO_GERACAO_ARQUIVOS_DANFE citext,
     X_CONTABILIZAR                      smallint NOT NULL DEFAULT 0,
-    X_FECHAR_SERVER_APP                 smallint NOT NULL DEFAULT 0
+    X_FECHAR_SERVER_APP                 smallint NOT NULL DEFAULT 0,
+    DS_DIRETORIO_BACKUP                 citext
 );
 
 CREATE TABLE TBL_EMPRESAS_CONFIGURACOES_INTEGRACAO (
@@ -376,3 +377,33 @@ CREATE TABLE TMP_MATERIAIS_AUDITORIA_AUXILIAR (
     CD_ID serial PRIMARY KEY, CD_MATERIAL integer, CD_FILIAL integer);
 CREATE TABLE TMP_MATERIAIS_MANUTENCAO_ESTOQUE_AUDITADO (
     CD_ID serial PRIMARY KEY, CD_MATERIAL integer, CD_FILIAL integer, X_EXECUTOU_AUDITORIA smallint NOT NULL DEFAULT 0);
+
+-- After a server restart SQL Server's identities jump ahead; this sets each identity (serial)
+-- of the ERP's tables back to the highest key in use.
+CREATE PROCEDURE RESETORDERIDENTITYAFTERRESTART()
+LANGUAGE plpgsql AS $$
+DECLARE
+    v record;
+BEGIN
+    FOR v IN SELECT c.table_name, c.column_name, pg_get_serial_sequence(c.table_name, c.column_name) AS sequencia
+             FROM information_schema.columns c
+             WHERE c.table_schema = 'public' AND pg_get_serial_sequence(c.table_name, c.column_name) IS NOT NULL LOOP
+        EXECUTE format('SELECT setval(%L, coalesce((SELECT max(%I) FROM %I), 0) + 1, false)', v.sequencia, v.column_name, v.table_name);
+    END LOOP;
+END $$;
+
+-- BASF's product-stock table: the available stock of each material, as the BASF integration reads it.
+CREATE TABLE TMP_BASF_PRODUCTSTOCK (
+    CD_EMPRESA  integer,
+    CD_FILIAL   integer,
+    CD_MATERIAL integer,
+    NR_ESTOQUE  numeric,
+    DT_GERACAO  timestamp
+);
+
+CREATE PROCEDURE PROCEDURE_TMP_BASF_PRODUCTSTOCK()
+LANGUAGE sql AS $$
+    DELETE FROM tmp_basf_productstock;
+    INSERT INTO tmp_basf_productstock (cd_empresa, cd_filial, cd_material, nr_estoque, dt_geracao)
+    SELECT cd_empresa, cd_filial, cd_material, nr_estoque_disponivel, getdate() FROM tbl_materiais_estoque;
+$$;

@@ -435,8 +435,9 @@ Namespace Mivorio.Empresarial.Negocios.BancoDados
             _repositorio = repositorio
         End Sub
 
+        ' Resets the identities that jump ahead after a server restart.
         Public Sub ExecutarAjustesAutomaticos()
-            Throw New NotImplementedException()
+            _repositorio.ExecutarComando("EXEC RESETORDERIDENTITYAFTERRESTART")
         End Sub
 
     End Class
@@ -449,8 +450,13 @@ Namespace Mivorio.Empresarial.Negocios.BancoDados
             _repositorio = repositorio
         End Sub
 
+        ' Backs the database up into DS_DIRETORIO_BACKUP as <database>_<date and time>.bak.
         Public Sub RealizarBackupAutomatico()
-            Throw New NotImplementedException()
+            Dim pasta = _repositorio.BuscarPorQuery(Of String)("SELECT DS_DIRETORIO_BACKUP FROM TBL_CONFIGURACOES_PADRAO_SISTEMA ORDER BY CD_ID")
+            If String.IsNullOrWhiteSpace(pasta) Then Throw New InvalidOperationException("Diretório de backup não configurado.")
+            Dim banco = _repositorio.BuscarPorQuery(Of String)("SELECT DB_NAME()")
+            Dim arquivo = IO.Path.Combine(pasta, banco & "_" & Format(Now, "yyyyMMdd_HHmmss") & ".bak")
+            _repositorio.ExecutarComando("BACKUP DATABASE ? TO DISK = ?", banco, arquivo)
         End Sub
 
     End Class

@@ -24,7 +24,11 @@ Namespace Mivorio.Empresarial.DBO
         Public Sub ExecutarComando(sql As String, ParamArray parametros As Object())
             Dim cn = AbrirConexao()
             Try
-                Comando(cn, sql, parametros).Execute()
+                If parametros.Length = 0 Then
+                    cn.Execute(sql)
+                Else
+                    Comando(cn, sql, parametros).Execute()
+                End If
             Finally
                 cn.Close()
             End Try

@@ -9,6 +9,7 @@
 ' The text goes through the same SQL Server rewrite as Connection.Execute. Strings are sent
 ' untyped, as a quoted literal would be, so they compare case-insensitively with citext columns
 ' and convert to dates or numbers; Boolean is sent as smallint 1/0 (the schema's bit).
+' BACKUP DATABASE ? TO DISK = ? runs pg_dump, as Connection.Execute does for the literal form.
 
 Imports System.Collections
 Imports System.Collections.Generic
@@ -31,6 +32,9 @@ Namespace ADODB
 
         Public Function Execute() As Recordset
             If ActiveConnection Is Nothing Then Throw New InvalidOperationException("The connection cannot be used to perform this operation.")
+            If Text.RegularExpressions.Regex.IsMatch(CommandText, "^\s*BACKUP\s+DATABASE\s+\?\s+TO\s+DISK\s*=\s*\?\s*$", Text.RegularExpressions.RegexOptions.IgnoreCase) Then
+                Return ActiveConnection.Copiar(CStr(Parameters(0).Value), CStr(Parameters(1).Value).Replace("\"c, "/"c))
+            End If
             Dim sql = ActiveConnection.Rewrite(CommandText, positional:=True)
             Dim positional = sql.Contains("@adodb_p1")
             Dim ps As New List(Of NpgsqlParameter)

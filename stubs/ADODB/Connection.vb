@@ -2,7 +2,8 @@
 ' It takes the ADO connection string the program builds (Provider=SQLOLEDB.1;Password=...;
 ' User ID=...;Initial Catalog=...;Data Source=host[\instance][,port]), opens an Npgsql
 ' connection with DateStyle 'ISO, DMY', rewrites the SQL Server dialect (SqlServerDialect.vb)
-' and reads every result fully into memory (a client cursor).
+' and reads every result fully into memory (a client cursor). BACKUP DATABASE x TO DISK = 'file'
+' runs PostgreSQL's pg_dump into the file.
 
 Imports System.Collections.Generic
 Imports Npgsql
@@ -50,7 +51,23 @@ Namespace ADODB
         End Sub
 
         Public Function Execute(CommandText As String) As Recordset
+            Dim backup = Text.RegularExpressions.Regex.Match(CommandText, "^\s*BACKUP\s+DATABASE\s+\[?(\w+)\]?\s+TO\s+DISK\s*=\s*'([^']+)'", Text.RegularExpressions.RegexOptions.IgnoreCase)
+            If backup.Success Then Return Copiar(backup.Groups(1).Value, backup.Groups(2).Value.Replace("\"c, "/"c))
             Return Run(Rewrite(CommandText), Nothing)
+        End Function
+
+        ''' <summary>BACKUP DATABASE ... TO DISK: PostgreSQL's pg_dump writes the database to the file.</summary>
+        Friend Function Copiar(database As String, arquivo As String) As Recordset
+            Dim b = ToNpgsql(ConnectionString)
+            Dim info As New Diagnostics.ProcessStartInfo("pg_dump", String.Format("-h {0} -p {1} -U ""{2}"" --no-owner -f ""{3}"" ""{4}""", b.Host, b.Port, b.Username, arquivo, database)) With {
+                .UseShellExecute = False, .RedirectStandardError = True}
+            info.EnvironmentVariables("PGPASSWORD") = b.Password
+            Using dump = Diagnostics.Process.Start(info)
+                Dim erros = dump.StandardError.ReadToEnd()
+                dump.WaitForExit()
+                If dump.ExitCode <> 0 Then Throw New InvalidOperationException(erros)
+            End Using
+            Return New Recordset With {.ActiveConnection = Me}
         End Function
 
         Friend Function Rewrite(sql As String, Optional positional As Boolean = False) As String

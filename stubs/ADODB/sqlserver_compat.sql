@@ -88,3 +88,7 @@ SELECT pid AS spid,
        usename::citext AS loginame
 FROM pg_stat_activity
 WHERE backend_type = 'client backend';
+
+-- DB_NAME(): the current database.
+CREATE OR REPLACE FUNCTION db_name() RETURNS text
+    LANGUAGE sql STABLE AS $$ SELECT current_database()::text $$;
