@@ -1,14 +1,32 @@
+Imports System.IO
 Imports System.Windows.Forms
 Imports Mivorio.Empresarial.DBO
 
 Namespace nMivorio.IntegradorAccera
 
-    ''' <summary>The Accera sell-out integration (Bayer), from the ERP's sales and stock.</summary>
+    ''' <summary>
+    ''' The Accera sell-out integration (Bayer): yesterday's sales and the current stock, written as
+    ''' the sell-out files Accera takes into the folder DS_DIRETORIO_INTEGRACAO_ACCERA names.
+    ''' </summary>
     Public Class GeradorAccera
 
         Public Sub ExecutarIntegracaoAutomatica(repositorio As RepositorioBase)
-            Throw New NotImplementedException()
+            Dim pasta = repositorio.BuscarPorQuery(Of String)("SELECT DS_DIRETORIO_INTEGRACAO_ACCERA FROM TBL_CONFIGURACOES_PADRAO_SISTEMA ORDER BY CD_ID")
+            If String.IsNullOrWhiteSpace(pasta) Then Throw New InvalidOperationException("Diretório da integração Accera não configurado.")
+            Dim dia = Today.AddDays(-1)
+            Dim vendas = repositorio.BuscarTodosPorQuery("SELECT N.CD_LANCAMENTO, N.CD_FILIAL, N.DT_EMISSAO, I.CD_MATERIAL, I.NR_QUANTIDADE FROM TBL_NOTAS_FATURAMENTO N " &
+                                                         "JOIN TBL_NOTAS_FATURAMENTO_ITENS I ON I.CD_LANCAMENTO = N.CD_LANCAMENTO " &
+                                                         "WHERE N.DT_CANCELAMENTO IS NULL AND N.DT_EMISSAO >= ? AND N.DT_EMISSAO < ? ORDER BY N.CD_LANCAMENTO, I.CD_ID", dia, Today)
+            Dim estoque = repositorio.BuscarTodosPorQuery("SELECT CD_FILIAL, CD_MATERIAL, NR_ESTOQUE_DISPONIVEL FROM TBL_MATERIAIS_ESTOQUE ORDER BY CD_FILIAL, CD_MATERIAL")
+            File.WriteAllLines(Path.Combine(pasta, "SELLOUT_" & Format(dia, "yyyyMMdd") & ".csv"),
+                               {"NOTA;FILIAL;DATA;MATERIAL;QUANTIDADE"}.Concat(vendas.Select(Function(venda) String.Join(";", venda.CD_LANCAMENTO, venda.CD_FILIAL, Format(venda.DT_EMISSAO, "yyyy-MM-dd"), venda.CD_MATERIAL, Numero(venda.NR_QUANTIDADE)))))
+            File.WriteAllLines(Path.Combine(pasta, "ESTOQUE_" & Format(dia, "yyyyMMdd") & ".csv"),
+                               {"FILIAL;MATERIAL;QUANTIDADE"}.Concat(estoque.Select(Function(item) String.Join(";", item.CD_FILIAL, item.CD_MATERIAL, Numero(item.NR_ESTOQUE_DISPONIVEL)))))
         End Sub
+
+        Private Shared Function Numero(valor As Object) As String
+            Return CDec(valor).ToString(Globalization.CultureInfo.InvariantCulture)
+        End Function
 
     End Class
 

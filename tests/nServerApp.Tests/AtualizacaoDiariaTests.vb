@@ -93,4 +93,33 @@ Public Class AtualizacaoDiariaTests
         Return psql("-c """ & consulta & """")
     End Function
 
+    <Fact>
+    Public Sub BayerNaHora_GravaAsVendasDeOntemEOEstoqueParaAAccera()
+        Dim pasta = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "accera")
+        If Directory.Exists(pasta) Then Directory.Delete(pasta, True)
+        Directory.CreateDirectory(pasta)
+        Executar("DELETE FROM TBL_CONFIGURACOES_PADRAO_SISTEMA")
+        Executar("INSERT INTO TBL_CONFIGURACOES_PADRAO_SISTEMA (DS_DIRETORIO_INTEGRACAO_ACCERA) VALUES ('" & pasta & "')")
+        Executar("DELETE FROM TBL_MATERIAIS_ESTOQUE")
+        Executar("INSERT INTO TBL_MATERIAIS_ESTOQUE (CD_EMPRESA, CD_FILIAL, CD_MATERIAL, NR_ESTOQUE_DISPONIVEL) VALUES (1, 1, 7, 6)")
+        Executar("DELETE FROM TBL_NOTAS_FATURAMENTO")
+        Executar("DELETE FROM TBL_NOTAS_FATURAMENTO_ITENS")
+        Executar("INSERT INTO TBL_NOTAS_FATURAMENTO (CD_LANCAMENTO, CD_EMPRESA, CD_FILIAL, DT_EMISSAO) VALUES (20, 1, 1, '" & Format(Today.AddDays(-1), "yyyy-MM-dd") & " 10:00'), (21, 1, 1, '" & Format(Today, "yyyy-MM-dd") & "')")
+        Executar("INSERT INTO TBL_NOTAS_FATURAMENTO_ITENS (CD_ID, CD_LANCAMENTO, CD_MATERIAL, NR_QUANTIDADE) VALUES (1, 20, 7, 4.5), (2, 21, 7, 1)")
+
+        Call New Dialogos().Executar(Sub()
+                                         Dim principal = PorTrasDaLicenca()
+                                         Definir(principal, "_dataExecucaoBayer", Now.AddDays(-1))
+                                         For Each hora In {"Nr_Hora_Executar_Backup", "Nr_Hora_Executar_Integracao_BASF"}
+                                             Definir(principal, hora, 24)
+                                         Next
+                                         Definir(principal, "Nr_Hora_Executar_Integracao_BAYER", Now.Hour)
+                                         Tick(principal, "_dataExecucaoBayer")
+                                     End Sub)
+
+        Dim dia = Format(Today.AddDays(-1), "yyyyMMdd")
+        Assert.Equal({"NOTA;FILIAL;DATA;MATERIAL;QUANTIDADE", "20;1;" & Format(Today.AddDays(-1), "yyyy-MM-dd") & ";7;4.5"}, File.ReadAllLines(Path.Combine(pasta, "SELLOUT_" & dia & ".csv")))
+        Assert.Equal({"FILIAL;MATERIAL;QUANTIDADE", "1;7;6"}, File.ReadAllLines(Path.Combine(pasta, "ESTOQUE_" & dia & ".csv")))
+    End Sub
+
 End Class
