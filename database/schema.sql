@@ -408,3 +408,84 @@ LANGUAGE sql AS $$
     INSERT INTO tmp_basf_productstock (cd_empresa, cd_filial, cd_material, nr_estoque, dt_geracao)
     SELECT cd_empresa, cd_filial, cd_material, nr_estoque_disponivel, getdate() FROM tbl_materiais_estoque;
 $$;
+
+-- Orders (those received through the API wait for their taxes) and their items.
+ALTER TABLE TBL_EMPRESAS ADD COLUMN AL_PIS numeric NOT NULL DEFAULT 0, ADD COLUMN AL_COFINS numeric NOT NULL DEFAULT 0,
+    ADD COLUMN AL_IBS numeric NOT NULL DEFAULT 0, ADD COLUMN AL_CBS numeric NOT NULL DEFAULT 0;
+
+CREATE TABLE TBL_MATERIAIS (
+    CD_MATERIAL serial PRIMARY KEY,
+    DS_MATERIAL citext,
+    AL_IPI      numeric,
+    X_SERVICO   smallint NOT NULL DEFAULT 0
+);
+
+-- Operation codes (CME) and the ICMS rate each applies.
+CREATE TABLE TBL_CME (
+    CD_CME  serial PRIMARY KEY,
+    DS_CME  citext,
+    AL_ICMS numeric NOT NULL DEFAULT 0
+);
+
+CREATE TABLE TBL_PEDIDOS (
+    CD_PEDIDO                 serial PRIMARY KEY,
+    CD_EMPRESA                integer,
+    CD_FILIAL                 integer,
+    CD_ENTIDADE               integer,
+    DT_PEDIDO                 timestamp DEFAULT getdate(),
+    X_PEDIDO_API              smallint NOT NULL DEFAULT 0,
+    CD_STATUS_CALCULO_IMPOSTO integer NOT NULL DEFAULT 0, -- 0 pending, 1 processed, 2 not processed
+    VL_FRETE                  numeric NOT NULL DEFAULT 0,
+    VL_PRODUTOS               numeric NOT NULL DEFAULT 0,
+    VL_IPI                    numeric NOT NULL DEFAULT 0,
+    VL_ICMS                   numeric NOT NULL DEFAULT 0,
+    VL_PIS                    numeric NOT NULL DEFAULT 0,
+    VL_COFINS                 numeric NOT NULL DEFAULT 0,
+    VL_BASE_ISS               numeric NOT NULL DEFAULT 0,
+    VL_IBS                    numeric NOT NULL DEFAULT 0,
+    VL_CBS                    numeric NOT NULL DEFAULT 0,
+    VL_TOTAL                  numeric NOT NULL DEFAULT 0
+);
+
+CREATE TABLE TBL_PEDIDOS_ITENS (
+    CD_PEDIDO          integer,
+    CD_ITEM            integer,
+    CD_MATERIAL        integer,
+    CD_CME             integer,
+    NR_QUANTIDADE      numeric NOT NULL DEFAULT 0,
+    VL_UNITARIO        numeric NOT NULL DEFAULT 0,
+    VL_TOTAL           numeric NOT NULL DEFAULT 0,
+    VL_FRETE_RATEADO   numeric NOT NULL DEFAULT 0,
+    AL_IPI             numeric NOT NULL DEFAULT 0,
+    VL_IPI             numeric NOT NULL DEFAULT 0,
+    VL_BASE_ICMS       numeric NOT NULL DEFAULT 0,
+    AL_ICMS            numeric NOT NULL DEFAULT 0,
+    VL_ICMS            numeric NOT NULL DEFAULT 0,
+    AL_PIS             numeric NOT NULL DEFAULT 0,
+    VL_PIS             numeric NOT NULL DEFAULT 0,
+    AL_COFINS          numeric NOT NULL DEFAULT 0,
+    VL_COFINS          numeric NOT NULL DEFAULT 0,
+    VL_BASE_ISS        numeric NOT NULL DEFAULT 0,
+    PRIMARY KEY (CD_PEDIDO, CD_ITEM)
+);
+
+-- Apportions the order's freight over its items by their value.
+CREATE PROCEDURE SP_RATEIO_CUSTO_PEDIDOS(p_pedido integer)
+LANGUAGE sql AS $$
+    UPDATE tbl_pedidos_itens I
+       SET vl_frete_rateado = round(P.vl_frete * I.vl_total / nullif((SELECT sum(vl_total) FROM tbl_pedidos_itens WHERE cd_pedido = p_pedido), 0), 2)
+      FROM tbl_pedidos P
+     WHERE P.cd_pedido = I.cd_pedido AND I.cd_pedido = p_pedido;
+$$;
+
+-- Totals the order's items and taxes into its header.
+CREATE PROCEDURE SP_TOTAL_PEDIDOS(p_pedido integer)
+LANGUAGE sql AS $$
+    UPDATE tbl_pedidos P
+       SET vl_produtos = T.produtos, vl_ipi = T.ipi, vl_icms = T.icms, vl_pis = T.pis, vl_cofins = T.cofins,
+           vl_base_iss = T.base_iss, vl_total = T.produtos + T.ipi + P.vl_frete
+      FROM (SELECT coalesce(sum(vl_total), 0) AS produtos, coalesce(sum(vl_ipi), 0) AS ipi, coalesce(sum(vl_icms), 0) AS icms,
+                   coalesce(sum(vl_pis), 0) AS pis, coalesce(sum(vl_cofins), 0) AS cofins, coalesce(sum(vl_base_iss), 0) AS base_iss
+              FROM tbl_pedidos_itens WHERE cd_pedido = p_pedido) T
+     WHERE P.cd_pedido = p_pedido;
+$$;

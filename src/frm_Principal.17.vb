@@ -44,7 +44,7 @@ Partial Public Class frm_Principal
             Await _processamentoPedidosApiEmpresarialServico.AtualizarPedidosAsync(pedidosProcessados, pedidosNaoProcessados)
 
         Catch ex As Exception
-            InserirLogErroBanco("Server App - Impostos Pedido API Empresarial", "", ex, Reflection.MethodInfo.GetCurrentMethod.Name)
+            InserirLogErroBanco("Server App - Impostos Pedido API Empresarial", "NULL", ex, Reflection.MethodInfo.GetCurrentMethod.Name)
             MudarLabeMenu($"Ocorreu Erro. Verifique o Arquivo de Log. {ex.Message}")
         End Try
     End Function

@@ -44,12 +44,26 @@ Namespace Mivorio.Empresarial.Negocios.Servicos
     Public Class ProcessamentoPedidosApiEmpresarialServico
         Implements Interfaces.IProcessamentoPedidosApiEmpresarialServico, IAutoInjecao
 
+        ' The orders received through the API whose taxes are still to be calculated.
         Public Function ObterPedidosCalculoImpostoAsync() As Task(Of RespostaServico(Of List(Of ObterPedidosCalculoImpostoRetornoDto))) Implements Interfaces.IProcessamentoPedidosApiEmpresarialServico.ObterPedidosCalculoImpostoAsync
-            Throw New NotImplementedException()
+            Return Task.Run(Function()
+                                Dim pedidos = RepositorioBaseEmpresarial.ObterInstancia().BuscarTodosPorQuery("SELECT CD_PEDIDO, CD_ENTIDADE FROM TBL_PEDIDOS WHERE X_PEDIDO_API = 1 AND CD_STATUS_CALCULO_IMPOSTO = 0 ORDER BY CD_PEDIDO")
+                                Return New RespostaServico(Of List(Of ObterPedidosCalculoImpostoRetornoDto)) With {
+                                    .Dados = pedidos.Select(Function(p) New ObterPedidosCalculoImpostoRetornoDto With {.CodigoPedido = CInt(p.CD_PEDIDO), .CodigoEntidade = CInt(p.CD_ENTIDADE)}).ToList()}
+                            End Function)
         End Function
 
+        ' Marks the orders processed (1) or not processed (2).
         Public Function AtualizarPedidosAsync(pedidosProcessados As List(Of Integer), pedidosNaoProcessados As List(Of Integer)) As Task Implements Interfaces.IProcessamentoPedidosApiEmpresarialServico.AtualizarPedidosAsync
-            Throw New NotImplementedException()
+            Return Task.Run(Sub()
+                                Dim repositorio = RepositorioBaseEmpresarial.ObterInstancia()
+                                For Each pedido In pedidosProcessados
+                                    repositorio.ExecutarComando("UPDATE TBL_PEDIDOS SET CD_STATUS_CALCULO_IMPOSTO = 1 WHERE CD_PEDIDO = ?", pedido)
+                                Next
+                                For Each pedido In pedidosNaoProcessados
+                                    repositorio.ExecutarComando("UPDATE TBL_PEDIDOS SET CD_STATUS_CALCULO_IMPOSTO = 2 WHERE CD_PEDIDO = ?", pedido)
+                                Next
+                            End Sub)
         End Function
 
     End Class
@@ -58,7 +72,15 @@ Namespace Mivorio.Empresarial.Negocios.Servicos
         Implements Interfaces.INovoPedidoServico, IAutoInjecao
 
         Public Function ObterItensPedidosAsync(codigosPedidos As List(Of Integer)) As Task(Of RespostaServico(Of List(Of PedidoItem))) Implements Interfaces.INovoPedidoServico.ObterItensPedidosAsync
-            Throw New NotImplementedException()
+            Return Task.Run(Function()
+                                Dim itens As New List(Of PedidoItem)
+                                Dim repositorio = RepositorioBaseEmpresarial.ObterInstancia()
+                                For Each pedido In codigosPedidos
+                                    itens.AddRange(repositorio.BuscarTodosPorQuery("SELECT CD_PEDIDO, CD_ITEM, CD_MATERIAL FROM TBL_PEDIDOS_ITENS WHERE CD_PEDIDO = ? ORDER BY CD_ITEM", pedido).
+                                                   Select(Function(i) New PedidoItem With {.CodigoPedido = CInt(i.CD_PEDIDO), .CodigoItem = CInt(i.CD_ITEM), .CodigoMaterial = CInt(i.CD_MATERIAL)}))
+                                Next
+                                Return New RespostaServico(Of List(Of PedidoItem)) With {.Dados = itens}
+                            End Function)
         End Function
 
     End Class
@@ -334,8 +356,11 @@ Namespace Mivorio.Empresarial.Negocios.ReformaTributaria
             _contexto = contexto
         End Sub
 
+        ' The tax reform's totals (IBS and CBS) of the header, from its products and the company's rates.
         Public Sub CalcularTotaisCabecalho(tabela As String, codigo As String, codigoEntidade As String)
-            Throw New NotImplementedException()
+            If tabela.ToUpper() <> "TBL_PEDIDOS" Then Throw New ArgumentException("Tabela sem totais da reforma tributária: " & tabela)
+            _repositorio.ExecutarComando("UPDATE TBL_PEDIDOS SET VL_IBS = ROUND(VL_PRODUTOS * (SELECT AL_IBS FROM TBL_EMPRESAS E WHERE E.CD_EMPRESA = TBL_PEDIDOS.CD_EMPRESA) / 100, 2), " &
+                                         "VL_CBS = ROUND(VL_PRODUTOS * (SELECT AL_CBS FROM TBL_EMPRESAS E WHERE E.CD_EMPRESA = TBL_PEDIDOS.CD_EMPRESA) / 100, 2) WHERE CD_PEDIDO = ?", CInt(codigo))
         End Sub
 
     End Class

@@ -88,8 +88,24 @@ Namespace nMivorioEmpresarial
     Public Module Funcoes
 
         ''' <summary>Computes the taxes of one order item from the rates of its CME, material and company.</summary>
+        ''' <summary>
+        ''' The taxes of one order item (tipo 3): its value, IPI at the item's rate, ICMS at its CME's
+        ''' rate, PIS and COFINS at the company's.
+        ''' </summary>
         Public Sub Regra_Calculo_Impostos_ServerApp(formulario As Form, codigoPedido As Integer, codigoItem As Integer, tipo As Integer, connectionString As String)
-            Throw New NotImplementedException()
+            If tipo <> 3 Then Throw New ArgumentException("Tipo de lançamento sem regra de impostos: " & tipo)
+            Dim repositorio As New RepositorioBase(connectionString)
+            Dim item = repositorio.BuscarPorQuery("SELECT I.NR_QUANTIDADE * I.VL_UNITARIO AS VL_TOTAL, I.AL_IPI, C.AL_ICMS, E.AL_PIS, E.AL_COFINS " &
+                                                  "FROM TBL_PEDIDOS_ITENS I JOIN TBL_PEDIDOS P ON P.CD_PEDIDO = I.CD_PEDIDO " &
+                                                  "LEFT JOIN TBL_CME C ON C.CD_CME = I.CD_CME LEFT JOIN TBL_EMPRESAS E ON E.CD_EMPRESA = P.CD_EMPRESA " &
+                                                  "WHERE I.CD_PEDIDO = ? AND I.CD_ITEM = ?", codigoPedido, codigoItem)
+            If item Is Nothing Then Throw New InvalidOperationException("Item " & codigoItem & " do pedido " & codigoPedido & " não encontrado.")
+            If IsDBNull(item.AL_ICMS) Then Throw New InvalidOperationException("CME do item " & codigoItem & " do pedido " & codigoPedido & " não encontrada.")
+            Dim total = CDec(item.VL_TOTAL)
+            Dim aliquotaPis = If(IsDBNull(item.AL_PIS), 0D, CDec(item.AL_PIS)), aliquotaCofins = If(IsDBNull(item.AL_COFINS), 0D, CDec(item.AL_COFINS))
+            repositorio.ExecutarComando("UPDATE TBL_PEDIDOS_ITENS SET VL_TOTAL = ?, VL_IPI = ?, VL_BASE_ICMS = ?, AL_ICMS = ?, VL_ICMS = ?, AL_PIS = ?, VL_PIS = ?, AL_COFINS = ?, VL_COFINS = ? WHERE CD_PEDIDO = ? AND CD_ITEM = ?",
+                                        total, Math.Round(total * CDec(item.AL_IPI) / 100, 2), total, CDec(item.AL_ICMS), Math.Round(total * CDec(item.AL_ICMS) / 100, 2),
+                                        aliquotaPis, Math.Round(total * aliquotaPis / 100, 2), aliquotaCofins, Math.Round(total * aliquotaCofins / 100, 2), codigoPedido, codigoItem)
         End Sub
 
     End Module

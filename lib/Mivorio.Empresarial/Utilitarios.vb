@@ -126,8 +126,10 @@ Namespace Mivorio.Empresarial.IntegracaoTributario.Servico.RegrasImpostoServico
             _tipo = tipo
         End Sub
 
+        ' The ISS base of the order's service items: their value.
         Public Sub GerarBaseCalculoImpostosServicos(codigoLancamento As Integer)
-            Throw New NotImplementedException()
+            DBO.RepositorioBaseEmpresarial.ObterInstancia().ExecutarComando(
+                "UPDATE TBL_PEDIDOS_ITENS SET VL_BASE_ISS = CASE WHEN (SELECT X_SERVICO FROM TBL_MATERIAIS M WHERE M.CD_MATERIAL = TBL_PEDIDOS_ITENS.CD_MATERIAL) = 1 THEN VL_TOTAL ELSE 0 END WHERE CD_PEDIDO = ?", codigoLancamento)
         End Sub
 
     End Class
