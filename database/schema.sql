@@ -82,10 +82,12 @@ CREATE TABLE TBL_CONFIGURACOES_PADRAO_SISTEMA (
     DS_DIRETORIO_INTEGRACAO_ACCERA      citext
 );
 
+-- The automatic tax integration of a company: on or off, and the partner's address.
 CREATE TABLE TBL_EMPRESAS_CONFIGURACOES_INTEGRACAO (
     CD_ID                     serial PRIMARY KEY,
     CD_EMPRESA                integer,
-    X_INTEGRACAO_AUTOMATIZADA smallint NOT NULL DEFAULT 0
+    X_INTEGRACAO_AUTOMATIZADA smallint NOT NULL DEFAULT 0,
+    DS_URL_INTEGRACAO         citext
 );
 
 -- Order settings of a company's branch, the Mercos integration's included.
@@ -184,7 +186,9 @@ CREATE TABLE TBL_NOTAS_FATURAMENTO (
     CD_EMPRESA      integer,
     CD_FILIAL       integer,
     DT_EMISSAO      timestamp,
-    DT_CANCELAMENTO timestamp
+    DT_CANCELAMENTO timestamp,
+    X_INTEGRADO     smallint NOT NULL DEFAULT 0,
+    DT_INTEGRACAO   timestamp
 );
 
 CREATE TABLE TBL_NOTAS_FATURAMENTO_ITENS (

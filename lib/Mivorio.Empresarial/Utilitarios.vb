@@ -1,4 +1,6 @@
 Imports System.IO
+Imports System.Net
+Imports System.Web.Script.Serialization
 Imports System.Security.Cryptography.X509Certificates
 
 Namespace Mivorio.Empresarial.Utilitarios
@@ -89,7 +91,12 @@ Namespace Mivorio.Empresarial.IntegracaoTributario
 
     End Class
 
-    ''' <summary>Sends the documents waiting for the tax integration to the integration partner.</summary>
+    ''' <summary>
+    ''' Sends the billing notes not yet integrated of each company whose automatic integration is on
+    ''' to the tax integration partner (its DS_URL_INTEGRACAO), one POST of JSON per note, and marks
+    ''' each note integrated once the partner took it. A failure is logged and stops the run; the
+    ''' notes not sent stay waiting for the next one.
+    ''' </summary>
     Public Class GerenciadorIntegracaoAutomatizada
         Private ReadOnly _codigoUsuario As Integer
         Private ReadOnly _origem As String
@@ -100,7 +107,26 @@ Namespace Mivorio.Empresarial.IntegracaoTributario
         End Sub
 
         Public Sub IniciarIntegracao()
-            Throw New NotImplementedException()
+            Dim repositorio = DBO.RepositorioBaseEmpresarial.ObterInstancia()
+            Try
+                For Each configuracao In repositorio.BuscarTodosPorQuery("SELECT CD_EMPRESA, DS_URL_INTEGRACAO FROM TBL_EMPRESAS_CONFIGURACOES_INTEGRACAO WHERE X_INTEGRACAO_AUTOMATIZADA = 1 ORDER BY CD_ID").ToList()
+                    Dim endereco = CStr(configuracao.DS_URL_INTEGRACAO).TrimEnd("/"c) & "/integracao/documentos/"
+                    For Each nota In repositorio.BuscarTodosPorQuery("SELECT CD_LANCAMENTO, CD_EMPRESA, CD_FILIAL, DT_EMISSAO FROM TBL_NOTAS_FATURAMENTO WHERE X_INTEGRADO = 0 AND DT_CANCELAMENTO IS NULL AND CD_EMPRESA = ? ORDER BY CD_LANCAMENTO", configuracao.CD_EMPRESA).ToList()
+                        Dim itens = repositorio.BuscarTodosPorQuery("SELECT CD_ID, CD_MATERIAL, NR_QUANTIDADE FROM TBL_NOTAS_FATURAMENTO_ITENS WHERE CD_LANCAMENTO = ? ORDER BY CD_ID", nota.CD_LANCAMENTO).
+                            Select(Function(item) New Dictionary(Of String, Object) From {{"item", item.CD_ID}, {"material", item.CD_MATERIAL}, {"quantidade", item.NR_QUANTIDADE}}).ToList()
+                        Dim documento As New Dictionary(Of String, Object) From {
+                            {"origem", _origem}, {"nota", nota.CD_LANCAMENTO}, {"empresa", nota.CD_EMPRESA}, {"filial", nota.CD_FILIAL},
+                            {"emissao", Format(nota.DT_EMISSAO, "yyyy-MM-dd")}, {"itens", itens}}
+                        Using cliente As New WebClient With {.Encoding = Text.Encoding.UTF8}
+                            cliente.Headers(HttpRequestHeader.ContentType) = "application/json"
+                            cliente.UploadString(endereco, New JavaScriptSerializer().Serialize(documento))
+                        End Using
+                        repositorio.ExecutarComando("UPDATE TBL_NOTAS_FATURAMENTO SET X_INTEGRADO = 1, DT_INTEGRACAO = GETDATE() WHERE CD_LANCAMENTO = ?", nota.CD_LANCAMENTO)
+                    Next
+                Next
+            Catch ex As Exception
+                Log.GravarLog(String.Format("[SERVER APP(INTEGRACAO AUTOMATIZADA)] Erro: {0}", ex.Message))
+            End Try
         End Sub
 
     End Class

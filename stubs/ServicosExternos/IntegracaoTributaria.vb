@@ -1,0 +1,69 @@
+' Stand-in for the tax and accounting integration partner (an outside web service that can't be
+' had here): on 127.0.0.1, POST <prefixo>integracao/documentos keeps each document it receives, and
+' GET on the same path answers the documents received, as a JSON array in arrival order.
+Imports System.IO
+Imports System.Net
+Imports System.Text
+
+Namespace ServicosExternos
+
+    Public Class IntegracaoTributaria
+        Implements IDisposable
+
+        Private ReadOnly _servidor As New HttpListener
+        Private ReadOnly _recebidos As New List(Of String)
+
+        Public Sub New(prefixo As String)
+            _servidor.Prefixes.Add(prefixo & "integracao/documentos/")
+            _servidor.Start()
+            _servidor.BeginGetContext(AddressOf Atender, Nothing)
+        End Sub
+
+        Public ReadOnly Property Recebidos As List(Of String)
+            Get
+                SyncLock _recebidos
+                    Return _recebidos.ToList()
+                End SyncLock
+            End Get
+        End Property
+
+        Private Sub Atender(resultado As IAsyncResult)
+            If Not _servidor.IsListening Then Return
+            Dim contexto = _servidor.EndGetContext(resultado)
+            _servidor.BeginGetContext(AddressOf Atender, Nothing)
+            Dim resposta As String
+            If contexto.Request.HttpMethod = "POST" Then
+                Using leitor As New StreamReader(contexto.Request.InputStream, Encoding.UTF8)
+                    SyncLock _recebidos
+                        _recebidos.Add(leitor.ReadToEnd())
+                    End SyncLock
+                End Using
+                contexto.Response.StatusCode = 201
+                resposta = "{""recebido"":true}"
+            Else
+                resposta = "[" & String.Join(",", Recebidos) & "]"
+            End If
+            Dim corpo = Encoding.UTF8.GetBytes(resposta)
+            contexto.Response.ContentType = "application/json"
+            contexto.Response.OutputStream.Write(corpo, 0, corpo.Length)
+            contexto.Response.Close()
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            _servidor.Close()
+        End Sub
+
+    End Class
+
+    ''' <summary>Runs the stand-ins at the prefix given (default http://127.0.0.1:8091/) until Enter.</summary>
+    Public Module Programa
+        Public Sub Main(argumentos As String())
+            Dim prefixo = If(argumentos.Length > 0, argumentos(0), "http://127.0.0.1:8091/")
+            Using integracao As New IntegracaoTributaria(prefixo)
+                Console.WriteLine("Integração tributária em " & prefixo & "integracao/documentos/")
+                Console.ReadLine()
+            End Using
+        End Sub
+    End Module
+
+End Namespace
