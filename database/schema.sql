@@ -493,3 +493,17 @@ LANGUAGE sql AS $$
               FROM tbl_pedidos_itens WHERE cd_pedido = p_pedido) T
      WHERE P.cd_pedido = p_pedido;
 $$;
+
+-- Errors of the e-commerce and Mercos mobile integrations, written to the daily log file and cleared.
+CREATE TABLE TBL_EMPRESAS_ECOMMERCE_LOG_ERROS (
+    CD_ID                serial PRIMARY KEY,
+    CD_EMPRESA           integer,
+    CD_FILIAL            integer,
+    CD_REGISTRO          citext,
+    CD_REGISTRO_PAI      citext,
+    DS_ERRO              citext,
+    DS_RETORNO           citext,
+    DT_CADASTRO          timestamp DEFAULT getdate(),
+    DT_ATUALIZACAO       timestamp,
+    DS_TIPO_SERVICO      citext
+);

@@ -36,11 +36,25 @@ Namespace Mivorio.Empresarial.BD
             Return cn
         End Function
 
+        ''' <summary>The rows of TBL_EMPRESAS_ECOMMERCE_LOG_ERROS.</summary>
         Public ReadOnly Property EmpresasEcommerceLogErros As IEnumerable(Of EmpresaEcommerceLogErro)
             Get
-                Throw New NotImplementedException()
+                Return _repositorio.BuscarTodosPorQuery("SELECT * FROM TBL_EMPRESAS_ECOMMERCE_LOG_ERROS ORDER BY CD_ID").
+                    Select(Function(linha) New EmpresaEcommerceLogErro With {
+                        .Codigo = CInt(linha.CD_ID), .CodigoEmpresa = CInt(linha.CD_EMPRESA), .CodigoFilial = CInt(linha.CD_FILIAL),
+                        .CodigoRegistro = Texto(linha.CD_REGISTRO), .CodigoRegistroPai = Texto(linha.CD_REGISTRO_PAI),
+                        .Erro = Texto(linha.DS_ERRO), .Retorno = Texto(linha.DS_RETORNO), .TipoServico = Texto(linha.DS_TIPO_SERVICO),
+                        .DataCadastro = Data(linha.DT_CADASTRO), .DataAtualizacao = Data(linha.DT_ATUALIZACAO)}).ToList()
             End Get
         End Property
+
+        Private Shared Function Texto(valor As Object) As String
+            Return If(IsDBNull(valor), Nothing, CStr(valor))
+        End Function
+
+        Private Shared Function Data(valor As Object) As Date?
+            Return If(IsDBNull(valor), CType(Nothing, Date?), CDate(valor))
+        End Function
 
     End Class
 
