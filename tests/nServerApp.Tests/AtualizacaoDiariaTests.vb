@@ -9,11 +9,6 @@ Public Class AtualizacaoDiariaTests
 
     Private Shared ReadOnly PastaBackup As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "backup")
 
-    Private Shared Function Consultar(sql As String) As Object
-        Conectar()
-        Return CnBanco.Execute(sql).Fields(0).Value
-    End Function
-
     Private Shared Sub Definir(principal As frm_Principal, campo As String, valor As Object)
         principal.GetType().GetField(campo, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(principal, valor)
     End Sub

@@ -35,6 +35,12 @@ Friend Module BancoTeste
         CnBanco.Open()
     End Sub
 
+    ''' <summary>The first column of the first row.</summary>
+    Public Function Consultar(sql As String) As Object
+        Conectar()
+        Return CnBanco.Execute(sql).Fields(0).Value
+    End Function
+
     Public Sub Executar(sql As String)
         Conectar()
         CnBanco.Execute(sql)

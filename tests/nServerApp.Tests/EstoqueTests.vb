@@ -6,11 +6,6 @@ Imports Xunit
 <Collection("Programa")>
 Public Class EstoqueTests
 
-    Private Shared Function Consultar(sql As String) As Object
-        Conectar()
-        Return CnBanco.Execute(sql).Fields(0).Value
-    End Function
-
     Private Shared Sub Limpar()
         For Each tabela In {"TBL_MATERIAIS_KARDEX_ESTOQUE", "TBL_MATERIAIS_KARDEX_CUSTO", "TBL_MATERIAIS_ESTOQUE", "TBL_MATERIAIS_ESTOQUE_FILA",
                             "TBL_COMPRAS_NOTAFISCAL_ENTRADA", "TBL_COMPRAS_NOTAFISCAL_ENTRADA_ITENS", "TBL_NOTAS_FATURAMENTO", "TBL_NOTAS_FATURAMENTO_ITENS",

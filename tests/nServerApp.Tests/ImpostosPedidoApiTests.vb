@@ -6,11 +6,6 @@ Imports Xunit
 <Collection("Programa")>
 Public Class ImpostosPedidoApiTests
 
-    Private Shared Function Consultar(sql As String) As Object
-        Conectar()
-        Return CnBanco.Execute(sql).Fields(0).Value
-    End Function
-
     Private Shared Sub Tick(principal As frm_Principal)
         Chamar(principal, "timProcessamentoCalculoImpostoPedidoApi_Tick", principal.timProcessamentoCalculoImpostoPedidoApi, EventArgs.Empty)
         Dim processo = CType(Campo(principal, "_processoCalculoImpostoPedidoApi"), Task)

@@ -7,11 +7,6 @@ Imports Xunit
 <Collection("Programa")>
 Public Class IntegracaoAutomatizadaTests
 
-    Private Shared Function Consultar(sql As String) As Object
-        Conectar()
-        Return CnBanco.Execute(sql).Fields(0).Value
-    End Function
-
     Private Shared Function PortaLivre() As Integer
         Dim ouvinte As New TcpListener(IPAddress.Loopback, 0)
         ouvinte.Start()

@@ -11,11 +11,6 @@ Public Class JanelaPrincipalTests
 
     Private Shared ReadOnly Cripto As New Cryptografia
 
-    Private Shared Function Consultar(sql As String) As Object
-        Conectar()
-        Return CnBanco.Execute(sql).Fields(0).Value
-    End Function
-
     Private Shared Function AbrirSessao(programa As String) As Process
         Dim info As New ProcessStartInfo("psql", "-h " & Servidor & " -U " & Usuario & " -d " & Banco & " -c ""SELECT pg_sleep(30)""") With {.UseShellExecute = False, .RedirectStandardError = True}
         info.EnvironmentVariables("PGPASSWORD") = Senha
