@@ -507,3 +507,32 @@ CREATE TABLE TBL_EMPRESAS_ECOMMERCE_LOG_ERROS (
     DT_ATUALIZACAO       timestamp,
     DS_TIPO_SERVICO      citext
 );
+
+-- Clients, receivables, promotions and note divergences the Mercos mobile integration exchanges.
+ALTER TABLE TBL_PEDIDOS_CONFIGURACOES ADD COLUMN DS_URL_MERCOS citext;
+ALTER TABLE TBL_PEDIDOS ADD COLUMN CD_PEDIDO_MERCOS integer;
+CREATE TABLE TBL_CLIENTES (
+    CD_CLIENTE        serial PRIMARY KEY,
+    DS_NOME           citext,
+    NR_CNPJCPF        citext,
+    CD_CLIENTE_MERCOS integer
+);
+CREATE TABLE TBL_CONTAS_RECEBER (
+    CD_ID         serial PRIMARY KEY,
+    CD_CLIENTE    integer,
+    DT_VENCIMENTO timestamp,
+    VL_SALDO      numeric NOT NULL DEFAULT 0
+);
+CREATE TABLE TBL_PROMOCOES (
+    CD_ID       serial PRIMARY KEY,
+    CD_MATERIAL integer,
+    VL_PRECO    numeric,
+    DT_INICIO   timestamp,
+    DT_FIM      timestamp
+);
+CREATE TABLE TBL_NOTAS_DIVERGENCIAS_MOBILE (
+    CD_ID           serial PRIMARY KEY,
+    CD_LANCAMENTO   integer,
+    DS_DIVERGENCIA  citext,
+    DT_CADASTRO     timestamp DEFAULT getdate()
+);

@@ -105,6 +105,12 @@ Namespace Mivorio.Empresarial.DBO
             _valores = valores
         End Sub
 
+        Public ReadOnly Property Valores As Dictionary(Of String, Object)
+            Get
+                Return _valores
+            End Get
+        End Property
+
         Public Overrides Function TryGetMember(binder As GetMemberBinder, ByRef result As Object) As Boolean
             Return _valores.TryGetValue(binder.Name, result)
         End Function

@@ -1,4 +1,6 @@
 Imports System.IO
+Imports System.Net
+Imports System.Web.Script.Serialization
 Imports System.Windows.Forms
 Imports Mivorio.Empresarial.DBO
 
@@ -49,7 +51,12 @@ End Namespace
 
 Namespace Mivorio.MercosMobile
 
-    ''' <summary>The Mercos mobile integration of one company and branch.</summary>
+    ''' <summary>
+    ''' The Mercos mobile integration of one company and branch: each type sends the ERP's data of its
+    ''' kind to the Mercos API (products, promotions, clients, receivables, stock) or brings the API's
+    ''' data in (clients, orders, note divergences). The API's address is the order settings'
+    ''' DS_URL_MERCOS; a failed call is recorded in TBL_EMPRESAS_ECOMMERCE_LOG_ERROS.
+    ''' </summary>
     Public Class MercosMobile
         Private ReadOnly _codigoEmpresa As Integer
         Private ReadOnly _codigoFilial As Integer
@@ -76,8 +83,68 @@ Namespace Mivorio.MercosMobile
         End Sub
 
         Public Sub ExecutarIntegracao(tipo As Enumeradores.EnumTipoIntegracao)
-            Throw New NotImplementedException()
+            Dim repositorio = RepositorioBaseEmpresarial.ObterInstancia()
+            Try
+                Select Case tipo
+                    Case Enumeradores.EnumTipoIntegracao.TODAS
+                        Enviar("produtos", repositorio.BuscarTodosPorQuery("SELECT CD_MATERIAL AS codigo, DS_MATERIAL AS nome FROM TBL_MATERIAIS ORDER BY CD_MATERIAL"))
+                    Case Enumeradores.EnumTipoIntegracao.PROMOCAO
+                        Enviar("promocoes", repositorio.BuscarTodosPorQuery("SELECT CD_MATERIAL AS produto, VL_PRECO AS preco FROM TBL_PROMOCOES WHERE GETDATE() BETWEEN DT_INICIO AND DT_FIM"))
+                    Case Enumeradores.EnumTipoIntegracao.EXPORTANDO_CADASTRO_CLIENTE_MERCOS
+                        Enviar("clientes", repositorio.BuscarTodosPorQuery("SELECT CD_CLIENTE AS codigo, DS_NOME AS nome, NR_CNPJCPF AS cnpj FROM TBL_CLIENTES WHERE CD_CLIENTE_MERCOS IS NULL ORDER BY CD_CLIENTE"))
+                    Case Enumeradores.EnumTipoIntegracao.CLIENTE
+                        For Each cliente In Receber("clientes")
+                            repositorio.ExecutarComando("INSERT INTO TBL_CLIENTES (DS_NOME, NR_CNPJCPF, CD_CLIENTE_MERCOS) SELECT ?, ?, ? WHERE NOT EXISTS (SELECT 1 FROM TBL_CLIENTES WHERE CD_CLIENTE_MERCOS = ?)",
+                                                        cliente("nome"), cliente("cnpj"), cliente("id"), cliente("id"))
+                        Next
+                    Case Enumeradores.EnumTipoIntegracao.CONTAS_RECEBER
+                        Enviar("contas_receber", repositorio.BuscarTodosPorQuery("SELECT CD_ID AS codigo, CD_CLIENTE AS cliente, VL_SALDO AS saldo FROM TBL_CONTAS_RECEBER WHERE VL_SALDO > 0 ORDER BY CD_ID"))
+                    Case Enumeradores.EnumTipoIntegracao.ESTOQUE
+                        Enviar("estoque", repositorio.BuscarTodosPorQuery("SELECT CD_MATERIAL AS produto, NR_ESTOQUE_DISPONIVEL AS quantidade FROM TBL_MATERIAIS_ESTOQUE WHERE CD_EMPRESA = ? AND CD_FILIAL = ? ORDER BY CD_MATERIAL", _codigoEmpresa, _codigoFilial))
+                    Case Enumeradores.EnumTipoIntegracao.PEDIDO
+                        For Each pedido In Receber("pedidos")
+                            If repositorio.BuscarPorQuery(Of Integer)("SELECT COUNT(*) FROM TBL_PEDIDOS WHERE CD_PEDIDO_MERCOS = ?", pedido("id")) > 0 Then Continue For
+                            repositorio.ExecutarComando("INSERT INTO TBL_PEDIDOS (CD_EMPRESA, CD_FILIAL, CD_ENTIDADE, CD_PEDIDO_MERCOS) VALUES (?, ?, ?, ?)", _codigoEmpresa, _codigoFilial, pedido("cliente"), pedido("id"))
+                            Dim codigo = repositorio.BuscarPorQuery(Of Integer)("SELECT CD_PEDIDO FROM TBL_PEDIDOS WHERE CD_PEDIDO_MERCOS = ?", pedido("id"))
+                            Dim numero = 0
+                            For Each item As Dictionary(Of String, Object) In pedido("itens")
+                                numero += 1
+                                repositorio.ExecutarComando("INSERT INTO TBL_PEDIDOS_ITENS (CD_PEDIDO, CD_ITEM, CD_MATERIAL, NR_QUANTIDADE, VL_UNITARIO, VL_TOTAL) VALUES (?, ?, ?, ?, ?, ?)",
+                                                            codigo, numero, item("produto"), CDec(item("quantidade")), CDec(item("preco")), CDec(item("quantidade")) * CDec(item("preco")))
+                            Next
+                        Next
+                    Case Enumeradores.EnumTipoIntegracao.IMPORTAR_DIVERGENCIA_NOTA_FISCAL_MOBILE
+                        For Each divergencia In Receber("divergencias")
+                            repositorio.ExecutarComando("INSERT INTO TBL_NOTAS_DIVERGENCIAS_MOBILE (CD_LANCAMENTO, DS_DIVERGENCIA) VALUES (?, ?)", divergencia("nota"), divergencia("descricao"))
+                        Next
+                End Select
+            Catch ex As Exception
+                repositorio.ExecutarComando("INSERT INTO TBL_EMPRESAS_ECOMMERCE_LOG_ERROS (CD_EMPRESA, CD_FILIAL, DS_ERRO, DS_TIPO_SERVICO) VALUES (?, ?, ?, ?)",
+                                            _codigoEmpresa, _codigoFilial, ex.Message, tipo.ToString())
+            End Try
         End Sub
+
+        Private Function Conectar() As WebClient
+            Dim web As New WebClient With {.Encoding = Text.Encoding.UTF8,
+                .BaseAddress = CStr(RepositorioBaseEmpresarial.ObterInstancia().BuscarPorQuery(Of String)("SELECT DS_URL_MERCOS FROM TBL_PEDIDOS_CONFIGURACOES WHERE CD_EMPRESA = ? AND CD_FILIAL = ?", _codigoEmpresa, _codigoFilial)).TrimEnd("/"c) & "/mercos/"}
+            web.Headers("ApplicationToken") = _chaveAplicacao
+            web.Headers("CompanyToken") = _chaveEmpresa
+            web.Headers(HttpRequestHeader.ContentType) = "application/json"
+            Return web
+        End Function
+
+        Private Sub Enviar(recurso As String, linhas As IEnumerable(Of Object))
+            Dim registros = linhas.Select(Function(linha) CType(linha, LinhaConsulta).Valores).ToList()
+            Using web = Conectar()
+                web.UploadString(recurso, New JavaScriptSerializer().Serialize(registros))
+            End Using
+        End Sub
+
+        Private Function Receber(recurso As String) As List(Of Dictionary(Of String, Object))
+            Using web = Conectar()
+                Return New JavaScriptSerializer().Deserialize(Of List(Of Dictionary(Of String, Object)))(web.DownloadString(recurso))
+            End Using
+        End Function
 
     End Class
 

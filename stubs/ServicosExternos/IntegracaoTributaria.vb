@@ -55,12 +55,16 @@ Namespace ServicosExternos
 
     End Class
 
-    ''' <summary>Runs the stand-ins at the prefix given (default http://127.0.0.1:8091/) until Enter.</summary>
+    ''' <summary>
+    ''' Runs the stand-ins at the prefix given (default http://127.0.0.1:8091/) until Enter; the Mercos
+    ''' API takes the application and company keys given after it.
+    ''' </summary>
     Public Module Programa
         Public Sub Main(argumentos As String())
             Dim prefixo = If(argumentos.Length > 0, argumentos(0), "http://127.0.0.1:8091/")
-            Using integracao As New IntegracaoTributaria(prefixo)
-                Console.WriteLine("Integração tributária em " & prefixo & "integracao/documentos/")
+            Using integracao As New IntegracaoTributaria(prefixo),
+                  mercos As New MercosApi(prefixo, If(argumentos.Length > 1, argumentos(1), ""), If(argumentos.Length > 2, argumentos(2), ""))
+                Console.WriteLine("Integração tributária em " & prefixo & "integracao/documentos/, Mercos em " & prefixo & "mercos/")
                 Console.ReadLine()
             End Using
         End Sub
