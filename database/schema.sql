@@ -536,3 +536,21 @@ CREATE TABLE TBL_NOTAS_DIVERGENCIAS_MOBILE (
     DS_DIVERGENCIA  citext,
     DT_CADASTRO     timestamp DEFAULT getdate()
 );
+
+-- The NF-e of a billing note: its key, SEFAZ's answer, the stored XML and what was exported of it.
+ALTER TABLE TBL_NOTAS_FATURAMENTO ADD COLUMN NR_CHAVE_NFE citext, ADD COLUMN CD_STATUS_NFE_RETORNO integer,
+    ADD COLUMN IM_XML bytea, ADD COLUMN X_XML_EXPORTADO smallint NOT NULL DEFAULT 0, ADD COLUMN X_DANFE_EXPORTADO smallint NOT NULL DEFAULT 0;
+ALTER TABLE TBL_CONFIGURACOES_PADRAO_SISTEMA ADD COLUMN NR_HORA_EXPORTACAO_ARQUIVOS integer;
+
+-- CT-e: the documents, their stored XML, and the export folder.
+CREATE TABLE TBL_CTE (
+    CD_CTE          serial PRIMARY KEY,
+    NR_CHAVE_CTE    citext,
+    CD_STATUS       integer,
+    IM_XML          bytea,
+    X_XML_EXPORTADO smallint NOT NULL DEFAULT 0
+);
+CREATE TABLE TBL_CTE_CONFIGURACOES (
+    CD_ID                             serial PRIMARY KEY,
+    DS_DIRETORIO_PADRAO_EXPORTACAO_XML citext
+);

@@ -136,12 +136,15 @@ Partial Public Class frm_Principal
         timEmpBIConnector.Enabled = habilitar
     End Sub
 
+    ''' <summary>Where the reports connect: the program's own connection.</summary>
     Private Function ObterConexaoRelatorio() As ConexaoDados
-        Throw New NotImplementedException()
+        Return New ConexaoDados With {.Servidor = Endereco_Conexao, .BancoDados = nomeBancoDeDados, .Usuario = User_DB, .Senha = Senha_DB}
     End Function
 
+    ''' <summary>True from the configured export hour on (NR_HORA_EXPORTACAO_ARQUIVOS); False when none is set.</summary>
     Private Function ValidarConfiguracaoHoraExportacao() As Boolean
-        Throw New NotImplementedException()
+        Dim hora As String = Busca_Campo_Tabela("NR_HORA_EXPORTACAO_ARQUIVOS", "TBL_CONFIGURACOES_PADRAO_SISTEMA", "")
+        Return IsNumeric(hora) AndAlso Now.Hour >= CInt(hora)
     End Function
 
     ''' <summary>The items of cancelled issued notes whose stock movement is still in the ledger.</summary>

@@ -1,4 +1,6 @@
 Imports System.Threading.Tasks
+Imports CrystalDecisions.CrystalReports.Engine
+Imports CrystalDecisions.Shared
 Imports Mivorio.Empresarial.BD
 Imports Mivorio.Empresarial.BD.Tabelas
 Imports Mivorio.Empresarial.BD.Tabelas.Faturamento.Pedidos
@@ -369,7 +371,7 @@ End Namespace
 
 Namespace Mivorio.Empresarial.Negocios.Danfe
 
-    ''' <summary>Exports the authorised NF-e XML and DANFE to the configured folder.</summary>
+    ''' <summary>Exports the authorised NF-e's stored XML, and the DANFE, to the DANFE folder; each once.</summary>
     Public Class DanfeServico
         Private ReadOnly _repositorio As RepositorioBase
         Private ReadOnly _codigoUsuario As Long
@@ -382,11 +384,33 @@ Namespace Mivorio.Empresarial.Negocios.Danfe
         End Sub
 
         Public Sub ExportarXmlNFe(servico As DanfeServico)
-            Throw New NotImplementedException()
+            Exportar(False)
         End Sub
 
         Public Sub ExportarXmlDanfeNFe(servico As DanfeServico)
-            Throw New NotImplementedException()
+            Exportar(True)
+        End Sub
+
+        Private Sub Exportar(comDanfe As Boolean)
+            Dim pasta = _repositorio.BuscarPorQuery(Of String)("SELECT DS_DIRETORIO_GERACAO_ARQUIVOS_DANFE FROM TBL_CONFIGURACOES_PADRAO_SISTEMA ORDER BY CD_ID")
+            Dim notas = _repositorio.BuscarTodosPorQuery("SELECT CD_LANCAMENTO, NR_CHAVE_NFE, IM_XML, X_XML_EXPORTADO, X_DANFE_EXPORTADO FROM TBL_NOTAS_FATURAMENTO " &
+                                                         "WHERE CD_STATUS_NFE_RETORNO = 100 AND IM_XML IS NOT NULL AND (X_XML_EXPORTADO = 0 OR (X_DANFE_EXPORTADO = 0 AND ? = 1)) ORDER BY CD_LANCAMENTO", comDanfe).ToList()
+            For Each nota In notas
+                If Not nota.X_XML_EXPORTADO Then
+                    IO.File.WriteAllBytes(IO.Path.Combine(pasta, nota.NR_CHAVE_NFE & "-nfe.xml"), nota.IM_XML)
+                    _repositorio.ExecutarComando("UPDATE TBL_NOTAS_FATURAMENTO SET X_XML_EXPORTADO = 1 WHERE CD_LANCAMENTO = ?", nota.CD_LANCAMENTO)
+                End If
+                If comDanfe AndAlso Not nota.X_DANFE_EXPORTADO Then
+                    Using danfe As New ReportDocument
+                        danfe.FileName = "DANFE.rpt"
+                        danfe.SetDatabaseLogon(_conexaoDados.Usuario, _conexaoDados.Senha)
+                        danfe.DataDefinition.RecordSelectionFormula = "{TBL_NOTAS_FATURAMENTO.CD_LANCAMENTO} = " & nota.CD_LANCAMENTO
+                        danfe.DataDefinition.FormulaFields("Chave").Text = "'" & nota.NR_CHAVE_NFE & "'"
+                        danfe.ExportToDisk(ExportFormatType.PortableDocFormat, IO.Path.Combine(pasta, nota.NR_CHAVE_NFE & "-danfe.pdf"))
+                    End Using
+                    _repositorio.ExecutarComando("UPDATE TBL_NOTAS_FATURAMENTO SET X_DANFE_EXPORTADO = 1 WHERE CD_LANCAMENTO = ?", nota.CD_LANCAMENTO)
+                End If
+            Next
         End Sub
 
     End Class
@@ -395,7 +419,7 @@ End Namespace
 
 Namespace Mivorio.Empresarial.Negocios.Cte
 
-    ''' <summary>Exports the authorised CT-e XML to the configured folder.</summary>
+    ''' <summary>Exports the authorised CT-e's stored XML to the CT-e folder; each once.</summary>
     Public Class ExportarXmlCteServico
         Private ReadOnly _conexao As ADODB.Connection
 
@@ -404,19 +428,29 @@ Namespace Mivorio.Empresarial.Negocios.Cte
         End Sub
 
         Public Sub ExportarXmlCte(servico As ExportarXmlCteServico)
-            Throw New NotImplementedException()
+            Exportar()
         End Sub
 
         Public Sub ExportarXmlCteAutorizada(servico As ExportarXmlCteServico)
-            Throw New NotImplementedException()
+            Exportar()
         End Sub
 
         Public Sub ExportarXmlCteAutorizadas(servico As ExportarXmlCteServico)
-            Throw New NotImplementedException()
+            Exportar()
         End Sub
 
         Public Sub ExportarXmlEDanfeCteAutorizadas(servico As ExportarXmlCteServico, danfeServico As Danfe.DanfeServico)
-            Throw New NotImplementedException()
+            danfeServico.ExportarXmlDanfeNFe(danfeServico)
+            Exportar()
+        End Sub
+
+        Private Sub Exportar()
+            Dim repositorio = RepositorioBaseEmpresarial.ObterInstancia()
+            Dim pasta = repositorio.BuscarPorQuery(Of String)("SELECT DS_DIRETORIO_PADRAO_EXPORTACAO_XML FROM TBL_CTE_CONFIGURACOES ORDER BY CD_ID")
+            For Each conhecimento In repositorio.BuscarTodosPorQuery("SELECT CD_CTE, NR_CHAVE_CTE, IM_XML FROM TBL_CTE WHERE CD_STATUS = 100 AND IM_XML IS NOT NULL AND X_XML_EXPORTADO = 0 ORDER BY CD_CTE").ToList()
+                IO.File.WriteAllBytes(IO.Path.Combine(pasta, conhecimento.NR_CHAVE_CTE & "-cte.xml"), conhecimento.IM_XML)
+                repositorio.ExecutarComando("UPDATE TBL_CTE SET X_XML_EXPORTADO = 1 WHERE CD_CTE = ?", conhecimento.CD_CTE)
+            Next
         End Sub
 
     End Class
