@@ -554,3 +554,6 @@ CREATE TABLE TBL_CTE_CONFIGURACOES (
     CD_ID                             serial PRIMARY KEY,
     DS_DIRETORIO_PADRAO_EXPORTACAO_XML citext
 );
+
+-- The BI connector service's address.
+ALTER TABLE TBL_CONFIGURACOES_SERVER_APP ADD COLUMN DS_URL_BI citext;

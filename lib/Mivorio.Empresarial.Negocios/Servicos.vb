@@ -459,12 +459,21 @@ End Namespace
 
 Namespace Mivorio.Empresarial.Negocios.ServerApp
 
-    ''' <summary>Registers this installation with the BI service and sends it the ERP's data sets.</summary>
+    ''' <summary>
+    ''' Registers this installation with the BI connector service (TBL_CONFIGURACOES_SERVER_APP.DS_URL_BI)
+    ''' and sends it the ERP's data sets: sales, stock and orders, one POST of JSON each.
+    ''' </summary>
     Public Class EmpBIConnectorServico
         Private ReadOnly _repositorio As RepositorioBase
         Private ReadOnly _codigoIdLicenca As Integer
         Private ReadOnly _idMivorio As Integer
         Private ReadOnly _versao As String
+
+        Private Shared ReadOnly ConjuntosDados As New Dictionary(Of String, String) From {
+            {"vendas", "SELECT N.CD_LANCAMENTO AS nota, N.CD_EMPRESA AS empresa, N.CD_FILIAL AS filial, N.DT_EMISSAO AS emissao, I.CD_MATERIAL AS material, I.NR_QUANTIDADE AS quantidade " &
+                       "FROM TBL_NOTAS_FATURAMENTO N JOIN TBL_NOTAS_FATURAMENTO_ITENS I ON I.CD_LANCAMENTO = N.CD_LANCAMENTO WHERE N.DT_CANCELAMENTO IS NULL ORDER BY N.CD_LANCAMENTO, I.CD_ID"},
+            {"estoque", "SELECT CD_EMPRESA AS empresa, CD_FILIAL AS filial, CD_MATERIAL AS material, NR_ESTOQUE_DISPONIVEL AS quantidade FROM TBL_MATERIAIS_ESTOQUE ORDER BY CD_EMPRESA, CD_FILIAL, CD_MATERIAL"},
+            {"pedidos", "SELECT CD_PEDIDO AS pedido, CD_EMPRESA AS empresa, CD_ENTIDADE AS cliente, DT_PEDIDO AS data, VL_TOTAL AS total FROM TBL_PEDIDOS ORDER BY CD_PEDIDO"}}
 
         Public Sub New(repositorio As RepositorioBase, codigoIdLicenca As Integer, idMivorio As Integer, versao As String)
             _repositorio = repositorio
@@ -473,12 +482,28 @@ Namespace Mivorio.Empresarial.Negocios.ServerApp
             _versao = versao
         End Sub
 
-        Public Function InicializacaoAsync() As Task(Of Boolean)
-            Throw New NotImplementedException()
+        Private Function Endereco(caminho As String) As String
+            Return CStr(_repositorio.BuscarPorQuery(Of String)("SELECT DS_URL_BI FROM TBL_CONFIGURACOES_SERVER_APP ORDER BY CD_ID")).TrimEnd("/"c) & "/bi/" & caminho
         End Function
 
-        Public Function IniciarExtracaoAsync() As Task
-            Throw New NotImplementedException()
+        Private Shared Async Function EnviarAsync(endereco As String, conteudo As Object) As Task
+            Using web As New Net.WebClient With {.Encoding = Text.Encoding.UTF8}
+                web.Headers(Net.HttpRequestHeader.ContentType) = "application/json"
+                Await web.UploadStringTaskAsync(endereco, New Web.Script.Serialization.JavaScriptSerializer().Serialize(conteudo))
+            End Using
+        End Function
+
+        ''' <summary>True once the BI service took this installation's registration.</summary>
+        Public Async Function InicializacaoAsync() As Task(Of Boolean)
+            Await EnviarAsync(Endereco("registro"), New Dictionary(Of String, Object) From {{"licenca", _codigoIdLicenca}, {"instalacao", _idMivorio}, {"versao", _versao}})
+            Return True
+        End Function
+
+        Public Async Function IniciarExtracaoAsync() As Task
+            For Each conjunto In ConjuntosDados
+                Dim linhas = _repositorio.BuscarTodosPorQuery(conjunto.Value).Select(Function(linha) CType(linha, LinhaConsulta).Valores).ToList()
+                Await EnviarAsync(Endereco("dados/" & conjunto.Key), New Dictionary(Of String, Object) From {{"licenca", _codigoIdLicenca}, {"linhas", linhas}})
+            Next
         End Function
 
     End Class

@@ -13,7 +13,7 @@ Namespace Mivorio.Empresarial.Utilitarios
 
         ''' <summary>Appends a timestamped line to LogDev.txt beside the program.</summary>
         Public Shared Sub GerarLogDev(mensagem As String)
-            Throw New NotImplementedException()
+            File.AppendAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "LogDev.txt"), Format(Now, "dd/MM/yyyy HH:mm:ss") & " " & mensagem & Environment.NewLine)
         End Sub
 
     End Class
