@@ -557,3 +557,25 @@ CREATE TABLE TBL_CTE_CONFIGURACOES (
 
 -- The BI connector service's address.
 ALTER TABLE TBL_CONFIGURACOES_SERVER_APP ADD COLUMN DS_URL_BI citext;
+
+-- Collection letters: the SMTP server, the letter's settings, the clients' e-mail and what was sent.
+ALTER TABLE TBL_CLIENTES ADD COLUMN DS_EMAIL citext;
+CREATE TABLE TBL_CONFIGURACOES_EMAIL (
+    CD_ID            serial PRIMARY KEY,
+    DS_SERVIDOR_SMTP citext,
+    NR_PORTA_SMTP    integer,
+    DS_REMETENTE     citext
+);
+CREATE TABLE TBL_CARTA_COBRANCA_CONFIGURACOES (
+    CD_ID          serial PRIMARY KEY,
+    NR_DIAS_ATRASO integer NOT NULL DEFAULT 1,
+    DS_ASSUNTO     citext,
+    DS_TEXTO       citext
+);
+CREATE TABLE TBL_CARTA_COBRANCA_ENVIOS (
+    CD_ID      serial PRIMARY KEY,
+    CD_CLIENTE integer,
+    DS_EMAIL   citext,
+    DS_TITULOS citext,
+    DT_ENVIO   timestamp DEFAULT getdate()
+);

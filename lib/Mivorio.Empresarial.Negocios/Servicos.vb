@@ -133,15 +133,24 @@ End Namespace
 Namespace Mivorio.Empresarial.Negocios.Interfaces
 
     Public Interface IEnvioEmailServico
+        Sub Enviar(destinatario As String, assunto As String, corpo As String)
     End Interface
 
 End Namespace
 
 Namespace Mivorio.Empresarial.Negocios.Email
 
-    ''' <summary>Sends e-mail through the SMTP server the database configures.</summary>
+    ''' <summary>Sends e-mail through the SMTP server TBL_CONFIGURACOES_EMAIL names.</summary>
     Public Class EnvioEmailServico
         Implements Negocios.Interfaces.IEnvioEmailServico, IAutoInjecao
+
+        Public Sub Enviar(destinatario As String, assunto As String, corpo As String) Implements Negocios.Interfaces.IEnvioEmailServico.Enviar
+            Dim servidor = RepositorioBaseEmpresarial.ObterInstancia().BuscarPorQuery("SELECT DS_SERVIDOR_SMTP, NR_PORTA_SMTP, DS_REMETENTE FROM TBL_CONFIGURACOES_EMAIL ORDER BY CD_ID")
+            If servidor Is Nothing Then Throw New InvalidOperationException("Servidor de e-mail não configurado.")
+            Using smtp As New Net.Mail.SmtpClient(CStr(servidor.DS_SERVIDOR_SMTP), CInt(servidor.NR_PORTA_SMTP))
+                smtp.Send(New Net.Mail.MailMessage(CStr(servidor.DS_REMETENTE), destinatario, assunto, corpo) With {.BodyEncoding = Text.Encoding.UTF8, .SubjectEncoding = Text.Encoding.UTF8})
+            End Using
+        End Sub
     End Class
 
 End Namespace
@@ -162,9 +171,31 @@ Namespace Mivorio.Empresarial.Negocios.Financeiro.CartaCobranca
             _envioEmailServico = envioEmailServico
         End Sub
 
-        ''' <summary>Sends the day's letters and returns the day of the month it ran.</summary>
+        ''' <summary>
+        ''' Sends each client with receivables overdue by the configured days one letter listing them,
+        ''' by e-mail, records it, and returns the day of the month it ran. A client without an e-mail
+        ''' address is skipped and logged.
+        ''' </summary>
         Public Function EnvioCartaCobrancaAutomatico() As Task(Of Integer)
-            Throw New NotImplementedException()
+            Return Task.Run(Function()
+                                Dim configuracao = _repositorio.BuscarPorQuery("SELECT NR_DIAS_ATRASO, DS_ASSUNTO, DS_TEXTO FROM TBL_CARTA_COBRANCA_CONFIGURACOES ORDER BY CD_ID")
+                                If configuracao IsNot Nothing Then
+                                    Dim titulos = _repositorio.BuscarTodosPorQuery("SELECT R.CD_ID, R.CD_CLIENTE, R.DT_VENCIMENTO, R.VL_SALDO, C.DS_NOME, C.DS_EMAIL FROM TBL_CONTAS_RECEBER R JOIN TBL_CLIENTES C ON C.CD_CLIENTE = R.CD_CLIENTE " &
+                                                                                   "WHERE R.VL_SALDO > 0 AND R.DT_VENCIMENTO <= ? ORDER BY R.CD_CLIENTE, R.DT_VENCIMENTO", Today.AddDays(-CInt(configuracao.NR_DIAS_ATRASO))).ToList()
+                                    For Each cliente In titulos.GroupBy(Function(titulo) CInt(titulo.CD_CLIENTE))
+                                        Dim primeiro = cliente.First()
+                                        If IsDBNull(primeiro.DS_EMAIL) OrElse String.IsNullOrWhiteSpace(CStr(primeiro.DS_EMAIL)) Then
+                                            IntegracaoTributario.Log.GravarLog(String.Format("[SERVER APP(CARTA DE COBRANCA)] Cliente {0} sem e-mail: carta não enviada.", cliente.Key))
+                                            Continue For
+                                        End If
+                                        Dim lista = String.Join(Environment.NewLine, cliente.Select(Function(titulo) String.Format("Título {0}: vencimento {1:dd/MM/yyyy}, saldo {2:N2}", titulo.CD_ID, titulo.DT_VENCIMENTO, titulo.VL_SALDO)))
+                                        _envioEmailServico.Enviar(CStr(primeiro.DS_EMAIL), CStr(configuracao.DS_ASSUNTO), String.Format("Prezado(a) {0},{1}{1}{2}{1}{1}{3}", primeiro.DS_NOME, Environment.NewLine, configuracao.DS_TEXTO, lista))
+                                        _repositorio.ExecutarComando("INSERT INTO TBL_CARTA_COBRANCA_ENVIOS (CD_CLIENTE, DS_EMAIL, DS_TITULOS) VALUES (?, ?, ?)",
+                                                                     cliente.Key, CStr(primeiro.DS_EMAIL), String.Join(",", cliente.Select(Function(titulo) CStr(titulo.CD_ID))))
+                                    Next
+                                End If
+                                Return Today.Day
+                            End Function)
         End Function
 
     End Class
