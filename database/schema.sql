@@ -579,3 +579,13 @@ CREATE TABLE TBL_CARTA_COBRANCA_ENVIOS (
     DS_TITULOS citext,
     DT_ENVIO   timestamp DEFAULT getdate()
 );
+
+-- Currencies and their quote of the day; the quotes service's address.
+CREATE TABLE TBL_MOEDAS (
+    CD_MOEDA    serial PRIMARY KEY,
+    DS_SIGLA    citext,
+    DS_MOEDA    citext,
+    VL_COTACAO  numeric,
+    DT_COTACAO  timestamp
+);
+ALTER TABLE TBL_CONFIGURACOES_PADRAO_SISTEMA ADD COLUMN DS_URL_COTACOES citext;

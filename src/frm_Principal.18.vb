@@ -2,6 +2,7 @@ Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Xml
 Imports ADODB
+Imports Mivorio.Empresarial.DBO
 Imports Mivorio.Empresarial.Utilitarios.DadosConexao
 
 Partial Public Class frm_Principal
@@ -118,6 +119,25 @@ Partial Public Class frm_Principal
         CnBanco.Execute("UPDATE DBO.TBL_CONFIGURACOES_SERVER_APP SET X_SERVER_ATIVO = '" & X_Crypto.clsCrypto("0", True) & "'")
         X_Fechar = True
         Application.Exit()
+    End Sub
+
+    ''' <summary>
+    ''' Fetches the day's currency quotes and then updates the currencies with them, one run at a
+    ''' time; a failed fetch is logged and leaves the currencies as they were.
+    ''' </summary>
+    Private Sub timCotacaoMoedas_Tick(sender As Object, e As EventArgs) Handles timCotacaoMoedas.Tick
+        If Not IsThreadLivre(_processoBuscaCotacao) OrElse Not IsThreadLivre(_processoAtualizaMoeda) Then Exit Sub
+
+        Dim servico As New Mivorio.Empresarial.Negocios.Financeiro.CotacaoMoedaServico(RepositorioBaseEmpresarial.ObterInstancia)
+        Dim busca = servico.BuscarCotacoesAsync()
+        _processoBuscaCotacao = busca
+        _processoAtualizaMoeda = busca.ContinueWith(Sub(t)
+                                                        If t.IsFaulted Then
+                                                            GravarLog("Cotação de Moedas: " & t.Exception.GetBaseException().Message)
+                                                        Else
+                                                            servico.AtualizarMoedas(t.Result)
+                                                        End If
+                                                    End Sub)
     End Sub
 
     Private Sub CarregarConfiguracoesIniciaisEmpresarial()

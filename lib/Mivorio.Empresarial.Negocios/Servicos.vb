@@ -577,3 +577,36 @@ Namespace Mivorio.Empresarial.Negocios.BancoDados
     End Class
 
 End Namespace
+
+Namespace Mivorio.Empresarial.Negocios.Financeiro
+
+    ''' <summary>
+    ''' The day's quotes of the currencies the ERP registers (TBL_MOEDAS), from the quotes service at
+    ''' DS_URL_COTACOES, and the currencies updated with them.
+    ''' </summary>
+    Public Class CotacaoMoedaServico
+        Private ReadOnly _repositorio As RepositorioBase
+
+        Public Sub New(repositorio As RepositorioBase)
+            _repositorio = repositorio
+        End Sub
+
+        Public Async Function BuscarCotacoesAsync() As Task(Of Dictionary(Of String, Object))
+            Dim endereco = CStr(_repositorio.BuscarPorQuery(Of String)("SELECT DS_URL_COTACOES FROM TBL_CONFIGURACOES_PADRAO_SISTEMA ORDER BY CD_ID")).TrimEnd("/"c) & "/cotacoes/"
+            Using web As New Net.WebClient With {.Encoding = Text.Encoding.UTF8}
+                Return New Web.Script.Serialization.JavaScriptSerializer().Deserialize(Of Dictionary(Of String, Object))(Await web.DownloadStringTaskAsync(endereco))
+            End Using
+        End Function
+
+        Public Sub AtualizarMoedas(cotacoes As Dictionary(Of String, Object))
+            For Each moeda In _repositorio.BuscarTodosPorQuery(Of String)("SELECT DS_SIGLA FROM TBL_MOEDAS ORDER BY CD_MOEDA").ToList()
+                Dim cotacao As Object = Nothing
+                If cotacoes.TryGetValue(moeda.ToUpper(), cotacao) Then
+                    _repositorio.ExecutarComando("UPDATE TBL_MOEDAS SET VL_COTACAO = ?, DT_COTACAO = ? WHERE DS_SIGLA = ?", CDec(cotacao), Today, moeda)
+                End If
+            Next
+        End Sub
+
+    End Class
+
+End Namespace

@@ -64,7 +64,8 @@ Namespace ServicosExternos
             Dim prefixo = If(argumentos.Length > 0, argumentos(0), "http://127.0.0.1:8091/")
             Using integracao As New IntegracaoTributaria(prefixo),
                   mercos As New MercosApi(prefixo, If(argumentos.Length > 1, argumentos(1), ""), If(argumentos.Length > 2, argumentos(2), "")),
-                  bi As New ConectorBI(prefixo)
+                  bi As New ConectorBI(prefixo),
+                  cotacoes As New CotacaoMoedas(prefixo)
                 Console.WriteLine("Integração tributária em " & prefixo & "integracao/documentos/, Mercos em " & prefixo & "mercos/, BI em " & prefixo & "bi/")
                 Console.ReadLine()
             End Using
