@@ -140,6 +140,11 @@ Partial Public Class frm_Principal
                                                     End Sub)
     End Sub
 
+    ''' <summary>"Faturamento Agrupado": the grouped-invoicing settings and the notes it will bill.</summary>
+    Private Sub btnFaturamento_Click(sender As Object, e As EventArgs) Handles btnFaturamento.Click
+        frmFaturamentoAgrupado.ShowDialog()
+    End Sub
+
     Private Sub CarregarConfiguracoesIniciaisEmpresarial()
         DefinirConfiguracoesBaseEmpresarial()
     End Sub

@@ -255,8 +255,19 @@ Namespace Mivorio.Empresarial.Negocios.Faturamento
             _contexto = contexto
         End Sub
 
+        ' The billing notes released for grouped invoicing, with their client and NF-e status.
         Public Function ObterNotasFiscais() As List(Of NotaFiscal)
-            Throw New NotImplementedException()
+            Return New RepositorioBase(_contexto.ConnectionString).BuscarTodosPorQuery(
+                "SELECT N.*, C.DS_NOME FROM TBL_NOTAS_FATURAMENTO N LEFT JOIN TBL_CLIENTES C ON C.CD_CLIENTE = N.CD_ENTIDADE WHERE N.CD_STATUS = ? AND N.DT_CANCELAMENTO IS NULL ORDER BY N.CD_LANCAMENTO",
+                CInt(Utilitarios.Enums.Faturamento.EStatusLancamento.Liberado)).
+                Select(Function(n) New NotaFiscal With {
+                    .Codigo = CInt(n.CD_LANCAMENTO), .CodigoEmpresa = CInt(n.CD_EMPRESA), .CodigoFilial = CInt(n.CD_FILIAL), .CodigoEntidade = If(IsDBNull(n.CD_ENTIDADE), 0, CInt(n.CD_ENTIDADE)),
+                    .Status = CType(CInt(n.CD_STATUS), Utilitarios.Enums.Faturamento.EStatusLancamento), .NumeroDocumento = If(IsDBNull(n.NR_DOCUMENTO), "", CStr(n.NR_DOCUMENTO)),
+                    .Valor = CDec(n.VL_TOTAL), .DataCadastro = If(IsDBNull(n.DT_CADASTRO), Date.MinValue, CDate(n.DT_CADASTRO)), .DataEmissao = If(IsDBNull(n.DT_EMISSAO), Date.MinValue, CDate(n.DT_EMISSAO)),
+                    .Cliente = New Entities.Entidades.Entidade With {.Nome = If(IsDBNull(n.DS_NOME), "", CStr(n.DS_NOME))},
+                    .ChaveEletronica = If(IsDBNull(n.NR_CHAVE_NFE), "", CStr(n.NR_CHAVE_NFE)),
+                    .CodigoStatusNfeRetorno = If(IsDBNull(n.CD_STATUS_NFE_RETORNO), CType(Nothing, Integer?), CInt(n.CD_STATUS_NFE_RETORNO)),
+                    .StatusRetornoNFe = If(IsDBNull(n.DS_STATUS_NFE_RETORNO), "", CStr(n.DS_STATUS_NFE_RETORNO))}).ToList()
         End Function
 
         Public Function VerificaNotaFaturada(notaFiscal As NotaFiscal) As LancamentosSerie

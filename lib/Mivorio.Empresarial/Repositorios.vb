@@ -124,8 +124,11 @@ Namespace Mivorio.Empresarial.Repositorio.FilialRepositorio
             _repositorio = repositorio
         End Sub
 
+        ' The note series with this code, or Nothing.
         Public Function ObterSerieNota(codigoSerie As Integer) As SerieNota
-            Throw New NotImplementedException()
+            Dim linha = _repositorio.BuscarPorQuery("SELECT CD_SERIE, DS_ESPECIE FROM TBL_SERIES_NOTAS WHERE CD_SERIE = ?", codigoSerie)
+            If linha Is Nothing Then Return Nothing
+            Return New SerieNota With {.Codigo = CInt(linha.CD_SERIE), .Especie = CStr(linha.DS_ESPECIE)}
         End Function
 
     End Class
@@ -141,8 +144,12 @@ Namespace Mivorio.Empresarial.Repositorio.ServerApp
             _contexto = contexto
         End Sub
 
+        ' The certificate serial and note series of TBL_CONFIGURACOES_SERVER_APP, or Nothing without a row.
         Public Function ObterConfiguracao() As ConfiguracoesServerApp
-            Throw New NotImplementedException()
+            Dim linha = New DBO.RepositorioBase(_contexto.ConnectionString).BuscarPorQuery("SELECT DS_SERIE_CERTIFICADO, CD_SERIE FROM TBL_CONFIGURACOES_SERVER_APP ORDER BY CD_ID")
+            If linha Is Nothing Then Return Nothing
+            Return New ConfiguracoesServerApp With {.SerieCertificado = If(IsDBNull(linha.DS_SERIE_CERTIFICADO), Nothing, CStr(linha.DS_SERIE_CERTIFICADO)),
+                                                    .CodigoSerie = If(IsDBNull(linha.CD_SERIE), CType(Nothing, Integer?), CInt(linha.CD_SERIE))}
         End Function
 
         Public Function ObterConfiguracaoServerApp() As ConfiguracoesServerApp
@@ -150,7 +157,8 @@ Namespace Mivorio.Empresarial.Repositorio.ServerApp
         End Function
 
         Public Sub AtualizarConfiguracoesServerApp(configuracoes As ConfiguracoesServerApp)
-            Throw New NotImplementedException()
+            Call New DBO.RepositorioBase(_contexto.ConnectionString).ExecutarComando("UPDATE TBL_CONFIGURACOES_SERVER_APP SET DS_SERIE_CERTIFICADO = ?, CD_SERIE = ?",
+                                                                          configuracoes.SerieCertificado, If(configuracoes.CodigoSerie, CObj(DBNull.Value)))
         End Sub
 
     End Class

@@ -62,7 +62,24 @@ Namespace Mivorio.Empresarial.Utilitarios.Seguranca
 
         ''' <summary>Lets the user pick a certificate of the current user's store; Nothing when cancelled.</summary>
         Public Shared Function ObterCertificado(ByRef erro As String, somenteValidos As Boolean) As X509Certificate2
-            Throw New NotImplementedException()
+            Dim loja As New X509Store(StoreName.My, StoreLocation.CurrentUser)
+            loja.Open(OpenFlags.ReadOnly)
+            Dim certificados = loja.Certificates.Cast(Of X509Certificate2)().Where(Function(c) Not somenteValidos OrElse c.NotAfter >= Now).ToList()
+            loja.Close()
+            If certificados.Count = 0 Then
+                erro = "Nenhum certificado encontrado."
+                Return Nothing
+            End If
+            Using escolha As New Windows.Forms.Form With {.Text = "Certificados Digitais", .Width = 520, .Height = 300, .StartPosition = Windows.Forms.FormStartPosition.CenterScreen}
+                Dim lista As New Windows.Forms.ListBox With {.Dock = Windows.Forms.DockStyle.Fill}
+                lista.Items.AddRange(certificados.Select(Function(c) CObj(c.Subject & " (" & c.SerialNumber & ")")).ToArray())
+                Dim ok As New Windows.Forms.Button With {.Text = "&OK", .Dock = Windows.Forms.DockStyle.Bottom, .DialogResult = Windows.Forms.DialogResult.OK}
+                escolha.Controls.Add(lista)
+                escolha.Controls.Add(ok)
+                escolha.AcceptButton = ok
+                If escolha.ShowDialog() <> Windows.Forms.DialogResult.OK OrElse lista.SelectedIndex < 0 Then Return Nothing
+                Return certificados(lista.SelectedIndex)
+            End Using
         End Function
 
     End Class
