@@ -41,6 +41,15 @@ Friend Module BancoTeste
         Return CnBanco.Execute(sql).Fields(0).Value
     End Function
 
+    ''' <summary>A port on 127.0.0.1 that nothing listens on now, for a stand-in.</summary>
+    Public Function PortaLivre() As Integer
+        Dim ouvinte As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        ouvinte.Start()
+        Dim porta = CType(ouvinte.LocalEndpoint, Net.IPEndPoint).Port
+        ouvinte.Stop()
+        Return porta
+    End Function
+
     Public Sub Executar(sql As String)
         Conectar()
         CnBanco.Execute(sql)

@@ -14,10 +14,7 @@ Public Class CartaCobrancaTests
 
     <Fact>
     Public Sub PrimeiroTickDoDia_EnviaUmaCartaComOsDoisTitulosEPulaQuemNaoTemEmail()
-        Dim ouvinte As New TcpListener(IPAddress.Loopback, 0)
-        ouvinte.Start()
-        Dim porta = CType(ouvinte.LocalEndpoint, IPEndPoint).Port
-        ouvinte.Stop()
+        Dim porta = PortaLivre()
         Dim recebido As New StringBuilder
         Dim smtp = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-u -m aiosmtpd -n -l 127.0.0.1:" & porta) With {.UseShellExecute = False, .RedirectStandardOutput = True})
         AddHandler smtp.OutputDataReceived, Sub(s, e)

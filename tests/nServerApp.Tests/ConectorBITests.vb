@@ -11,10 +11,7 @@ Imports Xunit
 Public Class ConectorBITests
 
     Private Shared Function Preparar() As String
-        Dim ouvinte As New TcpListener(IPAddress.Loopback, 0)
-        ouvinte.Start()
-        Dim prefixo = "http://127.0.0.1:" & CType(ouvinte.LocalEndpoint, IPEndPoint).Port & "/"
-        ouvinte.Stop()
+        Dim prefixo = "http://127.0.0.1:" & PortaLivre() & "/"
         Executar("DELETE FROM TBL_CONFIGURACOES_SERVER_APP")
         Executar("INSERT INTO TBL_CONFIGURACOES_SERVER_APP (DS_URL_BI) VALUES ('" & prefixo & "')")
         Executar("DELETE FROM TBL_MATERIAIS_ESTOQUE")

@@ -10,10 +10,7 @@ Imports Xunit
 Public Class CotacaoMoedasTests
 
     Private Shared Function Preparar() As String
-        Dim ouvinte As New TcpListener(IPAddress.Loopback, 0)
-        ouvinte.Start()
-        Dim prefixo = "http://127.0.0.1:" & CType(ouvinte.LocalEndpoint, IPEndPoint).Port & "/"
-        ouvinte.Stop()
+        Dim prefixo = "http://127.0.0.1:" & PortaLivre() & "/"
         For Each tabela In {"TBL_CONFIGURACOES_PADRAO_SISTEMA", "TBL_MOEDAS", "TBL_LOG"}
             Executar("DELETE FROM " & tabela)
         Next

@@ -7,14 +7,6 @@ Imports Xunit
 <Collection("Programa")>
 Public Class IntegracaoAutomatizadaTests
 
-    Private Shared Function PortaLivre() As Integer
-        Dim ouvinte As New TcpListener(IPAddress.Loopback, 0)
-        ouvinte.Start()
-        Dim porta = CType(ouvinte.LocalEndpoint, IPEndPoint).Port
-        ouvinte.Stop()
-        Return porta
-    End Function
-
     Private Shared Sub Tick()
         Call New Dialogos().Executar(Sub()
                                          Dim principal = PorTrasDaLicenca()

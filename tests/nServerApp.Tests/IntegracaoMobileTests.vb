@@ -14,10 +14,7 @@ Public Class IntegracaoMobileTests
     Private Shared ReadOnly ArquivoLog As String = Path.Combine(Application.StartupPath, "Log_Integracao_Mobile", "Log Erro Integração Mobile " & Format(Now, "dd-MM-yyyy") & ".txt")
 
     Private Shared Function Preparar() As String
-        Dim ouvinte As New TcpListener(IPAddress.Loopback, 0)
-        ouvinte.Start()
-        Dim prefixo = "http://127.0.0.1:" & CType(ouvinte.LocalEndpoint, IPEndPoint).Port & "/"
-        ouvinte.Stop()
+        Dim prefixo = "http://127.0.0.1:" & PortaLivre() & "/"
         For Each tabela In {"TBL_PEDIDOS_CONFIGURACOES", "TBL_MATERIAIS", "TBL_MATERIAIS_ESTOQUE", "TBL_CLIENTES", "TBL_PEDIDOS", "TBL_PEDIDOS_ITENS", "TBL_EMPRESAS_ECOMMERCE_LOG_ERROS"}
             Executar("DELETE FROM " & tabela)
         Next
