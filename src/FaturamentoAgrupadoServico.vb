@@ -105,6 +105,7 @@ Public Class FaturamentoAgrupadoServico
             Variaveis.Codigo_Filial = notaFiscal.CodigoFilial
             Me._codigoFilial = notaFiscal.CodigoFilial
             Me._codigoUsuario = notaFiscal.CodigoUsuario
+            Variaveis.Codigo_Usuario = notaFiscal.CodigoUsuario
             Me._codigoLancamento = notaFiscal.Codigo
 
             If notaFiscal.Status = EStatusLancamento.Faturado Then Return False
@@ -251,7 +252,7 @@ Public Class FaturamentoAgrupadoServico
                 ' A carteira whose convênio code is not numeric gets no bank slip and no
                 ' SP_BOLETOS_AVALISTA_CEDENTE call.
                 If IsNumeric(codigoConvenio) Then
-                    Dim nossoNumero As String = _financeiroRepositorio.ObterConvenio(notaFiscal.CodigoCarteira).NossoNumeroIni
+                    Dim nossoNumero As String = _financeiroRepositorio.ObterConvenio(codigoConvenio).NossoNumeroIni
 
                     'Setando variável de nomeEmpresa
                     Variaveis._nomeEmpresa = _empresaRepositorio.BuscarEmpresa(Me._codigoEmpresa).Nome
@@ -701,9 +702,9 @@ Public Class FaturamentoAgrupadoServico
 
         Try
 
-            ' Built with the same OrigemPagamento.Pedido and TipoPagamento.Vista arguments as
+            ' Built with the same OrigemPagamento.NotaFiscal and TipoPagamento.Vista arguments as
             ' GerarPagamentoAutomaticamente, so it addresses the payment that method created.
-            _lancamentoServico = New Negocios.Faturamento.PagamentoLancamentoServico(OrigemPagamento.Pedido, TipoPagamento.Vista, codigoLancamento)
+            _lancamentoServico = New Negocios.Faturamento.PagamentoLancamentoServico(OrigemPagamento.NotaFiscal, TipoPagamento.Vista, codigoLancamento)
             _lancamentoServico.ExcluirPagamento()
 
         Catch ex As Exception
@@ -1350,10 +1351,7 @@ Public Class FaturamentoAgrupadoServico
         Loop While reabrirComandoSql = True
 
         ' PREENCHENDO O DATA SET A PARTIR DO RECORDSET
-        Dim dataAdapter As New System.Data.OleDb.OleDbDataAdapter
-
-        ' This OleDbDataAdapter.Fill overload copies the rows of an ADO Recordset into tableName.
-        dataAdapter.Fill(dataSet, recordSet, tableName)
+        Procedures.Preencher_DataSet(dataSet, recordSet, tableName)
 
         ' LIBERANDO O RECORDSET
         If recordSet.State = 1 Then recordSet.Close()
@@ -1983,7 +1981,7 @@ Public Class FaturamentoAgrupadoServico
         ' parcel list.
         Try
 
-            _lancamentoServico = New Negocios.Faturamento.PagamentoLancamentoServico(OrigemPagamento.Pedido, TipoPagamento.Vista, codigoLancamento)
+            _lancamentoServico = New Negocios.Faturamento.PagamentoLancamentoServico(OrigemPagamento.NotaFiscal, TipoPagamento.Vista, codigoLancamento)
 
             _lancamentoServico.GerarPagamento()
 
@@ -2030,7 +2028,7 @@ Public Class FaturamentoAgrupadoServico
                 End If
 
                 ' Each AppendLine puts one value on its own line with a dot decimal.
-                repositorio.ExecutarComando($"UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DS_OBS = ISNULL(DS_OBS, 0) + '{strDifal.ToString()}' WHERE CD_LANCAMENTO = {codigoLancamento}")
+                repositorio.ExecutarComando($"UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DS_OBS = ISNULL(DS_OBS, '') + '{strDifal.ToString()}' WHERE CD_LANCAMENTO = {codigoLancamento}")
 
             End If
 
@@ -2187,7 +2185,7 @@ Public Class FaturamentoAgrupadoServico
             End If
 
             ' Runs even when there is no FCP ST value, appending an empty string.
-            repositorio.ExecutarComando($"UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DS_OBS = ISNULL(DS_OBS, 0) + '{strDifal.ToString()}' WHERE CD_LANCAMENTO = {lancamento}")
+            repositorio.ExecutarComando($"UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DS_OBS = ISNULL(DS_OBS, '') + '{strDifal.ToString()}' WHERE CD_LANCAMENTO = {lancamento}")
 
         Catch ex As Exception
             _buscaLogServico.InserirLog(NOMEFORMULARIO, NOMETABELA, Me._codigoUsuario, CType(lancamento, Integer), String.Format("{0}: {1}", System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message))
@@ -2216,8 +2214,8 @@ Public Class FaturamentoAgrupadoServico
             Dim Atualiza_Historico_nfe As Boolean
             Dim Certificado As Security.Cryptography.X509Certificates.X509Certificate2
 
-            ' When there is no configuration, ?. gives Nothing, which becomes False in a Boolean.
-            Atualiza_Historico_nfe = _buscarNfeConfiguracaoServico.BuscarConfiguracoesNfe(notaFiscal.CodigoFilial)?.RecepcaoNfeEventos
+            ' When there is no configuration, ?. gives Nothing, which is taken as False.
+            Atualiza_Historico_nfe = If(_buscarNfeConfiguracaoServico.BuscarConfiguracoesNfe(notaFiscal.CodigoFilial)?.RecepcaoNfeEventos, False)
 
             Dim empresa = Global.Mivorio.Empresarial.DBO.RepositorioBaseEmpresarial.ObterInstancia.
                BuscarPorQuery(

@@ -610,8 +610,7 @@ FIM:
                 End Try
             Loop
 
-            Dim oleDataAdapter As New System.Data.OleDb.OleDbDataAdapter
-            oleDataAdapter.Fill(dataSet, RST03, tableName)
+            Preencher_DataSet(dataSet, RST03, tableName)
 
             If .State = 1 Then
                 .Close()
@@ -620,6 +619,21 @@ FIM:
             RST03 = Nothing
         End With
 
+    End Sub
+
+    ''' <summary>
+    ''' Copies the rows of an open Recordset into a new table of the DataSet, as OleDbDataAdapter.Fill does
+    ''' from an ADO Recordset (Mono has no OleDb).
+    ''' </summary>
+    Public Sub Preencher_DataSet(ByVal dataSet As DataSet, ByVal recordSet As ADODB.Recordset, ByVal tableName As String)
+        Dim tabela = dataSet.Tables.Add(tableName)
+        For Each campo As ADODB.Field In recordSet.Fields
+            tabela.Columns.Add(campo.Name, GetType(Object))
+        Next
+        Do While Not recordSet.EOF
+            tabela.Rows.Add(recordSet.Fields.Cast(Of ADODB.Field)().Select(Function(campo) campo.Value).ToArray())
+            recordSet.MoveNext()
+        Loop
     End Sub
 
 #End Region

@@ -3,7 +3,9 @@ Imports System.IO
 Imports System.Xml
 Imports ADODB
 Imports Mivorio.Empresarial.DBO
+Imports Mivorio.Empresarial.Negocios
 Imports Mivorio.Empresarial.Utilitarios.DadosConexao
+Imports Ninject
 
 Partial Public Class frm_Principal
 
@@ -138,6 +140,17 @@ Partial Public Class frm_Principal
                                                             servico.AtualizarMoedas(t.Result)
                                                         End If
                                                     End Sub)
+    End Sub
+
+    ''' <summary>Bills the released notes in a task of its own, as "Faturar" does, one run at a time.</summary>
+    Private Sub timFaturamentoAgrupado_Tick(sender As Object, e As EventArgs) Handles timFaturamentoAgrupado.Tick
+        If Not IsThreadLivre(_processoFaturamentoAgrupado) Then Exit Sub
+
+        _processoFaturamentoAgrupado = Task.Run(
+            Sub()
+                Dim notas = New Faturamento.FaturamentoAgrupadoAutomaticoServico(IoC.Kernel.Get(Of Mivorio.Empresarial.BD.BancoContexto)()).ObterNotasFiscais()
+                Call New FaturamentoAgrupadoServico().FaturarNotas(notas)
+            End Sub)
     End Sub
 
     ''' <summary>"Faturamento Agrupado": the grouped-invoicing settings and the notes it will bill.</summary>

@@ -214,12 +214,22 @@ Namespace Mivorio.Empresarial.Negocios.Financeiro
             _codigoLancamento = codigoLancamento
         End Sub
 
+        ' Removes the note's receivables, unless one of them was already settled.
         Public Sub ExcluirLancamentosFinanceiro()
-            Throw New NotImplementedException()
+            If _repositorio.BuscarPorQuery(Of Integer)("SELECT COUNT(*) FROM TBL_FINANCEIRO_TITULOS_ARECEBER_BAIXAS B JOIN TBL_FINANCEIRO_TITULOS_ARECEBER T ON T.CD_LANCAMENTO = B.CD_LANCAMENTO " &
+                                                       "WHERE T.CD_NOTA_FATURAMENTO = ?", _codigoLancamento) > 0 Then
+                Throw New Entities.Excecoes.TituloBaixadoExcecao("Título da nota " & _codigoLancamento & " já baixado pelo financeiro.")
+            End If
+            _repositorio.ExecutarComando("DELETE FROM TBL_FINANCEIRO_TITULOS_ARECEBER WHERE CD_NOTA_FATURAMENTO = ?", _codigoLancamento)
         End Sub
 
+        ' One receivable of the note's client for each parcel of its payment; movimentaLimiteCredito marks
+        ' them as using the client's credit limit.
         Public Sub GerarFinanceiro(movimentaLimiteCredito As Boolean)
-            Throw New NotImplementedException()
+            _repositorio.ExecutarComando("INSERT INTO TBL_FINANCEIRO_TITULOS_ARECEBER (CD_NOTA_FATURAMENTO, CD_ENTIDADE, NR_PARCELA, DT_VENCIMENTO, VL_TITULO, X_MOVIMENTA_LIMITE_CREDITO) " &
+                                         "SELECT N.CD_LANCAMENTO, N.CD_ENTIDADE, PA.NR_PARCELA, PA.DT_VENCIMENTO, PA.VL_PARCELA, ? FROM TBL_NOTAS_FATURAMENTO N " &
+                                         "JOIN TBL_PAGAMENTOS_LANCAMENTOS P ON P.CD_ORIGEM = ? AND P.CD_LANCAMENTO = N.CD_LANCAMENTO JOIN TBL_PAGAMENTOS_LANCAMENTOS_PARCELAS PA ON PA.CD_PAGAMENTO = P.CD_PAGAMENTO " &
+                                         "WHERE N.CD_LANCAMENTO = ? ORDER BY PA.NR_PARCELA", movimentaLimiteCredito, CInt(OrigemPagamento.NotaFiscal), _codigoLancamento)
         End Sub
 
     End Class
@@ -237,8 +247,13 @@ Namespace Mivorio.Empresarial.Negocios.Contabilidade
             _codigoEmpresa = codigoEmpresa
         End Sub
 
+        ' Under the company's cumulative PIS/COFINS/CSLL rule, records what the note's services retain of them.
         Public Sub ReterImpostosCumulativosSobreServicos(codigoLancamento As Integer)
-            Throw New NotImplementedException()
+            If Not _repositorio.BuscarPorQuery(Of Boolean)("SELECT X_REGRA_PIS_COFINS_CSLL_CUMULATIVA FROM SEL_IMPOSTOS WHERE CD_EMPRESA = ?", CInt(_codigoEmpresa)) Then Return
+            _repositorio.ExecutarComando("DELETE FROM TBL_NOTAS_FATURAMENTO_RETENCAO_IMPOSTOS_CUMULATIVO WHERE CD_LANCAMENTO = ?", codigoLancamento)
+            _repositorio.ExecutarComando("INSERT INTO TBL_NOTAS_FATURAMENTO_RETENCAO_IMPOSTOS_CUMULATIVO (CD_LANCAMENTO, CD_EMPRESA, VL_PIS, VL_COFINS, VL_CSLL) " &
+                                         "SELECT ?, ?, COALESCE(SUM(VL_PIS_RETIDO), 0), COALESCE(SUM(VL_COFINS_RETIDO), 0), COALESCE(SUM(VL_CSLL_RETIDO), 0) " &
+                                         "FROM TBL_NOTAS_FATURAMENTO_SERVICOS WHERE CD_LANCAMENTO = ?", codigoLancamento, CInt(_codigoEmpresa), codigoLancamento)
         End Sub
 
     End Class
@@ -257,12 +272,18 @@ Namespace Mivorio.Empresarial.Negocios.Faturamento
 
         ' The billing notes released for grouped invoicing, with their client and NF-e status.
         Public Function ObterNotasFiscais() As List(Of NotaFiscal)
+            Return Notas("N.CD_STATUS = ? AND N.DT_CANCELAMENTO IS NULL", CInt(Utilitarios.Enums.Faturamento.EStatusLancamento.Liberado))
+        End Function
+
+        Private Function Notas(filtro As String, ParamArray parametros As Object()) As List(Of NotaFiscal)
             Return New RepositorioBase(_contexto.ConnectionString).BuscarTodosPorQuery(
-                "SELECT N.*, C.DS_NOME FROM TBL_NOTAS_FATURAMENTO N LEFT JOIN TBL_CLIENTES C ON C.CD_CLIENTE = N.CD_ENTIDADE WHERE N.CD_STATUS = ? AND N.DT_CANCELAMENTO IS NULL ORDER BY N.CD_LANCAMENTO",
-                CInt(Utilitarios.Enums.Faturamento.EStatusLancamento.Liberado)).
+                "SELECT N.*, C.DS_NOME FROM TBL_NOTAS_FATURAMENTO N LEFT JOIN TBL_CLIENTES C ON C.CD_CLIENTE = N.CD_ENTIDADE WHERE " & filtro & " ORDER BY N.CD_LANCAMENTO", parametros).
                 Select(Function(n) New NotaFiscal With {
-                    .Codigo = CInt(n.CD_LANCAMENTO), .CodigoEmpresa = CInt(n.CD_EMPRESA), .CodigoFilial = CInt(n.CD_FILIAL), .CodigoEntidade = If(IsDBNull(n.CD_ENTIDADE), 0, CInt(n.CD_ENTIDADE)),
+                    .Codigo = CInt(n.CD_LANCAMENTO), .CodigoEmpresa = CInt(n.CD_EMPRESA), .CodigoFilial = CInt(n.CD_FILIAL), .CodigoEntidade = Inteiro(n.CD_ENTIDADE),
+                    .CodigoUsuario = Inteiro(n.CD_USUARIO), .CodigoSerieNotaFiscal = Inteiro(n.CD_SERIE_NF), .CodigoFormaPagamento = Inteiro(n.CD_FORMA_PAGAMENTO), .CodigoCarteira = Inteiro(n.CD_CARTEIRA),
                     .Status = CType(CInt(n.CD_STATUS), Utilitarios.Enums.Faturamento.EStatusLancamento), .NumeroDocumento = If(IsDBNull(n.NR_DOCUMENTO), "", CStr(n.NR_DOCUMENTO)),
+                    .Observacao = If(IsDBNull(n.DS_OBS), "", CStr(n.DS_OBS)), .PercentualDescontoFinanceiro = CDec(n.NR_PERCENTUAL_DESCONTO_FINANCEIRO),
+                    .ValorRetencoesServicos = CDec(n.VL_RETENCOES_SERVICOS), .ValorRetencoesProdutos = CDec(n.VL_RETENCOES_PRODUTOS),
                     .Valor = CDec(n.VL_TOTAL), .DataCadastro = If(IsDBNull(n.DT_CADASTRO), Date.MinValue, CDate(n.DT_CADASTRO)), .DataEmissao = If(IsDBNull(n.DT_EMISSAO), Date.MinValue, CDate(n.DT_EMISSAO)),
                     .Cliente = New Entities.Entidades.Entidade With {.Nome = If(IsDBNull(n.DS_NOME), "", CStr(n.DS_NOME))},
                     .ChaveEletronica = If(IsDBNull(n.NR_CHAVE_NFE), "", CStr(n.NR_CHAVE_NFE)),
@@ -270,20 +291,47 @@ Namespace Mivorio.Empresarial.Negocios.Faturamento
                     .StatusRetornoNFe = If(IsDBNull(n.DS_STATUS_NFE_RETORNO), "", CStr(n.DS_STATUS_NFE_RETORNO))}).ToList()
         End Function
 
-        Public Function VerificaNotaFaturada(notaFiscal As NotaFiscal) As LancamentosSerie
-            Throw New NotImplementedException()
+        Private Shared Function Inteiro(valor As Object) As Integer
+            Return If(IsDBNull(valor), 0, CInt(valor))
         End Function
 
+        Private Shared Function Texto(valor As Object) As String
+            Return If(IsDBNull(valor), Nothing, CStr(valor))
+        End Function
+
+        ' The note's entry in its series, or Nothing while it has no number from one.
+        Public Function VerificaNotaFaturada(notaFiscal As NotaFiscal) As LancamentosSerie
+            Dim linha = New RepositorioBase(_contexto.ConnectionString).BuscarPorQuery(
+                "SELECT NR_CHAVE_NFE FROM TBL_LANCAMENTOS_SERIE WHERE CD_LANCAMENTO = ? AND CD_EMPRESA = ? AND CD_FILIAL = ? ORDER BY CD_ID",
+                notaFiscal.Codigo, notaFiscal.CodigoEmpresa, notaFiscal.CodigoFilial)
+            If linha Is Nothing Then Return Nothing
+            Return New LancamentosSerie With {.ChaveNfe = If(IsDBNull(linha.NR_CHAVE_NFE), Nothing, CStr(linha.NR_CHAVE_NFE))}
+        End Function
+
+        ' The note's messages anew: the NF-e message of each operation (CME) its items use.
         Public Sub GeraMensagens(codigoLancamento As Integer)
-            Throw New NotImplementedException()
+            Dim repositorio As New RepositorioBase(_contexto.ConnectionString)
+            repositorio.ExecutarComando("DELETE FROM TBL_NOTAS_FATURAMENTO_MENSAGENS WHERE CD_LANCAMENTO = ?", codigoLancamento)
+            repositorio.ExecutarComando("INSERT INTO TBL_NOTAS_FATURAMENTO_MENSAGENS (CD_LANCAMENTO, DS_MENSAGEM) SELECT DISTINCT I.CD_LANCAMENTO, C.DS_MENSAGEM_NF " &
+                                        "FROM TBL_NOTAS_FATURAMENTO_ITENS I JOIN TBL_CME C ON C.CD_CME = I.CD_CME WHERE I.CD_LANCAMENTO = ? AND C.DS_MENSAGEM_NF IS NOT NULL", codigoLancamento)
         End Sub
 
+        ' The note's items with what their operation (CME) says of credit and export.
         Public Function ObterNotasFaturamentoItens(codigoLancamento As Integer) As IEnumerable(Of NotaFiscalItem)
-            Throw New NotImplementedException()
+            Return New RepositorioBase(_contexto.ConnectionString).BuscarTodosPorQuery(
+                "SELECT I.CD_CME, I.CD_MATERIAL, I.NR_QUANTIDADE, I.CD_LOTE, I.CD_ALMOXARIFADO, C.X_MOVIMENTA_LIMITE_CREDITO, C.X_EXPORTACAO " &
+                "FROM TBL_NOTAS_FATURAMENTO_ITENS I LEFT JOIN TBL_CME C ON C.CD_CME = I.CD_CME WHERE I.CD_LANCAMENTO = ? ORDER BY I.CD_ID", codigoLancamento).
+                Select(Function(i) New NotaFiscalItem With {
+                    .CodigoCme = Inteiro(i.CD_CME), .CodigoMaterial = CLng(i.CD_MATERIAL), .Quantidade = CDec(i.NR_QUANTIDADE),
+                    .CodigoLote = Texto(i.CD_LOTE), .CodigoAlmoxarifado = Texto(i.CD_ALMOXARIFADO),
+                    .MovimentaLimiteCredito = Equals(i.X_MOVIMENTA_LIMITE_CREDITO, True), .Exportacao = Equals(i.X_EXPORTACAO, True)}).ToList()
         End Function
 
+        ' Marks the note billed and returns it as it now stands.
         Public Function AtualizarStatusNotaFiscal(notaFiscal As NotaFiscal) As NotaFiscal
-            Throw New NotImplementedException()
+            Call New RepositorioBase(_contexto.ConnectionString).ExecutarComando("UPDATE TBL_NOTAS_FATURAMENTO SET CD_STATUS = ? WHERE CD_LANCAMENTO = ?",
+                                                                         CInt(Utilitarios.Enums.Faturamento.EStatusLancamento.Faturado), notaFiscal.Codigo)
+            Return Notas("N.CD_LANCAMENTO = ?", notaFiscal.Codigo).Single()
         End Function
 
     End Class
@@ -300,16 +348,35 @@ Namespace Mivorio.Empresarial.Negocios.Faturamento
             _codigoLancamento = codigoLancamento
         End Sub
 
+        ' The document's payment anew: its whole value in its form of payment.
         Public Sub GerarPagamento()
-            Throw New NotImplementedException()
+            Dim lancamento = New Repositorio.Faturamentos.FaturamentoRepositorio().ObterLancamento(_origem, _codigoLancamento)
+            ExcluirPagamento()
+            RepositorioBaseEmpresarial.ObterInstancia().ExecutarComando("INSERT INTO TBL_PAGAMENTOS_LANCAMENTOS (CD_ORIGEM, CD_LANCAMENTO, CD_FORMA_PAGAMENTO, VL_PAGAMENTO) VALUES (?, ?, ?, ?)",
+                                                                        CInt(_origem), _codigoLancamento, lancamento.CodigoFormaPagamento, lancamento.Valor)
         End Sub
 
+        ' The payment's parcels: as many as its form of payment has, one every NR_DIAS_INTERVALO days from
+        ' today, the cents left over in the last.
         Public Sub GerarParcelasAutomaticamente()
-            Throw New NotImplementedException()
+            Dim repositorio = RepositorioBaseEmpresarial.ObterInstancia()
+            Dim pagamento = repositorio.BuscarPorQuery("SELECT P.CD_PAGAMENTO, P.VL_PAGAMENTO, F.NR_PARCELAS, F.NR_DIAS_INTERVALO FROM TBL_PAGAMENTOS_LANCAMENTOS P " &
+                                                       "JOIN TBL_FORMAS_PAGAMENTO F ON F.CD_FORMA_PAGAMENTO = P.CD_FORMA_PAGAMENTO WHERE P.CD_ORIGEM = ? AND P.CD_LANCAMENTO = ?", CInt(_origem), _codigoLancamento)
+            If pagamento Is Nothing Then Throw New InvalidOperationException("Lançamento " & _codigoLancamento & " sem pagamento numa forma de pagamento cadastrada.")
+            Dim parcelas = CInt(pagamento.NR_PARCELAS), valor = CDec(pagamento.VL_PAGAMENTO)
+            Dim valorParcela = Math.Round(valor / parcelas, 2)
+            For parcela = 1 To parcelas
+                repositorio.ExecutarComando("INSERT INTO TBL_PAGAMENTOS_LANCAMENTOS_PARCELAS (CD_PAGAMENTO, NR_PARCELA, DT_VENCIMENTO, VL_PARCELA) VALUES (?, ?, ?, ?)",
+                                            pagamento.CD_PAGAMENTO, parcela, Today.AddDays(parcela * CInt(pagamento.NR_DIAS_INTERVALO)),
+                                            If(parcela = parcelas, valor - valorParcela * (parcelas - 1), valorParcela))
+            Next
         End Sub
 
         Public Sub ExcluirPagamento()
-            Throw New NotImplementedException()
+            Dim repositorio = RepositorioBaseEmpresarial.ObterInstancia()
+            repositorio.ExecutarComando("DELETE FROM TBL_PAGAMENTOS_LANCAMENTOS_PARCELAS WHERE CD_PAGAMENTO IN (SELECT CD_PAGAMENTO FROM TBL_PAGAMENTOS_LANCAMENTOS WHERE CD_ORIGEM = ? AND CD_LANCAMENTO = ?)",
+                                        CInt(_origem), _codigoLancamento)
+            repositorio.ExecutarComando("DELETE FROM TBL_PAGAMENTOS_LANCAMENTOS WHERE CD_ORIGEM = ? AND CD_LANCAMENTO = ?", CInt(_origem), _codigoLancamento)
         End Sub
 
     End Class
@@ -363,7 +430,9 @@ Namespace Mivorio.Empresarial.Negocios.Cadastros
         End Sub
 
         Public Sub InserirLog(nomeFormulario As String, nomeTabela As String, codigoUsuario As Integer, codigoLancamento As Integer, mensagem As String)
-            Throw New NotImplementedException()
+            Call New RepositorioBase(_contexto.ConnectionString).ExecutarComando(
+                "INSERT INTO TBL_LOG (CD_USUARIO, CD_CHAVE_TABELA, CD_FORMULARIO, DS_FORMULARIO, DS_NOMEFORM, DT_LOG, DS_CAMPO, DS_DADOS_ATUAIS, DS_DADOS_ANTERIORES, DS_TABELA) " &
+                "VALUES (?, ?, 0, 'ServerAPP', ?, GETDATE(), '', ?, '', ?)", codigoUsuario, codigoLancamento, nomeFormulario, mensagem, nomeTabela)
         End Sub
 
     End Class

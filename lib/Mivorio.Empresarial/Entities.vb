@@ -34,8 +34,8 @@ Namespace Mivorio.Empresarial.Entities.Faturamento.NotaFiscal
         Public Property CodigoCme As Long
         Public Property CodigoMaterial As Long
         Public Property Quantidade As Decimal
-        Public Property CodigoLote As Integer?
-        Public Property CodigoAlmoxarifado As Integer?
+        Public Property CodigoLote As String
+        Public Property CodigoAlmoxarifado As String
         Public Property MovimentaLimiteCredito As Boolean
         Public Property Exportacao As Boolean
     End Class

@@ -197,9 +197,23 @@ Namespace nMivorioEmpresarial_Arquivos.Contabilizacao
             _codigoLancamento = codigoLancamento
         End Sub
 
+        ' The document's entry anew: its total, debited and credited to the accounts its origin is configured with.
         Public Sub ProcessarLancamento()
-            Throw New NotImplementedException()
+            Dim contas = Comando("SELECT DS_CONTA_DEBITO, DS_CONTA_CREDITO FROM TBL_CONTABILIZACAO_CONFIGURACOES WHERE CD_ORIGEM = ?", CInt(_origem)).Execute()
+            If contas.EOF Then Throw New InvalidOperationException("Contas contábeis da origem " & _origem.ToString() & " não configuradas.")
+            Comando("DELETE FROM TBL_CONTABILIZACAO_LANCAMENTOS WHERE CD_ORIGEM = ? AND CD_LANCAMENTO = ?", CInt(_origem), CInt(_codigoLancamento)).Execute()
+            Comando("INSERT INTO TBL_CONTABILIZACAO_LANCAMENTOS (CD_ORIGEM, CD_LANCAMENTO, DS_CONTA_DEBITO, DS_CONTA_CREDITO, VL_LANCAMENTO, DT_LANCAMENTO) " &
+                    "SELECT ?, CD_LANCAMENTO, ?, ?, VL_TOTAL, DT_EMISSAO FROM TBL_NOTAS_FATURAMENTO WHERE CD_LANCAMENTO = ?",
+                    CInt(_origem), contas.Fields("DS_CONTA_DEBITO").Value, contas.Fields("DS_CONTA_CREDITO").Value, CInt(_codigoLancamento)).Execute()
         End Sub
+
+        Private Function Comando(sql As String, ParamArray parametros As Object()) As ADODB.Command
+            Dim cmd As New ADODB.Command With {.ActiveConnection = _conexao, .CommandText = sql}
+            For i = 0 To parametros.Length - 1
+                cmd.Parameters.AddWithValue("p" & i, parametros(i))
+            Next
+            Return cmd
+        End Function
 
     End Class
 
@@ -218,7 +232,26 @@ Namespace ExportBoleto
         Public Function Gerar_Boleto_Bancario(codigoConvenio As String, nossoNumero As String, quantidadeVias As Integer,
                                               gravarBanco As Boolean, visualizar As Boolean, codigoLancamento As Integer,
                                               codigoParcela As Integer, enviarEmail As Boolean, reimpressao As Boolean) As Boolean
-            Throw New NotImplementedException()
+            ' One slip for each receivable of the note (or of the parcel asked for), numbered on from the
+            ' agreement's first nosso número.
+            Dim repositorio = Mivorio.Empresarial.DBO.RepositorioBaseEmpresarial.ObterInstancia()
+            For Each titulo In repositorio.BuscarTodosPorQuery("SELECT CD_LANCAMENTO, DT_VENCIMENTO, VL_TITULO FROM TBL_FINANCEIRO_TITULOS_ARECEBER WHERE CD_NOTA_FATURAMENTO = ? AND (? = 0 OR NR_PARCELA = ?) ORDER BY NR_PARCELA",
+                                                               codigoLancamento, codigoParcela, codigoParcela).ToList()
+                Dim emitidos = repositorio.BuscarPorQuery(Of Integer)("SELECT COUNT(*) FROM TBL_BOLETOS WHERE CD_CONVENIO = ?", CInt(codigoConvenio))
+                repositorio.ExecutarComando("INSERT INTO TBL_BOLETOS (CD_CONVENIO, CD_LANCAMENTO, CD_TITULO, NR_NOSSO_NUMERO, DT_VENCIMENTO, VL_BOLETO) VALUES (?, ?, ?, ?, ?, ?)",
+                                            CInt(codigoConvenio), codigoLancamento, titulo.CD_LANCAMENTO, CStr(CLng(nossoNumero) + emitidos), titulo.DT_VENCIMENTO, titulo.VL_TITULO)
+            Next
+            ' The slips' PDF (report Boleto.rpt) is kept with the note.
+            If gravarBanco Then
+                Dim arquivo = IO.Path.GetTempFileName()
+                Using relatorio As New CrystalDecisions.CrystalReports.Engine.ReportDocument With {.FileName = "Boleto.rpt"}
+                    relatorio.DataDefinition.RecordSelectionFormula = "{TBL_BOLETOS.CD_LANCAMENTO} = " & codigoLancamento
+                    relatorio.ExportToDisk(CrystalDecisions.Shared.ExportFormatType.PortableDocFormat, arquivo)
+                End Using
+                repositorio.ExecutarComando("UPDATE TBL_NOTAS_FATURAMENTO SET IM_BOLETO = ? WHERE CD_LANCAMENTO = ?", IO.File.ReadAllBytes(arquivo), codigoLancamento)
+                IO.File.Delete(arquivo)
+            End If
+            Return True
         End Function
 
     End Class

@@ -13,21 +13,33 @@ Imports Mivorio.Empresarial.Entities.Financeiro
 Namespace Mivorio.Empresarial.Repositorio.Faturamentos
 
     Public Class FaturamentoRepositorio
+        Private ReadOnly _repositorio As DBO.RepositorioBase = RepositorioBaseEmpresarial.ObterInstancia()
 
+        ' The parcels of the note's payment, in order.
         Public Function ObterPagamentoParcelaNotaFiscal(codigoLancamento As Integer) As List(Of PagamentoParcela)
-            Throw New NotImplementedException()
+            Return _repositorio.BuscarTodosPorQuery(Of Decimal)("SELECT PA.VL_PARCELA FROM TBL_PAGAMENTOS_LANCAMENTOS_PARCELAS PA JOIN TBL_PAGAMENTOS_LANCAMENTOS P ON P.CD_PAGAMENTO = PA.CD_PAGAMENTO " &
+                                                                "WHERE P.CD_ORIGEM = ? AND P.CD_LANCAMENTO = ? ORDER BY PA.NR_PARCELA", CInt(OrigemPagamento.NotaFiscal), codigoLancamento).
+                Select(Function(valor) New PagamentoParcela With {.Valor = valor}).ToList()
         End Function
 
+        ' The form of payment with this code, or Nothing.
         Public Function ObterFormaPagamento(codigoFormaPagamento As Integer) As FormaPagamento
-            Throw New NotImplementedException()
+            Dim linha = _repositorio.BuscarPorQuery("SELECT * FROM TBL_FORMAS_PAGAMENTO WHERE CD_FORMA_PAGAMENTO = ?", codigoFormaPagamento)
+            If linha Is Nothing Then Return Nothing
+            Return New FormaPagamento With {.Descricao = CStr(linha.DS_FORMA_PAGAMENTO), .TipoPagamento = CInt(linha.NR_TIPO_PAGAMENTO),
+                                            .FormaPagamentoNfe = CInt(linha.NR_FORMA_PAGAMENTO_NFE), .VerificarParcelas = CBool(linha.X_VERIFICAR_PARCELAS)}
         End Function
 
         Public Sub AtualizarQuantidadeDeParcelas(codigoLancamento As Integer, quantidade As Integer)
-            Throw New NotImplementedException()
+            _repositorio.ExecutarComando("UPDATE TBL_NOTAS_FATURAMENTO SET NR_PARCELAS = ? WHERE CD_LANCAMENTO = ?", quantidade, codigoLancamento)
         End Sub
 
+        ' The document a payment is of: its form of payment and value. Only billing notes are fiscal documents here.
         Public Function ObterLancamento(origem As OrigemPagamento, codigoLancamento As Integer) As ILancamentoFiscal
-            Throw New NotImplementedException()
+            If origem <> OrigemPagamento.NotaFiscal Then Throw New ArgumentException("Origem de pagamento sem lançamento fiscal: " & origem.ToString())
+            Dim nota = _repositorio.BuscarPorQuery("SELECT CD_FORMA_PAGAMENTO, VL_TOTAL FROM TBL_NOTAS_FATURAMENTO WHERE CD_LANCAMENTO = ?", codigoLancamento)
+            If nota Is Nothing Then Throw New ArgumentException("Nota fiscal " & codigoLancamento & " não encontrada.")
+            Return New Entities.Faturamento.NotaFiscal.NotaFiscal With {.Codigo = codigoLancamento, .CodigoFormaPagamento = If(IsDBNull(nota.CD_FORMA_PAGAMENTO), 0, CInt(nota.CD_FORMA_PAGAMENTO)), .Valor = CDec(nota.VL_TOTAL)}
         End Function
 
         Public Function ObterLancamento(Of T)(codigoLancamento As Integer) As T
@@ -55,20 +67,27 @@ Namespace Mivorio.Empresarial.Repositorio.Financeiro
             _repositorio = repositorio
         End Sub
 
+        ' The branch's billing settings, or Nothing when it has none.
         Public Function ObterConfiguracoesFaturamento(codigoEmpresa As Integer, codigoFilial As Integer) As FaturamentoConfiguracao
-            Throw New NotImplementedException()
+            Dim linha = _repositorio.BuscarPorQuery("SELECT X_DEDUZIR_PERCENTUAL_DESCONTO_FINANCEIRO FROM TBL_NOTAS_FATURAMENTO_CONFIGURACOES WHERE CD_EMPRESA = ? AND CD_FILIAL = ?", codigoEmpresa, codigoFilial)
+            If linha Is Nothing Then Return Nothing
+            Return New FaturamentoConfiguracao With {.DeduzirPercentualDescontoFinanceiro = CBool(linha.X_DEDUZIR_PERCENTUAL_DESCONTO_FINANCEIRO)}
         End Function
 
+        ' The wallet with this code; a note without one gets a wallet without agreement.
         Public Function ObterCarteira(codigoCarteira As Integer) As Carteira
-            Throw New NotImplementedException()
+            Return New Carteira With {.CodigoConvenio = _repositorio.BuscarPorQuery(Of String)("SELECT CD_CONVENIO FROM TBL_CARTEIRAS WHERE CD_CARTEIRA = ?", codigoCarteira)}
         End Function
 
+        ' The bank agreement with this code, or Nothing.
         Public Function ObterConvenio(codigoConvenio As Integer) As Convenio
-            Throw New NotImplementedException()
+            Dim linha = _repositorio.BuscarPorQuery("SELECT NR_NOSSO_NUMERO_INI FROM TBL_CONVENIOS WHERE CD_CONVENIO = ?", codigoConvenio)
+            If linha Is Nothing Then Return Nothing
+            Return New Convenio With {.NossoNumeroIni = CStr(linha.NR_NOSSO_NUMERO_INI)}
         End Function
 
         Public Function ObterFormaPagamento(codigoFormaPagamento As Integer) As FormaPagamento
-            Throw New NotImplementedException()
+            Return New Faturamentos.FaturamentoRepositorio().ObterFormaPagamento(codigoFormaPagamento)
         End Function
 
     End Class
@@ -84,8 +103,13 @@ Namespace Mivorio.Empresarial.Repositorio.ConfiguracoesEmpresa
             _contexto = contexto
         End Sub
 
+        ' The company with this code, or Nothing.
         Public Function BuscarEmpresa(codigoEmpresa As Integer) As Empresa
-            Throw New NotImplementedException()
+            Dim linha = New DBO.RepositorioBase(_contexto.ConnectionString).BuscarPorQuery("SELECT * FROM TBL_EMPRESAS WHERE CD_EMPRESA = ?", codigoEmpresa)
+            If linha Is Nothing Then Return Nothing
+            Return New Empresa With {.Codigo = CInt(linha.CD_EMPRESA), .Nome = If(IsDBNull(linha.DS_EMPRESA), "", CStr(linha.DS_EMPRESA)),
+                                     .MetodoGerarObservacaoLeiTransparencia = CInt(linha.NR_METODO_OBSERVACAO_LEI_TRANSPARENCIA),
+                                     .PadraoLeiTransparencia = CInt(linha.NR_PADRAO_LEI_TRANSPARENCIA)}
         End Function
 
     End Class
@@ -174,8 +198,11 @@ Namespace Mivorio.Empresarial.Repositorio.Nfe.Configuracoes
             _contexto = contexto
         End Sub
 
+        ' The branch's NF-e settings, or Nothing when it has none.
         Public Function BuscarConfiguracoesNfe(codigoFilial As Integer) As ConfiguracoesNfe
-            Throw New NotImplementedException()
+            Dim linha = New DBO.RepositorioBase(_contexto.ConnectionString).BuscarPorQuery("SELECT X_RECEPCAO_NFE_EVENTOS FROM TBL_NFE_CONFIGURACOES WHERE CD_FILIAL = ?", codigoFilial)
+            If linha Is Nothing Then Return Nothing
+            Return New ConfiguracoesNfe With {.RecepcaoNfeEventos = CBool(linha.X_RECEPCAO_NFE_EVENTOS)}
         End Function
 
     End Class

@@ -20,8 +20,11 @@ Namespace Mivorio.Empresarial.Utilitarios
 
     Public Class UtilitarioTexto
 
+        ''' <summary>The text with the value ("Standard" format) after the label: in place of the one there, or appended.</summary>
         Public Shared Function AtualizarValorEmTextoDeCampoEspecifico(valor As Double, texto As String, rotulo As String) As String
-            Throw New NotImplementedException()
+            Dim campo = Text.RegularExpressions.Regex.Match(texto, Text.RegularExpressions.Regex.Escape(rotulo) & "[\d.,]*")
+            Dim novo = rotulo & Format(valor, "Standard")
+            Return If(campo.Success, texto.Remove(campo.Index, campo.Length).Insert(campo.Index, novo), texto & novo)
         End Function
 
     End Class
