@@ -186,7 +186,7 @@ Public Class FaturamentoAgrupadoServico
             CalcularImpostosCumulativos(notaFiscal.Codigo)
 
             'atualizando observação com mensagens de lei da transparencia - Impostos Totalizados
-            AtualizarObservacaoLeiTransparenciaTotalizada(notaFiscal.Codigo, notaFiscal.CodigoEntidade, notaFiscal.Observacao)
+            AtualizarObservacaoLeiTransparenciaTotalizada(notaFiscal.Codigo, notaFiscal.CodigoEntidade, If(RetornarObservacaoExistente(notaFiscal.Codigo), ""))
 
             'Gerando pagamento automaticamente
             GerarPagamentoAutomaticamente(notaFiscal.Codigo)
@@ -1873,8 +1873,8 @@ Public Class FaturamentoAgrupadoServico
                                                                   ByVal Observacao As String) As String
 
         ' Appends the approximate tax text to DS_OBS and returns the new text; otherwise it
-        ' returns Observacao unchanged. Faturar passes the note's in-memory observation, not the
-        ' value just written by the cumulative tax step, and ignores the result.
+        ' returns Observacao unchanged. Faturar passes the observation as the cumulative tax step
+        ' left it, and ignores the result.
         Dim observacaoImposto As New Text.StringBuilder
         Dim obsTransparencia As New Text.StringBuilder
         Dim tb As New ADODB.Recordset

@@ -124,6 +124,25 @@ Public Class FaturamentoAgrupadoTests
     End Sub
 
     <Fact>
+    Public Sub EmpresaDoMetodo1_AObservacaoLevaAsRetencoesEDepoisOsTributos()
+        Preparar()
+        Nota(80, 1, 0, 7, 1)
+        Executar("UPDATE TBL_EMPRESAS SET NR_METODO_OBSERVACAO_LEI_TRANSPARENCIA = 1, NR_PADRAO_LEI_TRANSPARENCIA = 2")
+        Executar("DELETE FROM TBL_ENTIDADES_CLASSIFICACAO")
+        Executar("INSERT INTO TBL_ENTIDADES_CLASSIFICACAO (CD_CLASSIFICACAO, NR_TIPO_CLASSFICACAO) VALUES (2, 1)")
+        Executar("UPDATE TBL_CLIENTES SET CD_CLASSIFICACAO = 2")
+        Executar("DELETE FROM TBL_NOTAS_FATURAMENTO_SERVICOS")
+        Executar("INSERT INTO TBL_NOTAS_FATURAMENTO_SERVICOS (CD_LANCAMENTO, VL_PIS_RETIDO, VL_ISS_RETIDO) VALUES (80, 1.5, 2)")
+        Executar("UPDATE TBL_NOTAS_FATURAMENTO SET VL_TRIBUTOS_NF = 30, NR_ALIQUOTA_TRIBUTOS_NF = 30, DS_OBS = 'Pedido 10'")
+
+        Tick()
+
+        Dim observacao = CStr(Consultar("SELECT DS_OBS FROM TBL_NOTAS_FATURAMENTO"))
+        Assert.StartsWith("Pedido 10" & Environment.NewLine & "Retenções de Impostos: ISS: R$ 2,00 PIS: R$ 1,50 COFINS: R$ 0,00", observacao)
+        Assert.EndsWith("Valor Total Retenção do Serviço: 3,50. Valor Aproximado dos Tributos R$ 30.00 (30.00%) Fonte: Propria", observacao)
+    End Sub
+
+    <Fact>
     Public Sub FalhaNoMeio_CancelaANotaEDevolveOEstoque()
         Preparar()
         Nota(60, 99, 0, 7, 3)
