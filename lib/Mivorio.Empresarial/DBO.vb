@@ -34,7 +34,7 @@ Namespace Mivorio.Empresarial.DBO
             End Try
         End Sub
 
-        Private Shared Function Comando(cn As ADODB.Connection, sql As String, parametros As Object()) As ADODB.Command
+        Friend Shared Function Comando(cn As ADODB.Connection, sql As String, ParamArray parametros As Object()) As ADODB.Command
             Dim cmd As New ADODB.Command With {.ActiveConnection = cn, .CommandText = sql}
             For i = 0 To parametros.Length - 1
                 cmd.Parameters.AddWithValue("p" & i, parametros(i))

@@ -208,11 +208,7 @@ Namespace nMivorioEmpresarial_Arquivos.Contabilizacao
         End Sub
 
         Private Function Comando(sql As String, ParamArray parametros As Object()) As ADODB.Command
-            Dim cmd As New ADODB.Command With {.ActiveConnection = _conexao, .CommandText = sql}
-            For i = 0 To parametros.Length - 1
-                cmd.Parameters.AddWithValue("p" & i, parametros(i))
-            Next
-            Return cmd
+            Return Mivorio.Empresarial.DBO.RepositorioBase.Comando(_conexao, sql, parametros)
         End Function
 
     End Class
