@@ -163,7 +163,7 @@ Partial Public Class NfeInvoiceProcessor
         xml.WriteStartElement("detPag")
         ' The fallback always writes indPag 1 and one detPag, with the launch total as vPag.
         xml.WriteElementString("indPag", 1)
-        xml.WriteElementString("tPag", Format(formaPagamento.FormaPagamentoNfe, "00"))
+        xml.WriteElementString("tPag", CInt(formaPagamento.FormaPagamentoNfe).ToString("00"))
         xml.WriteElementString("vPag", RetornarValorPagamentoAjustado(formaPagamento.FormaPagamentoNfe, lancamentoFiscal.Valor))
 
         'Dados do Cartão - NT 2015/002
@@ -227,7 +227,7 @@ Partial Public Class NfeInvoiceProcessor
 
             xml.WriteStartElement("detPag")
             xml.WriteElementString("indPag", tipoPagamento)
-            xml.WriteElementString("tPag", Format(formaPagamentoNfe, "00"))
+            xml.WriteElementString("tPag", CInt(formaPagamentoNfe).ToString("00"))
 
             If (formaPagamentoNfe = ETipoPagamentoTefNfe.Outros) Then
                 ' xPag is only written for Outros and is cut to its first 60 characters.

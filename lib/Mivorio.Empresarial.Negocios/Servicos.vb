@@ -288,7 +288,7 @@ Namespace Mivorio.Empresarial.Negocios.Faturamento
                     .Cliente = New Entities.Entidades.Entidade With {.Nome = If(IsDBNull(n.DS_NOME), "", CStr(n.DS_NOME))},
                     .ChaveEletronica = If(IsDBNull(n.NR_CHAVE_NFE), "", CStr(n.NR_CHAVE_NFE)),
                     .CodigoStatusNfeRetorno = If(IsDBNull(n.CD_STATUS_NFE_RETORNO), CType(Nothing, Integer?), CInt(n.CD_STATUS_NFE_RETORNO)),
-                    .StatusRetornoNFe = If(IsDBNull(n.DS_STATUS_NFE_RETORNO), "", CStr(n.DS_STATUS_NFE_RETORNO))}).ToList()
+                    .StatusRetornoNFe = If(IsDBNull(n.DS_STATUS_RETORNO_NFE), "", CStr(n.DS_STATUS_RETORNO_NFE))}).ToList()
         End Function
 
         Private Shared Function Inteiro(valor As Object) As Integer

@@ -37,21 +37,29 @@ Namespace Mivorio.Empresarial.Repositorio.Faturamentos
         ' The document a payment is of: its form of payment and value. Only billing notes are fiscal documents here.
         Public Function ObterLancamento(origem As OrigemPagamento, codigoLancamento As Integer) As ILancamentoFiscal
             If origem <> OrigemPagamento.NotaFiscal Then Throw New ArgumentException("Origem de pagamento sem lançamento fiscal: " & origem.ToString())
-            Dim nota = _repositorio.BuscarPorQuery("SELECT CD_FORMA_PAGAMENTO, VL_TOTAL FROM TBL_NOTAS_FATURAMENTO WHERE CD_LANCAMENTO = ?", codigoLancamento)
-            If nota Is Nothing Then Throw New ArgumentException("Nota fiscal " & codigoLancamento & " não encontrada.")
-            Return New Entities.Faturamento.NotaFiscal.NotaFiscal With {.Codigo = codigoLancamento, .CodigoFormaPagamento = If(IsDBNull(nota.CD_FORMA_PAGAMENTO), 0, CInt(nota.CD_FORMA_PAGAMENTO)), .Valor = CDec(nota.VL_TOTAL)}
+            Return ObterLancamento(Of Entities.Faturamento.NotaFiscal.NotaFiscal)(codigoLancamento)
         End Function
 
+        ' The billing note with this code: its payment and marketplace intermediary.
         Public Function ObterLancamento(Of T)(codigoLancamento As Integer) As T
-            Throw New NotImplementedException()
+            Dim nota = _repositorio.BuscarPorQuery("SELECT CD_FORMA_PAGAMENTO, VL_TOTAL, X_INTERMEDIADOR_MARKETPLACE, CD_ENTIDADE_INTERMEDIADOR FROM TBL_NOTAS_FATURAMENTO WHERE CD_LANCAMENTO = ?", codigoLancamento)
+            If nota Is Nothing Then Throw New ArgumentException("Nota fiscal " & codigoLancamento & " não encontrada.")
+            Return CType(CObj(New Entities.Faturamento.NotaFiscal.NotaFiscal With {
+                .Codigo = codigoLancamento, .CodigoFormaPagamento = If(IsDBNull(nota.CD_FORMA_PAGAMENTO), 0, CInt(nota.CD_FORMA_PAGAMENTO)), .Valor = CDec(nota.VL_TOTAL),
+                .IntermediadorMarketPlace = CBool(nota.X_INTERMEDIADOR_MARKETPLACE),
+                .CodigoEntidadeIntermediador = If(IsDBNull(nota.CD_ENTIDADE_INTERMEDIADOR), CType(Nothing, Integer?), CInt(nota.CD_ENTIDADE_INTERMEDIADOR))}), T)
         End Function
 
         Public Function BuscarEntidadeLancamento(codigoEntidade As Integer) As Entidade
-            Throw New NotImplementedException()
+            Dim linha = _repositorio.BuscarPorQuery("SELECT CD_ENTIDADE, DS_NOME, NR_CNPJCPF FROM TBL_ENTIDADES WHERE CD_ENTIDADE = ?", codigoEntidade)
+            If linha Is Nothing Then Return Nothing
+            Return New Entidade With {.Codigo = CInt(linha.CD_ENTIDADE), .Nome = CStr(linha.DS_NOME), .NumeroCPFCNPJ = If(IsDBNull(linha.NR_CNPJCPF), "", CStr(linha.NR_CNPJCPF))}
         End Function
 
+        ' The payments of the document.
         Public Function BuscarPagamentosAtivos(origem As OrigemPagamento, codigoLancamento As Integer) As List(Of Pagamento)
-            Throw New NotImplementedException()
+            Return _repositorio.BuscarTodosPorQuery("SELECT CD_FORMA_PAGAMENTO, VL_PAGAMENTO FROM TBL_PAGAMENTOS_LANCAMENTOS WHERE CD_ORIGEM = ? AND CD_LANCAMENTO = ? ORDER BY CD_PAGAMENTO", CInt(origem), codigoLancamento).
+                Select(Function(p) New Pagamento With {.CodigoFormaPagamento = CInt(p.CD_FORMA_PAGAMENTO), .Valor = CDec(p.VL_PAGAMENTO)}).ToList()
         End Function
 
     End Class

@@ -60,7 +60,13 @@ Namespace Mivorio.Empresarial.Utilitarios.Seguranca
 
         ''' <summary>The certificates of the current user's store that have this serial number.</summary>
         Public Shared Function AcharCertificado(numeroSerie As String, loja As StoreName) As X509Certificate2Collection
-            Throw New NotImplementedException()
+            Dim repositorio As New X509Store(loja, StoreLocation.CurrentUser)
+            repositorio.Open(OpenFlags.ReadOnly)
+            Try
+                Return repositorio.Certificates.Find(X509FindType.FindBySerialNumber, numeroSerie, False)
+            Finally
+                repositorio.Close()
+            End Try
         End Function
 
         ''' <summary>Lets the user pick a certificate of the current user's store; Nothing when cancelled.</summary>

@@ -65,8 +65,9 @@ Namespace ServicosExternos
             Using integracao As New IntegracaoTributaria(prefixo),
                   mercos As New MercosApi(prefixo, If(argumentos.Length > 1, argumentos(1), ""), If(argumentos.Length > 2, argumentos(2), "")),
                   bi As New ConectorBI(prefixo),
-                  cotacoes As New CotacaoMoedas(prefixo)
-                Console.WriteLine("Integração tributária em " & prefixo & "integracao/documentos/, Mercos em " & prefixo & "mercos/, BI em " & prefixo & "bi/")
+                  cotacoes As New CotacaoMoedas(prefixo),
+                  sefaz As New Sefaz(prefixo)
+                Console.WriteLine("Integração tributária em " & prefixo & "integracao/documentos/, Mercos em " & prefixo & "mercos/, BI em " & prefixo & "bi/, SEFAZ em " & prefixo & "nfe/")
                 Console.ReadLine()
             End Using
         End Sub

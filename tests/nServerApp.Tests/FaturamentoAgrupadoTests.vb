@@ -4,7 +4,7 @@ Imports Xunit
 <Collection("Programa")>
 Public Class FaturamentoAgrupadoTests
 
-    Private Shared Sub Preparar()
+    Friend Shared Sub Preparar()
         For Each tabela In {"TBL_EMPRESAS", "TBL_EMPRESAS_FILIAIS", "TBL_ENDERECO_CIDADES", "TBL_SERIES_NOTAS", "TBL_EMPRESAS_FILIAIS_SERIE_NOTAS", "TBL_LANCAMENTOS_SERIE",
                             "TBL_CLIENTES", "TBL_MATERIAIS", "TBL_CME", "TBL_MATERIAIS_KARDEX_ESTOQUE", "TBL_MATERIAIS_KARDEX_CUSTO", "TBL_MATERIAIS_ESTOQUE", "TBL_NOTAS_FATURAMENTO",
                             "TBL_NOTAS_FATURAMENTO_ITENS", "TBL_NOTAS_FATURAMENTO_MENSAGENS", "TBL_FORMAS_PAGAMENTO", "TBL_PAGAMENTOS_LANCAMENTOS", "TBL_PAGAMENTOS_LANCAMENTOS_PARCELAS",
@@ -31,13 +31,13 @@ Public Class FaturamentoAgrupadoTests
     End Sub
 
     ''' <summary>A released note of user 3 in series 3, with one item of the material, its number still to come.</summary>
-    Private Shared Sub Nota(codigo As Integer, formaPagamento As Integer, carteira As Integer, material As Integer, quantidade As Integer)
+    Friend Shared Sub Nota(codigo As Integer, formaPagamento As Integer, carteira As Integer, material As Integer, quantidade As Integer)
         Executar(String.Format("INSERT INTO TBL_NOTAS_FATURAMENTO (CD_LANCAMENTO, CD_EMPRESA, CD_FILIAL, CD_ENTIDADE, CD_USUARIO, CD_SERIE_NF, CD_FORMA_PAGAMENTO, CD_CARTEIRA, CD_STATUS, NR_DOCUMENTO, VL_TOTAL, DT_EMISSAO) " &
                                "VALUES ({0}, 1, 1, 5, 3, 3, {1}, {2}, 1, '0', 100, '{3:yyyy-MM-dd}')", codigo, formaPagamento, carteira, Today))
         Executar(String.Format("INSERT INTO TBL_NOTAS_FATURAMENTO_ITENS (CD_LANCAMENTO, CD_MATERIAL, NR_QUANTIDADE, CD_CME) VALUES ({0}, {1}, {2}, 1)", codigo, material, quantidade))
     End Sub
 
-    Private Shared Sub Tick()
+    Friend Shared Sub Tick()
         Call New Dialogos().Executar(Sub()
                                          Dim principal = PorTrasDaLicenca()
                                          Chamar(principal, "timFaturamentoAgrupado_Tick", principal.timFaturamentoAgrupado, EventArgs.Empty)
@@ -45,7 +45,7 @@ Public Class FaturamentoAgrupadoTests
                                      End Sub)
     End Sub
 
-    Private Shared Function Lista(sql As String) As List(Of String)
+    Friend Shared Function Lista(sql As String) As List(Of String)
         Conectar()
         Dim linhas As New List(Of String)
         Dim rs = CnBanco.Execute(sql)
