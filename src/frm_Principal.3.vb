@@ -80,6 +80,11 @@ Partial Public Class frm_Principal
                     Dim Tp_PDV_STANDALONE As String = ""
                     Dim QtdCaixas As String = ""
 
+                    ' The licence row's id and the installation's id, kept as stored, for the BI
+                    ' connector's tick.
+                    CodigoIdLicenca = .Fields("CD_ID").Value
+                    Nr_Id_Mivorio = .Fields("CD_ID_MIVORIO").Value & ""
+
                     If Not IsDBNull(.Fields("X_PDV").Value) Then
                         ' Only the last 4 characters of the value returned with False are compared
                         ' with "True". A result ending in "True" enables the module, and anything

@@ -20,13 +20,21 @@ Public Class ConectorBITests
         Return prefixo
     End Function
 
-    ''' <summary>One tick with the licence's id; answers the timer's interval once it is back on, or 0.</summary>
+    ''' <summary>
+    ''' One tick after Get_Personalizacao read the company's licence row (id codigoIdLicenca, installation
+    ''' 42), or found none for 0; answers the timer's interval once it is back on, or 0.
+    ''' </summary>
     Private Shared Function Tick(codigoIdLicenca As Integer) As Integer
+        Dim cripto As New Cryptografia, cnpj = cripto.clsCrypto("12345678000190", True)
+        Executar("DELETE FROM TBL_EMPRESAS")
+        Executar("INSERT INTO TBL_EMPRESAS (DS_EMPRESA, NR_CNPJCPF) VALUES ('EMPRESA', '" & cnpj & "')")
+        Executar("DELETE FROM TBL_CONFIGURACOES_PERSONALIZACAO")
+        If codigoIdLicenca <> 0 Then Executar("INSERT INTO TBL_CONFIGURACOES_PERSONALIZACAO (CD_ID, NR_CNPJCPF, CD_ID_MIVORIO) VALUES (" &
+                                              codigoIdLicenca & ", '" & cnpj & "', '" & cripto.clsCrypto("42", True) & "')")
         Dim intervalo As Integer
         Call New Dialogos().Executar(Sub()
                                          Dim principal = PorTrasDaLicenca()
-                                         principal.GetType().GetField("CodigoIdLicenca", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(principal, codigoIdLicenca)
-                                         principal.GetType().GetField("Nr_Id_Mivorio", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(principal, New Cryptografia().clsCrypto("42", True))
+                                         Chamar(principal, "Get_Personalizacao", "12345678000190")
                                          principal.timEmpBIConnector.Enabled = False
                                          Chamar(principal, "timEmpBIConnector_TickAsync", principal.timEmpBIConnector, EventArgs.Empty)
                                          Dim limite = Now.AddSeconds(If(codigoIdLicenca = 0, 2, 20))
