@@ -362,7 +362,7 @@ Partial Public Class frm_Principal
                 If Not String.IsNullOrWhiteSpace(Busca_Campo_Tabela("DT_INTERVALO_GERACAO_ARQUIVOS", "TBL_CONFIGURACOES_PADRAO_SISTEMA", "")) Then
 
                     Dim dataIntervalo As New Date
-                    dataIntervalo = Convert.ToDateTime(dataIntervalo)
+                    dataIntervalo = Convert.ToDateTime(Busca_Campo_Tabela("DT_INTERVALO_GERACAO_ARQUIVOS", "TBL_CONFIGURACOES_PADRAO_SISTEMA", ""))
 
                     Dim intervaloArquivomilissegundos As Long
 
