@@ -259,8 +259,8 @@ Public Class frmFaturamentoAgrupado
 
             servico.FaturarNotas(faturamento.ObterNotasFiscais)
 
-        Catch
-
+        Catch ex As Exception
+            Trata_Erros(ex.Message)
         Finally
             ' The grid is reloaded after every billing attempt so the Status Nfe colours show the
             ' latest returns.

@@ -68,4 +68,23 @@ Public Class FaturamentoAgrupadoTelaTests
         Assert.Equal("SERIE-XYZ;1;NFE", reaberto)
     End Sub
 
+    <Fact>
+    Public Sub Faturar_UmaFalhaAoFaturarEAvisada()
+        Preparar()
+        Dim dialogos As New Dialogos
+        dialogos.Respostas("Configuração de Faturamento Agrupado") = Sub(tela)
+                                                                           ' A released note with no company cannot be read.
+                                                                           Executar("INSERT INTO TBL_NOTAS_FATURAMENTO (CD_LANCAMENTO, CD_STATUS) VALUES (33, 1)")
+                                                                           Chamar(tela, "Button1_Click", Nothing, EventArgs.Empty)
+                                                                           tela.Close()
+                                                                       End Sub
+        dialogos.Executar(Sub()
+                              Dim principal = PorTrasDaLicenca()
+                              Chamar(principal, "btnFaturamento_Click", principal.btnFaturamento, EventArgs.Empty)
+                          End Sub)
+
+        ' One message for the billing, one for the grid reloaded after it.
+        Assert.Equal(2, dialogos.Titulos.Where(Function(titulo) titulo.Contains("OCORREU UMA FALHA")).Count())
+    End Sub
+
 End Class
