@@ -24,6 +24,7 @@ Partial Public Class NfeInvoiceProcessor
     ''' row. Any failure is logged, and updates already executed stay in the table.
     ''' </summary>
     Public Sub Ler_XML_RetornoWS_Evento(ByVal Ds_WebService As String, ByVal Ds_Resposta_WS As String, ByVal Nr_Tela_NFe As Long)
+        Dim _xmlr As XmlTextReader = Nothing
         Try
             ' Direciona o mesmo, de uma string para um arquivo, para ser manuseado pelo xmltextreader
             Dim _SW As StreamWriter = File.CreateText(RetornarCaminhoDoArquivo(Ds_WebService))
@@ -42,7 +43,7 @@ Partial Public Class NfeInvoiceProcessor
             Threading.Thread.Sleep(200)
             ' The reader opens the file just written by the code above, so the writer has to be
             ' closed before this line.
-            Dim _xmlr As XmlTextReader = New XmlTextReader(RetornarCaminhoDoArquivo(Ds_WebService))
+            _xmlr = New XmlTextReader(RetornarCaminhoDoArquivo(Ds_WebService))
             ' With no resolver, the reader does not fetch external resources named in the reply.
             _xmlr.XmlResolver = Nothing
             Dim Ds_Status_Servico As String = ""
@@ -225,7 +226,8 @@ Partial Public Class NfeInvoiceProcessor
             _xmlr.Close()
         Catch ex As Exception
             ' A failure here, for example malformed XML or a non-numeric cStat, skips the status
-            ' write, the observation update and the closing of the reader.
+            ' write and the observation update; the reader is still closed.
+            If _xmlr IsNot Nothing Then _xmlr.Close()
             _buscaLogServico.InserirLog(NOMEFORMULARIO, NOMETABELA, _codigoUsuario, _notaFiscal.Codigo, String.Format("{0}: {1}", System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message))
         End Try
     End Sub
@@ -387,6 +389,7 @@ Partial Public Class NfeInvoiceProcessor
             ' Only the schema for the nfe namespace is loaded, so elements in that namespace are
             ' checked against it.
             schemas.Add("http://www.portalfiscal.inf.br/nfe", schemaReader)
+            schemaReader.Close()
             vr = New XmlValidatingReader(xmlfile, XmlNodeType.Document, Nothing)
             vr.Schemas.Add(schemas)
             vr.ValidationType = ValidationType.Schema

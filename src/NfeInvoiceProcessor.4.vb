@@ -18,6 +18,7 @@ Partial Public Class NfeInvoiceProcessor
     ''' </summary>
     Public Sub Ler_XML_RetornoWS_3_10(Ds_WebService As String, Ds_Resposta_WS As String)
         Dim EscreverArq As StreamWriter = Nothing
+        Dim xmlLer_RetornoWS As XmlTextReader = Nothing
         Try
             Try
                 ' Each user has a separate reply file. Delete failures are ignored because
@@ -31,7 +32,6 @@ Partial Public Class NfeInvoiceProcessor
             Catch
             End Try
 
-            Dim xmlLer_RetornoWS As XmlTextReader
             Dim response_int As Integer = 0
             Dim response_string As String = ""
             Dim response_Ds_Resposta_WS As String = ""
@@ -133,9 +133,9 @@ Partial Public Class NfeInvoiceProcessor
                     End If
                     If xmlLer_RetornoWS.Name = "dhRecbto" Then
                         Ds_Protocolo = xmlLer_RetornoWS.ReadElementString("dhRecbto")
-                        ' The 'T' between date and time becomes a space so CONVERT with style
-                        ' 102 can read the value.
-                        _sResult = ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DT_PROTOCOLO_NFE = CONVERT(DATETIME, '" & Replace(Replace(Ds_Protocolo, "T", " "), "'", "''") & "', 102) WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
+                        ' Only the date and time are kept, without the time zone offset, and the 'T'
+                        ' between them becomes a space so CONVERT with style 102 can read the value.
+                        _sResult = ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DT_PROTOCOLO_NFE = CONVERT(DATETIME, '" & Replace(Replace(Mid(Ds_Protocolo, 1, 19), "T", " "), "'", "''") & "', 102) WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
                     End If
                     If xmlLer_RetornoWS.Name = "nProt" Then
                         _sResult = ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET NR_PROTOCOLO_NFE = '" & Replace(xmlLer_RetornoWS.ReadElementString("nProt"), "'", "''") & "' WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
@@ -169,7 +169,7 @@ Partial Public Class NfeInvoiceProcessor
                     End If
                     If xmlLer_RetornoWS.Name = "dhRecbto" Then
                         Ds_Protocolo = xmlLer_RetornoWS.ReadElementString("dhRecbto")
-                        _sResult = ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DT_PROTOCOLO_NFE = CONVERT(DATETIME, '" & Replace(Replace(Ds_Protocolo, "T", " "), "'", "''") & "', 102) WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
+                        _sResult = ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DT_PROTOCOLO_NFE = CONVERT(DATETIME, '" & Replace(Replace(Mid(Ds_Protocolo, 1, 19), "T", " "), "'", "''") & "', 102) WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
                     End If
                     If xmlLer_RetornoWS.Name = "nProt" Then
                         _sResult = ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET NR_PROTOCOLO_NFE = '" & Replace(xmlLer_RetornoWS.ReadElementString("nProt"), "'", "''") & "' WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
@@ -305,12 +305,14 @@ Partial Public Class NfeInvoiceProcessor
 
         Catch ex As Exception
             ' Close errors, including a writer that was never created, are swallowed so the
-            ' original error still reaches the log.
+            ' original error still reaches the log. The reader is closed too, so the next reply
+            ' can recreate the file.
             Try
                 EscreverArq.Close()
                 EscreverArq = Nothing
             Catch
             End Try
+            If xmlLer_RetornoWS IsNot Nothing Then xmlLer_RetornoWS.Close()
 
             _buscaLogServico.InserirLog(NOMEFORMULARIO, NOMETABELA, _codigoUsuario, _notaFiscal.Codigo, String.Format("{0}: {1}", System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message))
         End Try
@@ -324,6 +326,7 @@ Partial Public Class NfeInvoiceProcessor
         Try
             Dim LerArq As StreamReader = File.OpenText(My.Application.Info.DirectoryPath & "\NFe\Assinadas\" & Nr_ChaveNFE & "-nfe_sign.xml")
             Dim Ds_XML_NFe As String = LerArq.ReadToEnd
+            LerArq.Close()
             ' Keeps only the text between the first and the second "?>". With no "?>" the
             ' index fails and the error is logged.
             Ds_XML_NFe = Split(Ds_XML_NFe, "?>")(1)
@@ -343,8 +346,6 @@ Partial Public Class NfeInvoiceProcessor
             EscreverArq.Close()
 
             Dim _sResult = ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET NR_LOTE_NFE = " & Mid(Nr_ChaveNFE, 35, 42) & " WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
-
-            LerArq.Close()
         Catch ex As Exception
             _buscaLogServico.InserirLog(NOMEFORMULARIO, NOMETABELA, _codigoUsuario, _notaFiscal.Codigo, String.Format("{0}: {1}", System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message))
         End Try

@@ -96,4 +96,17 @@ Public Class NfeTests
         Assert.Equal(1, CInt(Consultar("SELECT COUNT(*) FROM TBL_LOG WHERE DS_DADOS_ATUAIS LIKE 'ValidarCertificado:%O Certificado Digital Atual Encontra-se Vencido!%Data Validade do Certificado: 01/01/2021%'")))
     End Sub
 
+    <Fact>
+    Public Sub RespostaQueFalhaNaLeitura_NaoDeixaOArquivoDeRetornoAberto()
+        Call New Dialogos().Executar(
+            Sub()
+                PorTrasDaLicenca()
+                Dim nfe As New NfeInvoiceProcessor("SP", "4.00", New Mivorio.Empresarial.Entities.Faturamento.NotaFiscal.NotaFiscal With {.Codigo = 90, .CodigoUsuario = 3, .CodigoFilial = 1})
+                nfe.Ler_XML_RetornoWS_3_10("nfeResultMsg", "<retEnviNFe><cStat>A</cStat></retEnviNFe>")
+            End Sub)
+
+        Dim descritores = Process.Start(New ProcessStartInfo("ls", "-l /proc/" & Process.GetCurrentProcess().Id & "/fd") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Assert.DoesNotContain("Retorno_WS_3.xml", descritores.StandardOutput.ReadToEnd())
+    End Sub
+
 End Class
