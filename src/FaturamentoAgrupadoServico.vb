@@ -272,6 +272,7 @@ Public Class FaturamentoAgrupadoServico
                                       & ", DT_ULTIMA_VENDA = '" & Format(notaFiscal.DataEmissao, "yyMMdd") & "' WHERE CD_ENTIDADE = " & notaFiscal.CodigoEntidade)
 
             'Inserindo observação do DIFAL nas observações da nota
+            Me._uf = Global.Mivorio.Empresarial.DBO.RepositorioBaseEmpresarial.ObterInstancia.BuscarPorQuery(Of String)("SELECT DS_UF FROM DBO.SEL_EMPRESAS_FILIAIS WHERE CD_EMPRESA = ? AND CD_FILIAL = ?", notaFiscal.CodigoEmpresa, notaFiscal.CodigoFilial)
             gerarObservacaoDIFAL(notaFiscal.CodigoEntidade, notaFiscal.Codigo)
 
             'Inserindo observação do FCP ST nas observações da nota
@@ -363,6 +364,8 @@ Public Class FaturamentoAgrupadoServico
 
                         If .RecordCount > 0 Then
                             _buscaLogServico.InserirLog(NOMEFORMULARIO, NOMETABELA, Me._codigoUsuario, Me._codigoLancamento, System.Reflection.MethodBase.GetCurrentMethod().Name & ": Atenção! Titulo já baixado pelo Financeiro! Para Cancelar Cancele a Baixa do Titulo.")
+                            .Close()
+                            TbLancamentosVenda.Close()
                             Exit Sub
                         End If
                         .Close()
@@ -411,6 +414,8 @@ Public Class FaturamentoAgrupadoServico
 
                             If .RecordCount > 0 Then
                                 _buscaLogServico.InserirLog(NOMEFORMULARIO, NOMETABELA, Me._codigoUsuario, Me._codigoLancamento, System.Reflection.MethodBase.GetCurrentMethod().Name & ": Atenção! Titulo já baixado pelo Financeiro da GNRE! Para Cancelar Cancele a Baixa do Titulo da GNRE.")
+                                .Close()
+                                TbLancamentosVenda.Close()
                                 Exit Sub
                             End If
                             .Close()
@@ -641,10 +646,12 @@ Public Class FaturamentoAgrupadoServico
 
             Return True
         Catch ex As Entities.Excecoes.TituloBaixadoExcecao
-            ' A settled title and any other failure both return False without logging, and
+            ' A settled title and any other failure both return False, logged, and
             ' CancelarLancamento stops at that point.
+            _buscaLogServico.InserirLog(NOMEFORMULARIO, NOMETABELA, Me._codigoUsuario, codigoLancamento, "ExcluirFinanceiro: " & ex.Message)
             Return False
         Catch ex As Exception
+            _buscaLogServico.InserirLog(NOMEFORMULARIO, NOMETABELA, Me._codigoUsuario, codigoLancamento, "ExcluirFinanceiro: " & ex.Message)
             Return False
         End Try
 
@@ -663,7 +670,7 @@ Public Class FaturamentoAgrupadoServico
         ' yyyyMMdd keeps text order equal to date order, so ORDER BY 1 DESC on the formatted value
         ' still picks the latest date.
         sql.AppendLine("SELECT TOP 1 FORMAT(DT_EMISSAO, 'yyyyMMdd') FROM(")
-        sql.AppendLine("SELECT TOP 1 DT_EMISSAO FROM TBL_NOTAS_FATURAMENTO")
+        sql.AppendLine("SELECT * FROM (SELECT TOP 1 DT_EMISSAO FROM TBL_NOTAS_FATURAMENTO")
         sql.AppendLine("INNER JOIN TBL_NOTAS_FATURAMENTO_ITENS")
         sql.AppendLine("ON TBL_NOTAS_FATURAMENTO.CD_LANCAMENTO = TBL_NOTAS_FATURAMENTO_ITENS.CD_LANCAMENTO")
         sql.AppendLine("INNER JOIN TBL_CME")
@@ -673,17 +680,17 @@ Public Class FaturamentoAgrupadoServico
         sql.AppendLine("AND TBL_NOTAS_FATURAMENTO.CD_STATUS = 2")
         sql.AppendLine("AND TBL_CME.X_ESTOQUE = 1")
         sql.AppendLine($"AND TBL_NOTAS_FATURAMENTO.CD_EMPRESA =  {_codigoEmpresa} AND TBL_NOTAS_FATURAMENTO.CD_FILIAL = {_codigoFilial}")
-        sql.AppendLine("ORDER BY 1 DESC")
+        sql.AppendLine("ORDER BY 1 DESC) AS NOTAS")
         sql.AppendLine("")
         sql.AppendLine("UNION ALL")
         sql.AppendLine("")
-        sql.AppendLine("SELECT TOP 1 DT_CUPOM_FISCAL AS DT_EMISSAO FROM TBL_PDV")
+        sql.AppendLine("SELECT * FROM (SELECT TOP 1 DT_CUPOM_FISCAL AS DT_EMISSAO FROM TBL_PDV")
         sql.AppendLine("INNER JOIN TBL_PDV_ITENS")
         sql.AppendLine("ON TBL_PDV.CD_PDV = TBL_PDV_ITENS.CD_PDV")
         sql.AppendLine($"WHERE TBL_PDV_ITENS.CD_MATERIAL = {codigoItem}")
         sql.AppendLine("AND TBL_PDV.CD_STATUS = 2")
         sql.AppendLine($"AND CD_EMPRESA =  {_codigoEmpresa} AND CD_FILIAL = {_codigoFilial}")
-        sql.AppendLine("ORDER BY 1 DESC) AS TABELA")
+        sql.AppendLine("ORDER BY 1 DESC) AS CUPONS) AS TABELA")
         sql.AppendLine("ORDER BY 1 DESC")
 
         Dim repositorio As New Repositorio.RepositorioBase
@@ -1806,7 +1813,7 @@ Public Class FaturamentoAgrupadoServico
     Private Sub GerarObservacaoImpostosCumulativos(ByVal codigoLancamento As Integer)
 
         Dim sql As New Text.StringBuilder
-        Dim observacaoImpostosRetidos As String = RetornarObservacaoExistente(codigoLancamento)
+        Dim observacaoImpostosRetidos As String = If(RetornarObservacaoExistente(codigoLancamento), "")
         Dim tb As New ADODB.Recordset
 
         tb.ActiveConnection = ConexaoBd.CnBanco
@@ -1847,6 +1854,7 @@ Public Class FaturamentoAgrupadoServico
             ConexaoBd.CnBanco.Execute(String.Format("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DS_OBS = '{0}' WHERE CD_LANCAMENTO = {1} ", observacaoImpostosRetidos.Trim().Replace("'", "''"), codigoLancamento))
 
         End If
+        tb.Close()
 
     End Sub
     ''' <summary>
@@ -2074,7 +2082,7 @@ Public Class FaturamentoAgrupadoServico
                 If .RecordCount > 0 Then
 
                     If Not IsDBNull(.Fields("CD_CLASSIFICACAO").Value) Then
-                        If (.Fields("NR_INDICADOR_INSC_ESTADUAL").Value = 3 OrElse .Fields("X_ENTIDADE_PUBLICA").Value = 1) Then
+                        If (If(IsDBNull(.Fields("NR_INDICADOR_INSC_ESTADUAL").Value), 0, .Fields("NR_INDICADOR_INSC_ESTADUAL").Value) = 3 OrElse .Fields("X_ENTIDADE_PUBLICA").Value = True) Then
 
                             ' The delivery address lookup runs first. When the note has no
                             ' delivery address, the entity's own UF is compared with _uf instead.
@@ -2163,7 +2171,7 @@ Public Class FaturamentoAgrupadoServico
         sql.AppendLine("FROM TBL_ENTIDADES_ENDERECO_ENTREGA")
         sql.AppendLine("INNER JOIN TBL_NOTAS_FATURAMENTO ON TBL_NOTAS_FATURAMENTO.NR_ITEM_ENDERECO_ENTREGA_NF = TBL_ENTIDADES_ENDERECO_ENTREGA.CD_ITEM")
         sql.AppendLine("INNER JOIN TBL_ENDERECO_CIDADES ON TBL_ENDERECO_CIDADES.CD_CIDADE = TBL_ENTIDADES_ENDERECO_ENTREGA.CD_CIDADE_ENTREGA")
-        sql.AppendLine($"WHERE CD_ENTIDADE = {codigoEntidade}")
+        sql.AppendLine($"WHERE TBL_ENTIDADES_ENDERECO_ENTREGA.CD_ENTIDADE = {codigoEntidade}")
         sql.AppendLine($"  AND CD_LANCAMENTO = {codigoLancamento}")
 
         Return sql.ToString()
@@ -2197,8 +2205,8 @@ Public Class FaturamentoAgrupadoServico
 #Region "NFe"
 
     ''' <summary>
-    ''' Assigned only in Gera_NFe, from DS_UF of the note's empresa and filial. Read by
-    ''' ValidaUfEnderecoEntrega and Get_Classificacao_Entidade.
+    ''' Assigned in Faturar before the DIFAL step and in Gera_NFe, from DS_UF of the note's
+    ''' empresa and filial. Read by ValidaUfEnderecoEntrega and Get_Classificacao_Entidade.
     ''' </summary>
     Dim _uf As String = String.Empty
 
@@ -2363,6 +2371,7 @@ Public Class FaturamentoAgrupadoServico
                     ConSerie = Nothing
 
                 End If
+                .Close()
 
             End With
 

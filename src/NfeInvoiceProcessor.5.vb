@@ -73,6 +73,7 @@ Partial Public Class NfeInvoiceProcessor
     ''' The result is left in Gera_Grupo_Difal_NFe; this Sub itself returns nothing.
     ''' </summary>
     Public Sub Get_Classificacao_Entidade(Cod_Entidade As String, codigoLancamento As String)
+        Dim rst As ADODB.Recordset = Nothing
         Try
             ' A non-numeric entity code exits with the flag False before any query runs.
             If Not IsNumeric(Cod_Entidade) Then
@@ -81,7 +82,6 @@ Partial Public Class NfeInvoiceProcessor
             End If
 
             Dim itemClass As String
-            Dim rst As ADODB.Recordset
             Dim strSql As String
             System.Windows.Forms.Application.DoEvents()
             itemClass = ""
@@ -100,8 +100,8 @@ Partial Public Class NfeInvoiceProcessor
                 If .RecordCount > 0 Then
                     If Not IsDBNull(.Fields("CD_CLASSIFICACAO").Value) Then
                         ' The group is considered only when NR_INDICADOR_INSC_ESTADUAL is 3 or
-                        ' X_ENTIDADE_PUBLICA is 1. Any other combination leaves the flag False.
-                        If .Fields("NR_INDICADOR_INSC_ESTADUAL").Value = 3 OrElse .Fields("X_ENTIDADE_PUBLICA").Value = 1 Then
+                        ' X_ENTIDADE_PUBLICA is set. Any other combination leaves the flag False.
+                        If If(IsDBNull(.Fields("NR_INDICADOR_INSC_ESTADUAL").Value), 0, .Fields("NR_INDICADOR_INSC_ESTADUAL").Value) = 3 OrElse .Fields("X_ENTIDADE_PUBLICA").Value = True Then
                             ' A delivery address in a state other than _uf is enough, even when
                             ' the entity's own state equals _uf. The registered state DS_UF is
                             ' compared only when that check fails.
@@ -145,6 +145,7 @@ Partial Public Class NfeInvoiceProcessor
             End With
             rst = Nothing
         Catch ex As Exception
+            If rst IsNot Nothing AndAlso rst.State = ADODB.ObjectStateEnum.adStateOpen Then rst.Close()
             _buscaLogServico.InserirLog(NOMEFORMULARIO, NOMETABELA, _codigoUsuario, _notaFiscal.Codigo, $"{MethodBase.GetCurrentMethod.Name}: {ex.Message}")
         End Try
 
@@ -176,7 +177,7 @@ Partial Public Class NfeInvoiceProcessor
         sql.AppendLine("FROM TBL_ENTIDADES_ENDERECO_ENTREGA")
         sql.AppendLine("INNER JOIN TBL_NOTAS_FATURAMENTO ON TBL_NOTAS_FATURAMENTO.NR_ITEM_ENDERECO_ENTREGA_NF = TBL_ENTIDADES_ENDERECO_ENTREGA.CD_ITEM")
         sql.AppendLine("INNER JOIN TBL_ENDERECO_CIDADES ON TBL_ENDERECO_CIDADES.CD_CIDADE = TBL_ENTIDADES_ENDERECO_ENTREGA.CD_CIDADE_ENTREGA")
-        sql.AppendLine($"WHERE CD_ENTIDADE = {codigoEntidade}")
+        sql.AppendLine($"WHERE TBL_ENTIDADES_ENDERECO_ENTREGA.CD_ENTIDADE = {codigoEntidade}")
         sql.AppendLine($"  AND CD_LANCAMENTO = {CLng(codigoLancamento)}")
 
         Return sql.ToString

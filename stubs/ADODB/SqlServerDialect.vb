@@ -7,7 +7,8 @@
 '   @@VERSION / @@IDENTITY      version() / sqlserver_identity()
 '   FORMAT(                     sqlserver_format(
 '   CONVERT(type, x[, style])   CAST(x AS type), DATETIME -> timestamp
-'   ORDER BY a, b DESC          a NULLS FIRST, b DESC NULLS LAST (SQL Server sorts NULL lowest)
+'   ORDER BY a, b DESC          a NULLS FIRST, b DESC NULLS LAST (SQL Server sorts NULL lowest);
+'                               refused, as SQL Server does, when UNION, EXCEPT or INTERSECT follows
 '   SELECT TOP n ...            SELECT ... LIMIT n, in parentheses when it is a UNION branch
 '   DBCC USEROPTIONS            SELECT * FROM sqlserver_useroptions
 '   DELETE t WHERE              DELETE FROM t WHERE
@@ -112,6 +113,9 @@ Namespace ADODB
             For Each m In found
                 Dim start = m.Index + m.Length
                 Dim e = ClauseEnd(s, start, "UNION|EXCEPT|INTERSECT|LIMIT|OFFSET|FOR|FETCH")
+                ' As SQL Server, an ORDER BY that a set operator follows at the same level is refused.
+                Dim setOp = Regex.Match(s.Substring(e), "^(UNION|EXCEPT|INTERSECT)\b", Opt)
+                If setOp.Success Then Throw New InvalidOperationException("Incorrect syntax near the keyword '" & setOp.Value.ToUpper() & "'.")
                 Dim items = SplitTopLevel(s.Substring(start, e - start), ","c).Select(
                     Function(it)
                         it = it.Trim()

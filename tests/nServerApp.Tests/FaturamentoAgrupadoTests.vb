@@ -127,19 +127,44 @@ Public Class FaturamentoAgrupadoTests
     Public Sub EmpresaDoMetodo1_AObservacaoLevaAsRetencoesEDepoisOsTributos()
         Preparar()
         Nota(80, 1, 0, 7, 1)
+        Nota(81, 1, 0, 7, 1)
         Executar("UPDATE TBL_EMPRESAS SET NR_METODO_OBSERVACAO_LEI_TRANSPARENCIA = 1, NR_PADRAO_LEI_TRANSPARENCIA = 2")
         Executar("DELETE FROM TBL_ENTIDADES_CLASSIFICACAO")
         Executar("INSERT INTO TBL_ENTIDADES_CLASSIFICACAO (CD_CLASSIFICACAO, NR_TIPO_CLASSFICACAO) VALUES (2, 1)")
         Executar("UPDATE TBL_CLIENTES SET CD_CLASSIFICACAO = 2")
         Executar("DELETE FROM TBL_NOTAS_FATURAMENTO_SERVICOS")
         Executar("INSERT INTO TBL_NOTAS_FATURAMENTO_SERVICOS (CD_LANCAMENTO, VL_PIS_RETIDO, VL_ISS_RETIDO) VALUES (80, 1.5, 2)")
-        Executar("UPDATE TBL_NOTAS_FATURAMENTO SET VL_TRIBUTOS_NF = 30, NR_ALIQUOTA_TRIBUTOS_NF = 30, DS_OBS = 'Pedido 10'")
+        Executar("UPDATE TBL_NOTAS_FATURAMENTO SET VL_TRIBUTOS_NF = 30, NR_ALIQUOTA_TRIBUTOS_NF = 30, DS_OBS = CASE CD_LANCAMENTO WHEN 80 THEN 'Pedido 10' END")
 
         Tick()
 
-        Dim observacao = CStr(Consultar("SELECT DS_OBS FROM TBL_NOTAS_FATURAMENTO"))
+        Dim observacao = CStr(Consultar("SELECT DS_OBS FROM TBL_NOTAS_FATURAMENTO WHERE CD_LANCAMENTO = 80"))
         Assert.StartsWith("Pedido 10" & Environment.NewLine & "Retenções de Impostos: ISS: R$ 2,00 PIS: R$ 1,50 COFINS: R$ 0,00", observacao)
         Assert.EndsWith("Valor Total Retenção do Serviço: 3,50. Valor Aproximado dos Tributos R$ 30.00 (30.00%) Fonte: Propria", observacao)
+        ' A note with no observation is billed too, its text starting with the retentions.
+        Assert.StartsWith("2;Retenções de Impostos: ISS: R$ 0,00", Lista("SELECT CD_STATUS, DS_OBS FROM TBL_NOTAS_FATURAMENTO WHERE CD_LANCAMENTO = 81")(0))
+    End Sub
+
+    <Fact>
+    Public Sub Difal_SoParaClienteDeOutroEstadoContribuinteOuPublico()
+        Preparar()
+        Executar("INSERT INTO TBL_ENDERECO_CIDADES (CD_CIDADE, DS_CIDADE, DS_UF) VALUES (2, 'NITEROI', 'RJ')")
+        Executar("DELETE FROM TBL_ENTIDADES_CLASSIFICACAO")
+        Executar("INSERT INTO TBL_ENTIDADES_CLASSIFICACAO (CD_CLASSIFICACAO, NR_TIPO_CLASSFICACAO, X_GERAR_GRUPO_DIFAL_NFE) VALUES (2, 1, 1)")
+        ' Client 5 is in the branch's state; client 6, a public entity of another state, has no indicator.
+        Executar("UPDATE TBL_CLIENTES SET CD_CLASSIFICACAO = 2, NR_INDICADOR_INSC_ESTADUAL = 3")
+        Executar("INSERT INTO TBL_CLIENTES (CD_CLIENTE, DS_NOME, CD_CIDADE, CD_CLASSIFICACAO, NR_INDICADOR_INSC_ESTADUAL, X_ENTIDADE_PUBLICA) VALUES (6, 'CLIENTE SEIS', 2, 2, NULL, 1)")
+        Nota(85, 1, 0, 7, 1)
+        Nota(86, 1, 0, 7, 1)
+        Executar("UPDATE TBL_NOTAS_FATURAMENTO SET CD_ENTIDADE = 6 WHERE CD_LANCAMENTO = 86")
+        Executar("UPDATE TBL_NOTAS_FATURAMENTO SET VL_ICMS_TOTAL_UF_DEST = 10, VL_ICMS_TOTAL_UF_REMET = 2")
+
+        Tick()
+
+        Dim notas = Lista("SELECT CD_STATUS, DS_OBS FROM TBL_NOTAS_FATURAMENTO ORDER BY CD_LANCAMENTO")
+        Assert.Equal("2;", notas(0))
+        Assert.StartsWith("2;Valor total do ICMS Interestadual para a UF de destino: 10.00", notas(1))
+        Assert.Contains("Valor total do ICMS Interestadual para a UF do remetente: 2.00", notas(1))
     End Sub
 
     <Fact>
