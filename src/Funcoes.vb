@@ -752,7 +752,7 @@ Module Funcoes
             ElseIf Len(Hora) = 4 Then
                 Hora = Mid(Hora, 1, 2) & ":" & Mid(Hora, 3, 2) & ":00"
             ElseIf Len(Hora) = 5 Then
-                Hora = Mid(Hora, 1, 1) & ":" & Mid(Hora, 3, 2) & ":" & Mid(Hora, 5, 1)
+                Hora = Mid(Hora, 1, 1) & ":" & Mid(Hora, 2, 2) & ":" & Mid(Hora, 4, 2)
             ElseIf Len(Hora) = 6 Then
                 Hora = Mid(Hora, 1, 2) & ":" & Mid(Hora, 3, 2) & ":" & Mid(Hora, 5, 2)
             End If
@@ -1735,7 +1735,7 @@ Module Funcoes
 
         Dim multiplicando As Decimal = valorArredondar * (10 ^ (precisao)) 'Coloca a casa decimal para fora (ex: 0.125 => 12.5)
 
-        If (multiplicando Mod 10) = 5 Then
+        If (multiplicando Mod 1) = 0.5D Then
             ArredondarValor = Format(((CDbl(multiplicando) + 0.5) / (10 ^ (precisao))), "n2")
         Else
             ArredondarValor = Format((CDbl(multiplicando) / (10 ^ precisao)), "n2")

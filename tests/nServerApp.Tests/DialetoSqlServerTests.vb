@@ -52,4 +52,15 @@ Public Class DialetoSqlServerTests
         Assert.Equal(7, CInt(tabela.Fields("CD_USUARIO").Value))
     End Sub
 
+    <Fact>
+    Public Sub FormatHoraEArredondarValor_LeemOValorDado()
+        Dim hora As New System.Windows.Forms.TextBox
+
+        Call New Dialogos().Executar(Sub() Format_Hora(hora, "93015"))
+
+        Assert.Equal("9:30:15", hora.Text)
+        Assert.Equal(1.05D, ArredondarValor(New Decimal(1050, 0, 0, False, 3), 2))
+        Assert.Equal(0.13D, ArredondarValor(0.125D, 2))
+    End Sub
+
 End Class
