@@ -339,9 +339,9 @@ FIM:
             End With
 
             If Trim(Filtro) <> "" Then
-                Sql = "SELECT " & Chave & " FROM " & Tabela & " WHERE " & Filtro & IIf(Trim(Ordem) <> "", "ORDER BY " & Ordem, "")
+                Sql = "SELECT " & Chave & " FROM " & Tabela & " WHERE " & Filtro & IIf(Trim(Ordem) <> "", " ORDER BY " & Ordem, "")
             Else
-                Sql = "SELECT " & Chave & " FROM " & Tabela & IIf(Trim(Ordem) <> "", "ORDER BY " & Ordem, "")
+                Sql = "SELECT " & Chave & " FROM " & Tabela & IIf(Trim(Ordem) <> "", " ORDER BY " & Ordem, "")
             End If
 
             With Rst_Combo
@@ -445,14 +445,17 @@ FIM:
 
         If key.GetValue("ProxyEnable") = 1 Then
 
-            Dim proxyData As String() = Split(key.GetValue("ProxyServer"), ":")
+            ' With one proxy per protocol ("http=host:port;https=host:port") the first is taken; without a port, 80.
+            Dim proxyServer As String = Split(key.GetValue("ProxyServer"), ";")(0)
+            Dim proxyData As String() = Split(Mid(proxyServer, InStr(proxyServer, "=") + 1), ":")
             Dim url As String = proxyData(0)
-            Dim port As Integer = proxyData(1)
+            Dim port As Integer = If(proxyData.Length > 1, CInt(proxyData(1)), 80)
 
             proxy = New Net.WebProxy(url, port)
 
         End If
 
+        key.Close()
         Return proxy
 
     End Function
@@ -531,7 +534,7 @@ FIM:
             Grava_Imagem_Boleto("TBL_NOTAS_FATURAMENTO", "CD_LANCAMENTO = " & Cod_Faturamento)
 
         Catch Exc As Exception
-
+            Trata_Erros(Exc.Message)
         Finally
             Rel_Relatorio.Close()
             Rel_Relatorio.Dispose()
@@ -576,7 +579,8 @@ FIM:
                 .Close()
             End With
 
-        Catch
+        Catch Exc As Exception
+            Trata_Erros(Exc.Message)
         End Try
 
     End Sub

@@ -53,6 +53,30 @@ Public Class DialetoSqlServerTests
     End Sub
 
     <Fact>
+    Public Sub BuscaCampoTabelaTop_OrdenaPelaColuna()
+        Executar("DELETE FROM TBL_LOG")
+        Executar("INSERT INTO TBL_LOG (CD_USUARIO, DS_FORMULARIO, DT_LOG) VALUES (7, 'Teste', GETDATE()), (3, 'Teste', GETDATE())")
+        Dim primeiro As String = Nothing
+        Dim dialogos As New Dialogos
+
+        dialogos.Executar(Sub() primeiro = Busca_Campo_Tabela_Top("CD_USUARIO", "DBO.TBL_LOG", "", "CD_USUARIO"))
+
+        Assert.Equal("3", primeiro)
+        Assert.Empty(dialogos.Titulos)
+    End Sub
+
+    <Fact>
+    Public Sub GravaImagemBoleto_SemConexao_AvisaAFalha()
+        Conectar()
+        CnBanco.Close()
+        Dim dialogos As New Dialogos
+
+        dialogos.Executar(Sub() Grava_Imagem_Boleto("TBL_NOTAS_FATURAMENTO", "CD_LANCAMENTO = 1"))
+
+        Assert.True(dialogos.Contem("OCORREU UMA FALHA"))
+    End Sub
+
+    <Fact>
     Public Sub FormatHoraEArredondarValor_LeemOValorDado()
         Dim hora As New System.Windows.Forms.TextBox
 
@@ -61,6 +85,21 @@ Public Class DialetoSqlServerTests
         Assert.Equal("9:30:15", hora.Text)
         Assert.Equal(1.05D, ArredondarValor(New Decimal(1050, 0, 0, False, 3), 2))
         Assert.Equal(0.13D, ArredondarValor(0.125D, 2))
+    End Sub
+
+    <Fact>
+    Public Sub GetProxy_SemPortaOuUmPorProtocolo()
+        Dim chave = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Internet Settings")
+        Try
+            chave.SetValue("ProxyEnable", 1)
+            chave.SetValue("ProxyServer", "proxy.local")
+            Assert.Equal(New Uri("http://proxy.local:80/"), Get_Proxy().Address)
+            chave.SetValue("ProxyServer", "http=proxy.local:3128;https=proxy.local:3129")
+            Assert.Equal(New Uri("http://proxy.local:3128/"), Get_Proxy().Address)
+        Finally
+            chave.DeleteValue("ProxyEnable")
+            chave.DeleteValue("ProxyServer")
+        End Try
     End Sub
 
 End Class
