@@ -373,10 +373,12 @@ Module Funcoes
             ' RETORNO NORMAL
             ''''''''''''''''''''''''''''''''''''''''''
             If Rst.Fields("TOTAL").Value = 0 Then
+                Rst.Close()
                 Busca_RecordCount = False
                 Exit Function
             End If
 
+            Rst.Close()
             Busca_RecordCount = True
 
         Catch ex As Exception
@@ -1434,7 +1436,7 @@ Module Funcoes
                 Case 20 To 99
                     Dim tens = {"Vinte", "Trinta", "Quarenta", "Cinquenta", "Sessenta", "Setenta", "Oitenta", "Noventa"}
                     If number Mod 10 = 0 Then
-                        Return tens(CInt((number \ 10) - 2))
+                        Return tens(CInt((number \ 10) - 2)) & " "
                     Else
                         Return tens(CInt((number \ 10) - 2)) & " e " & getInteger(number Mod 10)
                     End If
@@ -1976,6 +1978,7 @@ Module Funcoes
 
         Catch ex As Exception
 
+            Trata_Erros(ex.Message)
             Return dtsRetorno
 
         End Try

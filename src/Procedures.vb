@@ -243,12 +243,14 @@ Module Procedures
                 Sql = String.Empty
                 If .RecordCount > 0 Then
                     If IsDBNull(.Fields(Chave).Value) = False Then
-                        Return .Fields(Chave).Value
+                        Dim valor As String = .Fields(Chave).Value
+                        .Close()
+                        Return valor
                     Else
                         GoTo FIM
                     End If
                 Else
-                    Return ""
+                    GoTo FIM
                 End If
 FIM:
                 .Close()
@@ -350,12 +352,14 @@ FIM:
                 If .RecordCount > 0 Then
 
                     If IsDBNull(.Fields(Chave).Value) = False Then
-                        Return .Fields(Chave).Value
+                        Dim valor As String = .Fields(Chave).Value
+                        .Close()
+                        Return valor
                     Else
                         GoTo FIM
                     End If
                 Else
-                    Return ""
+                    GoTo FIM
                 End If
 FIM:
                 .Close()
