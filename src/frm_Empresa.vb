@@ -45,6 +45,9 @@ Public Class frm_Empresa
                 xNrCNPJ = X_CPF.ToString
             Else
                 Provider_Erro(frm_Principal.ErrorProvider, txt_NrCNPJ, "O Número do CNPJ/CPF é Inválido.")
+                MsgBox("Existem Campos que ainda não Foram Válidados. Favor Corrigir!", MsgBoxStyle.Critical, My.Application.Info.Title)
+                Seta_Foco_Erro(frm_Principal.ErrorProvider, Me)
+                Exit Sub
             End If
             With Rst_
                 .ActiveConnection = CnBanco
@@ -73,6 +76,7 @@ Public Class frm_Empresa
                      "DT_ATUALIZACAO = GETDATE() " & _
                      "WHERE CD_EMPRESA = " & CLng(lbl_Cod.Text))
                 End If
+                .Close()
             End With
 
             MsgBox("Dados Atualizados com Sucesso.", MsgBoxStyle.Information, My.Application.Info.Title)
@@ -143,6 +147,7 @@ Public Class frm_Empresa
                     txt_Empresa.Text = "NOME DA EMPRESA A LICENCIAR"
                     txt_NrCNPJ.Text = frm_Licenciamento.txt_NrCNPJ.Text
                 End If
+                .Close()
             End With
             Rst_ = Nothing
             frm_Principal.st_Menu.Text = "Pronto."

@@ -41,8 +41,10 @@ Public Class LicencaTests
         Assert.Equal(1, Contar("TBL_LOG WHERE DS_DADOS_ATUAIS LIKE 'Não foi Possível Obter a Licença%'"))
     End Sub
 
-    <Fact>
-    Public Sub CadastroDeEmpresa_SemCnpj_SinalizaENaoGrava()
+    <Theory>
+    <InlineData("")>
+    <InlineData("1234567890")>
+    Public Sub CadastroDeEmpresa_SemCnpjOuComCnpjInvalido_SinalizaENaoGrava(cnpj As String)
         Limpar()
         Conectar()
         Dim erro As String = Nothing
@@ -51,7 +53,7 @@ Public Class LicencaTests
                                          Dim empresa = Global.nServerApp.My.MyProject.Forms.frm_Empresa
                                          empresa.Show()
                                          empresa.txt_Empresa.Text = "EMPRESA TESTE"
-                                         empresa.txt_NrCNPJ.Text = ""
+                                         empresa.txt_NrCNPJ.Text = cnpj
                                          empresa.Button1.PerformClick()
                                          erro = Global.nServerApp.My.MyProject.Forms.frm_Principal.ErrorProvider.GetError(empresa.txt_NrCNPJ)
                                      End Sub)
