@@ -58,9 +58,10 @@ Public Class frm_Login_Configuracao
                 ' Cria Arquivo
                 '------------------------------------------------------------------------------------------------
                 If File.Exists(My.Application.Info.DirectoryPath & "\conexao_gerenciador.xml") = False Then
-                    ' The file is only built from scratch when it is absent. Once it exists, only
-                    ' the element for the selected server is updated and no new connection element
-                    ' is added.
+                    ' The file is only built from scratch when it is absent. Once it exists, the
+                    ' element for the connection name is updated, or added when there is none.
+                    ' A name that can't be an element name stops here, before the file is made.
+                    XmlConvert.VerifyName("conection_" & txt_Conexao.Text)
                     Dim Arquivo As StreamWriter = File.CreateText(My.Application.Info.DirectoryPath & "\conexao_gerenciador.xml")
                     Arquivo.WriteLine("<?xml version=""1.0"" encoding=""utf-8""?>")
                     Arquivo.WriteLine("<config>")
@@ -68,12 +69,12 @@ Public Class frm_Login_Configuracao
                     ' txt_Conexao_KeyPress rejects spaces. For example, "Loja1" is saved as
                     ' <conection_Loja1>.
                     Arquivo.WriteLine("<conection_" & txt_Conexao.Text & ">")
-                    Arquivo.WriteLine("<ip>" & txt_IP.Text & "</ip>")
-                    Arquivo.WriteLine("<bd>" & txt_Database.Text & "</bd>")
-                    Arquivo.WriteLine("<user>" & txt_Usuario.Text & "</user>")
+                    Arquivo.WriteLine("<ip>" & Security.SecurityElement.Escape(txt_IP.Text) & "</ip>")
+                    Arquivo.WriteLine("<bd>" & Security.SecurityElement.Escape(txt_Database.Text) & "</bd>")
+                    Arquivo.WriteLine("<user>" & Security.SecurityElement.Escape(txt_Usuario.Text) & "</user>")
                     ' The password is encrypted here and in the update branch, so the file never
                     ' holds it in the form that was typed.
-                    Arquivo.WriteLine("<password>" & lvLerCriptografa.clsCrypto(txt_Senha.Text, True) & "</password>")
+                    Arquivo.WriteLine("<password>" & Security.SecurityElement.Escape(lvLerCriptografa.clsCrypto(txt_Senha.Text, True)) & "</password>")
                     Arquivo.WriteLine("</conection_" & txt_Conexao.Text & ">")
                     Arquivo.WriteLine("</config>")
                     Arquivo.Close()
@@ -90,11 +91,17 @@ Public Class frm_Login_Configuracao
 
                     objXML.Load(lvArquivoXML)
 
-                    ' The element is looked up by the server name on frm_Principal, not by
-                    ' txt_Conexao, so editing the connection name here never renames the saved
-                    ' element. If no element matches, nothing is written and the dialog still
-                    ' closes.
-                    lvNo = objXML.SelectSingleNode("//conection_" & frm_Principal.txt_Servidor.Text)
+                    ' The element is looked up by txt_Conexao, so editing the connection name
+                    ' here never renames the saved element: a name with no element gets a new
+                    ' one, with the children in the create branch's order.
+                    lvNo = objXML.SelectSingleNode("//conection_" & txt_Conexao.Text)
+
+                    If lvNo Is Nothing Then
+                        lvNo = objXML.DocumentElement.AppendChild(objXML.CreateElement("conection_" & txt_Conexao.Text))
+                        For Each lvFilho In {"ip", "bd", "user", "password"}
+                            lvNo.AppendChild(objXML.CreateElement(lvFilho))
+                        Next
+                    End If
 
                     If Not lvNo Is Nothing Then
 

@@ -40,6 +40,42 @@ Public Class ConexaoTests
     End Sub
 
     <Fact>
+    Public Sub Gravar_ComOArquivoExistente_AcrescentaANovaConexao()
+        GravarArquivoConexao()
+
+        Call New Dialogos().Executar(Sub()
+                                         Global.nServerApp.My.MyProject.Forms.frm_Principal.txt_Servidor.Text = "LOCAL"
+                                         Dim dialogo = Global.nServerApp.My.MyProject.Forms.frm_Login_Configuracao
+                                         dialogo.Show()
+                                         Preencher(dialogo, "10.0.0.2", Senha)
+                                         dialogo.txt_Conexao.Text = "LOJA2"
+                                         dialogo.cmd_Gravar.PerformClick()
+                                     End Sub)
+
+        Dim xml As New XmlDocument
+        xml.Load(ArquivoConexao)
+        Assert.Equal(Servidor, xml.SelectSingleNode("//conection_LOCAL/ip").InnerText)
+        Assert.Equal("10.0.0.2", xml.SelectSingleNode("//conection_LOJA2/ip").InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub Gravar_PrimeiraVez_ComCaracteresDeMarcacao_GravaXmlValido()
+        If File.Exists(ArquivoConexao) Then File.Delete(ArquivoConexao)
+
+        Call New Dialogos().Executar(Sub()
+                                         Dim dialogo = Global.nServerApp.My.MyProject.Forms.frm_Login_Configuracao
+                                         dialogo.Show()
+                                         Preencher(dialogo, Servidor, Senha)
+                                         dialogo.txt_Database.Text = "P&D"
+                                         dialogo.cmd_Gravar.PerformClick()
+                                     End Sub)
+
+        Dim xml As New XmlDocument
+        xml.Load(ArquivoConexao)
+        Assert.Equal("P&D", xml.SelectSingleNode("//conection_LOCAL/bd").InnerText)
+    End Sub
+
+    <Fact>
     Public Sub Gravar_ComCampoVazio_SinalizaONaoPreenchidoENaoSalva()
         If File.Exists(ArquivoConexao) Then File.Delete(ArquivoConexao)
         Dim erroIp As String = Nothing, erroSenha As String = Nothing
