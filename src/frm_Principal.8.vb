@@ -195,6 +195,8 @@ Partial Public Class frm_Principal
                                                               "                           dbo.TBL_MATERIAIS_KARDEX_ESTOQUE ON dbo.TBL_MATERIAIS_KARDEX_CUSTO.CD_ORIGEM = dbo.TBL_MATERIAIS_KARDEX_ESTOQUE.CD_ORIGEM AND" &
                                                                 "                            dbo.TBL_MATERIAIS_KARDEX_CUSTO.CD_LANCAMENTO = dbo.TBL_MATERIAIS_KARDEX_ESTOQUE.CD_LANCAMENTO AND" &
                                              "                            dbo.TBL_MATERIAIS_KARDEX_CUSTO.CD_ITEM = dbo.TBL_MATERIAIS_KARDEX_ESTOQUE.CD_ITEM AND" &
+                                             "                            dbo.TBL_MATERIAIS_KARDEX_CUSTO.CD_FILIAL = dbo.TBL_MATERIAIS_KARDEX_ESTOQUE.CD_FILIAL AND" &
+                                             "                            dbo.TBL_MATERIAIS_KARDEX_CUSTO.CD_EMPRESA = dbo.TBL_MATERIAIS_KARDEX_ESTOQUE.CD_EMPRESA AND" &
                                               "                            dbo.TBL_MATERIAIS_KARDEX_CUSTO.CD_CONTADOR <> dbo.TBL_MATERIAIS_KARDEX_ESTOQUE.CD_CONTADOR " &
                                             "WHERE      DBO.TBL_MATERIAIS_KARDEX_ESTOQUE.DT_LANCAMENTO > '" &
                                               Format(Dt_Material_Estoque_Auditado, "dd-MM-yyyy") &
@@ -217,6 +219,8 @@ Partial Public Class frm_Principal
                                                               "                           dbo.TBL_MATERIAIS_KARDEX_ESTOQUE ON dbo.TBL_MATERIAIS_KARDEX_CUSTO.CD_ORIGEM = dbo.TBL_MATERIAIS_KARDEX_ESTOQUE.CD_ORIGEM AND" &
                                                                 "                            dbo.TBL_MATERIAIS_KARDEX_CUSTO.CD_LANCAMENTO = dbo.TBL_MATERIAIS_KARDEX_ESTOQUE.CD_LANCAMENTO AND" &
                                              "                            dbo.TBL_MATERIAIS_KARDEX_CUSTO.CD_ITEM = dbo.TBL_MATERIAIS_KARDEX_ESTOQUE.CD_ITEM AND" &
+                                             "                            dbo.TBL_MATERIAIS_KARDEX_CUSTO.CD_FILIAL = dbo.TBL_MATERIAIS_KARDEX_ESTOQUE.CD_FILIAL AND" &
+                                             "                            dbo.TBL_MATERIAIS_KARDEX_CUSTO.CD_EMPRESA = dbo.TBL_MATERIAIS_KARDEX_ESTOQUE.CD_EMPRESA AND" &
                                               "                            dbo.TBL_MATERIAIS_KARDEX_CUSTO.CD_CONTADOR <> dbo.TBL_MATERIAIS_KARDEX_ESTOQUE.CD_CONTADOR " &
                                             "WHERE      DBO.TBL_MATERIAIS_KARDEX_ESTOQUE.DT_LANCAMENTO > CONVERT(DATETIME,'" &
                                               Format(Dt_Material_Estoque_Auditado, "yyyy-MM-dd") &

@@ -121,4 +121,48 @@ Public Class EstoqueTests
         Assert.Equal(0, CInt(Consultar("SELECT COUNT(*) FROM TBL_HISTORICO_ERROS")))
     End Sub
 
+    Private Shared Function Lancamento(tabela As String, filial As Integer, origem As Integer, documento As Integer, data As String, contador As Integer, saldo As Integer) As String
+        Return "INSERT INTO " & tabela & " (CD_EMPRESA, CD_FILIAL, CD_ORIGEM, CD_LANCAMENTO, CD_ITEM, CD_MATERIAL, DT_LANCAMENTO, NR_ENTRADA, NR_SAIDA, CD_CONTADOR, NR_SALDO) " &
+               "VALUES (1, " & filial & ", " & origem & ", " & documento & ", 1, 7, '" & data & "', 0, 0, " & contador & ", " & saldo & ")"
+    End Function
+
+    ''' <summary>
+    ''' Branch 1's ledgers numbered 1, 2, 3 in both (an opening row of 30 November, then the two
+    ''' documents by a tick), changed by the given SQL, then audited from the queue with the cut-off
+    ''' on 30 November.
+    ''' </summary>
+    Private Shared Sub Auditar(ParamArray alteracoes As String())
+        Limpar()
+        Executar("DELETE FROM TMP_MATERIAIS_MANUTENCAO_ESTOQUE_AUDITADO")
+        Enfileirar(1, 10, "2026-12-01")
+        Enfileirar(41, 20, "2026-12-02")
+        Dim iniciais = {"UPDATE TBL_MATERIAIS_KARDEX_ESTOQUE SET CD_CONTADOR = CD_CONTADOR + 1", "UPDATE TBL_MATERIAIS_KARDEX_CUSTO SET CD_CONTADOR = CD_CONTADOR + 1",
+                        Lancamento("TBL_MATERIAIS_KARDEX_ESTOQUE", 1, 99, 1, "2026-11-30", 1, 0), Lancamento("TBL_MATERIAIS_KARDEX_CUSTO", 1, 99, 1, "2026-11-30", 1, 0),
+                        "INSERT INTO TMP_MATERIAIS_MANUTENCAO_ESTOQUE_AUDITADO (CD_MATERIAL, CD_FILIAL, X_EXECUTOU_AUDITORIA) VALUES (7, 1, 1)"}
+
+        Call New Dialogos().Executar(Sub()
+                                         Dim principal = PorTrasDaLicenca()
+                                         Chamar(principal, "Verifica_DateFormat")
+                                         Tick(principal)
+                                         For Each alteracao In iniciais.Concat(alteracoes)
+                                             Executar(alteracao)
+                                         Next
+                                         X_Material_Estoque_Auditado = 1
+                                         Dt_Material_Estoque_Auditado = #11/30/2026#
+                                         Chamar(principal, "Verifica_Estoque_Kardex", CnBanco)
+                                     End Sub)
+    End Sub
+
+    Private Shared Function Contadores(tabela As String) As String
+        Return CStr(Consultar("SELECT string_agg(CD_ORIGEM || ':' || CD_CONTADOR, ' ' ORDER BY DT_LANCAMENTO) FROM " & tabela & " WHERE CD_FILIAL = 1"))
+    End Function
+
+    <Fact>
+    Public Sub Auditoria_LivrosIguaisNaFilial_NaoMudamPorOutraFilialDeMesmoLancamento()
+        Auditar(Lancamento("TBL_MATERIAIS_KARDEX_ESTOQUE", 2, 1, 10, "2026-12-01", 5, 10), Lancamento("TBL_MATERIAIS_KARDEX_CUSTO", 2, 1, 10, "2026-12-01", 5, 10))
+
+        Assert.Equal("99:1 1:2 41:3", Contadores("TBL_MATERIAIS_KARDEX_ESTOQUE"))
+        Assert.Equal("99:1 1:2 41:3", Contadores("TBL_MATERIAIS_KARDEX_CUSTO"))
+    End Sub
+
 End Class
