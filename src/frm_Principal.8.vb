@@ -426,14 +426,14 @@ Partial Public Class frm_Principal
                                                 Application.DoEvents()
 
                                                 If Ds_DateFormat = "dmy" Then
-                                                    ' Matches stock entries dated exactly on
-                                                    ' Dt_Material_Estoque_Auditado. A lower counter
+                                                    ' The same lookup on the stock ledger, for the
+                                                    ' date of the row being audited. A lower counter
                                                     ' found there also lowers Nr_CD_Contador_OK.
                                                     sSQL = "SELECT TOP 1  CD_CONTADOR  FROM TBL_MATERIAIS_KARDEX_ESTOQUE  " &
                                                             "WHERE CD_MATERIAL = " & rsEstoqueAuditoria.Fields("CD_MATERIAL").Value &
                                                             "  AND CD_FILIAL = " & rsEstoqueAuditoria.Fields("CD_FILIAL").Value &
                                                             " AND CD_EMPRESA = " & rsEstoqueAuditoria.Fields("CD_EMPRESA").Value &
-                                                            " AND DT_LANCAMENTO = '" & Format(Dt_Material_Estoque_Auditado, "dd-MM-yyyy") &
+                                                            " AND DT_LANCAMENTO = '" & Format(rsEstoqueAuditoria.Fields("DT_LANCAMENTO").Value, "dd-MM-yyyy") &
                                                             "'  ORDER BY CD_CONTADOR"
                                                 Else
                                                     sSQL = "SELECT TOP 1  CD_CONTADOR  FROM TBL_MATERIAIS_KARDEX_ESTOQUE  " &
@@ -441,7 +441,7 @@ Partial Public Class frm_Principal
                                                             "  AND CD_FILIAL = " & rsEstoqueAuditoria.Fields("CD_FILIAL").Value &
                                                             " AND CD_EMPRESA = " & rsEstoqueAuditoria.Fields("CD_EMPRESA").Value &
                                                             " AND DT_LANCAMENTO = CONVERT(DATETIME,'" &
-                                                            Format(Dt_Material_Estoque_Auditado, "yyyy-MM-dd") &
+                                                            Format(rsEstoqueAuditoria.Fields("DT_LANCAMENTO").Value, "yyyy-MM-dd") &
                                                             "', 102) " &
                                                             " ORDER BY CD_CONTADOR"
                                                 End If

@@ -165,4 +165,12 @@ Public Class EstoqueTests
         Assert.Equal("99:1 1:2 41:3", Contadores("TBL_MATERIAIS_KARDEX_CUSTO"))
     End Sub
 
+    <Fact>
+    Public Sub Auditoria_ContadorDiferenteNoUltimoDia_MantemOsContadoresDosDiasAnteriores()
+        Auditar("UPDATE TBL_MATERIAIS_KARDEX_CUSTO SET CD_CONTADOR = 4 WHERE CD_ORIGEM = 41")
+
+        Assert.StartsWith("99:1 1:2 ", Contadores("TBL_MATERIAIS_KARDEX_ESTOQUE"))
+        Assert.StartsWith("99:1 1:2 ", Contadores("TBL_MATERIAIS_KARDEX_CUSTO"))
+    End Sub
+
 End Class
