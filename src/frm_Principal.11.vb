@@ -256,7 +256,7 @@ Partial Public Class frm_Principal
 
                     ' Selects the still-pending rows of one entry and item. There may be several,
                     ' and each gets the next counter.
-                    Sql = "SELECT CD_ORIGEM, CD_LANCAMENTO, CD_ITEM, CD_CONTADOR, DT_LANCAMENTO, NR_ENTRADA, NR_SAIDA, NR_SALDO, NR_ANTERIOR, X_ESTOQUE " &
+                    Sql = "SELECT CD_ID, CD_ORIGEM, CD_LANCAMENTO, CD_ITEM, CD_CONTADOR, DT_LANCAMENTO, NR_ENTRADA, NR_SAIDA, NR_SALDO, NR_ANTERIOR, X_ESTOQUE " &
                     "FROM DBO.TBL_MATERIAIS_KARDEX_ESTOQUE WITH (NOLOCK) " &
                     "WHERE CD_CONTADOR IS NULL AND " &
                     " (CD_ORIGEM = " & Cd_Origem & ")" &
@@ -315,7 +315,7 @@ Partial Public Class frm_Principal
                             Application.DoEvents()
                             ' Doubles convert to text with the current culture, so a decimal comma
                             ' is swapped for a dot to keep the SQL valid: 12,5 becomes 12.5.
-                            conexaoBanco.Execute("UPDATE DBO.TBL_MATERIAIS_KARDEX_ESTOQUE SET CD_CONTADOR = " & Nr_Contador_Inicio + Nr_Contador_Calculado & ", NR_ANTERIOR = " & Replace(Nr_Saldo_Anterior, ",", ".") & ", NR_SAIDA = " & Replace(Nr_Saldo_Atual, ",", ".") & ", NR_SALDO = " & Replace(Nr_Saldo_Calculado, ",", ".") & " WHERE (CD_ORIGEM = " & Cod_Origem & ") AND (CD_LANCAMENTO = " & .Fields("CD_LANCAMENTO").Value & ") AND (CD_ITEM = " & .Fields("CD_ITEM").Value & ") AND (CD_MATERIAL = " & Cd_Material & ")")
+                            conexaoBanco.Execute("UPDATE DBO.TBL_MATERIAIS_KARDEX_ESTOQUE SET CD_CONTADOR = " & Nr_Contador_Inicio + Nr_Contador_Calculado & ", NR_ANTERIOR = " & Replace(Nr_Saldo_Anterior, ",", ".") & ", NR_SAIDA = " & Replace(Nr_Saldo_Atual, ",", ".") & ", NR_SALDO = " & Replace(Nr_Saldo_Calculado, ",", ".") & " WHERE (CD_ID = " & .Fields("CD_ID").Value & ")")
 
                             ' Each row's computed balance becomes the previous balance of the next
                             ' row.

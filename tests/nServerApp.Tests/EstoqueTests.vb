@@ -173,4 +173,11 @@ Public Class EstoqueTests
         Assert.StartsWith("99:1 1:2 ", Contadores("TBL_MATERIAIS_KARDEX_CUSTO"))
     End Sub
 
+    <Fact>
+    Public Sub Auditoria_RenumeraALinhaDaFilial_NaoAMesmaLinhaDeOutraFilial()
+        Auditar("UPDATE TBL_MATERIAIS_KARDEX_CUSTO SET CD_CONTADOR = 4 WHERE CD_ORIGEM = 41", Lancamento("TBL_MATERIAIS_KARDEX_ESTOQUE", 2, 41, 20, "2026-12-02", 7, 99))
+
+        Assert.Equal("7:99", CStr(Consultar("SELECT CD_CONTADOR || ':' || NR_SALDO::integer FROM TBL_MATERIAIS_KARDEX_ESTOQUE WHERE CD_FILIAL = 2")))
+    End Sub
+
 End Class
