@@ -101,8 +101,8 @@ Partial Public Class frm_Principal
                     ' lookup after the With block needs it once the recordset has moved to EOF.
                     CD_LANCAMENTO = .Fields("CD_LANCAMENTO").Value
                     cd_origem = .Fields("CD_ORIGEM").Value
-                    cd_material_auditado = CStr(Cd_Material)
-                    cd_filial_auditada = CStr(Cd_FilialEstoque)
+                    cd_material_auditado = CStr(.Fields("CD_MATERIAL").Value)
+                    cd_filial_auditada = CStr(.Fields("CD_FILIAL").Value)
                     Do Until .EOF
 
                         MudarLabeMenu("AUDITANDO MATERIAL: " & .Fields("CD_MATERIAL").Value & " - FILIAL: " & .Fields("CD_FILIAL").Value)
