@@ -45,9 +45,9 @@ Partial Public Class frm_Principal
         cn.CursorLocation = CursorLocationEnum.adUseClient
         cn.ConnectionString = ConexaoBd.CnBanco.ConnectionString
 
-        cn.Open()
-
         Try
+
+            cn.Open()
 
             MudarLabelProcesso("")
             Application.DoEvents()

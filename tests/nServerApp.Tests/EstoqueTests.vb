@@ -123,6 +123,21 @@ Public Class EstoqueTests
         Assert.Equal(0, CInt(Consultar("SELECT COUNT(*) FROM TBL_HISTORICO_ERROS")))
     End Sub
 
+    <Fact>
+    Public Sub ConexaoQueNaoAbreNumTick_NaoTravaOsTicksSeguintes()
+        Limpar()
+        Enfileirar(1, 10, "2026-12-01")
+        Dim conexao As String = Nothing
+
+        Processar(Sub(principal)
+                      conexao = CnBanco.ConnectionString
+                      CnBanco.ConnectionString = conexao.Replace(Senha, "errada")
+                  End Sub,
+                  Sub(principal) CnBanco.ConnectionString = conexao)
+
+        Assert.Equal("1:1:10", Livro("TBL_MATERIAIS_KARDEX_ESTOQUE"))
+    End Sub
+
     Private Shared Function Lancamento(tabela As String, filial As Integer, origem As Integer, documento As Integer, data As String, contador As Integer, saldo As Integer) As String
         Return "INSERT INTO " & tabela & " (CD_EMPRESA, CD_FILIAL, CD_ORIGEM, CD_LANCAMENTO, CD_ITEM, CD_MATERIAL, DT_LANCAMENTO, NR_ENTRADA, NR_SAIDA, CD_CONTADOR, NR_SALDO) " &
                "VALUES (1, " & filial & ", " & origem & ", " & documento & ", 1, 7, '" & data & "', 0, 0, " & contador & ", " & saldo & ")"
