@@ -107,7 +107,12 @@ Partial Public Class frm_Principal
         _processoCartaCobranca = Task.Run(AddressOf RunAutomaticCollectionLetter)
 
         ' _diaAtual takes the run's result, and later ticks compare it with today's day of month.
-        _diaAtual = Await _processoCartaCobranca
+        ' A failed run is logged and leaves _diaAtual as it was.
+        Try
+            _diaAtual = Await _processoCartaCobranca
+        Catch ex As Exception
+            InserirLogErroBanco("Server App - Carta Cobrança Automática", "NULL", ex, NameOf(timCartaCobrancaAutomatica_Tick))
+        End Try
 
     End Sub
 
