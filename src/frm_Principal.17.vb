@@ -44,7 +44,7 @@ Partial Public Class frm_Principal
             Await _processamentoPedidosApiEmpresarialServico.AtualizarPedidosAsync(pedidosProcessados, pedidosNaoProcessados)
 
         Catch ex As Exception
-            InserirLogErroBanco("Server App - Impostos Pedido API Empresarial", "NULL", ex, Reflection.MethodInfo.GetCurrentMethod.Name)
+            InserirLogErroBanco("Server App - Impostos Pedido API Empresarial", "NULL", ex, NameOf(CalcularImpostosPedidosApiEmpresarial))
             MudarLabeMenu($"Ocorreu Erro. Verifique o Arquivo de Log. {ex.Message}")
         End Try
     End Function
@@ -79,7 +79,7 @@ Partial Public Class frm_Principal
                     ' Leaves only the retry loop, so the next order starts at try one.
                     Exit For
                 Catch ex As Exception
-                    InserirLogErroBanco("Server App - Impostos Pedido API Empresarial", CStr(pedidoDto.CodigoPedido), ex, Reflection.MethodInfo.GetCurrentMethod.Name)
+                    InserirLogErroBanco("Server App - Impostos Pedido API Empresarial", CStr(pedidoDto.CodigoPedido), ex, NameOf(CalcularImpostosPedidoApiEmpresarial))
                     MudarLabeMenu($"Ocorreu Erro. Verifique o Arquivo de Log. {ex.Message}")
                     ' No pause after the last failed try; the order simply stays unprocessed.
                     If tentativa = quantidadeTentativas Then

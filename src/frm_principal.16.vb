@@ -241,7 +241,7 @@ Partial Public Class frm_Principal
 
                     ' Single quotes are removed from the message because it is placed inside a SQL
                     ' string literal.
-                    cn.Execute("INSERT INTO DBO.TBL_HISTORICO_ERROS(CD_USUARIO, DS_FORM, DS_ERRO, DS_ERRO_ADICIONAL) VALUES (0, 'Server App - Pesquisa Estoque', '" & Replace(erro.Message, "'", "") & " - Natureza do Evento: " & System.Reflection.MethodInfo.GetCurrentMethod.Name & "','')")
+                    cn.Execute("INSERT INTO DBO.TBL_HISTORICO_ERROS(CD_USUARIO, DS_FORM, DS_ERRO, DS_ERRO_ADICIONAL) VALUES (0, 'Server App - Pesquisa Estoque', '" & Replace(erro.Message, "'", "") & " - Natureza do Evento: " & NameOf(Atualiza_Estoque) & "','')")
                     MudarLabeMenu("Ocorreu Erro. Verifique o Arquivo de Log. " & erro.Message)
 
                     If Nr_Tentativas > 5 Then
