@@ -104,6 +104,7 @@ Partial Public Class frm_Principal
             If File.Exists(My.Application.Info.DirectoryPath & "\conexao_gerenciador.xml") = False Then
 
                 MsgBox("O Arquivo de Conexão não foi Configurado.", MsgBoxStyle.Critical, My.Application.Info.Title)
+                X_Fechar = True
                 Application.Exit()
 
                 ' Application.Exit returns to the caller, so Exit Sub is what stops the rest of
