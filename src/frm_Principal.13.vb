@@ -529,7 +529,7 @@ Partial Public Class frm_Principal
             ' "Pronto.", meaning a run is still in progress.
             If Nr_Computador = Ds_Licenca And Ds_Database = txt_Database.Text And X_Empresa_Licenciada = True And st_Menu.Text <> "Pronto." Then
 
-                If MsgBox("Atualização em Andamento." & Chr(13) & "Confirma Fechar o Servidor de Aplicação?", MsgBoxStyle.Question + MsgBoxStyle.YesNoCancel + MsgBoxStyle.DefaultButton2, My.Application.Info.Title) = MsgBoxResult.No Then
+                If MsgBox("Atualização em Andamento." & Chr(13) & "Confirma Fechar o Servidor de Aplicação?", MsgBoxStyle.Question + MsgBoxStyle.YesNoCancel + MsgBoxStyle.DefaultButton2, My.Application.Info.Title) <> MsgBoxResult.Yes Then
 
                     Exit Sub
 

@@ -88,20 +88,26 @@ Public Class JanelaPrincipalTests
         GravarArquivoConexao()
         Executar("DELETE FROM TBL_CONFIGURACOES_SERVER_APP")
         Executar("INSERT INTO TBL_CONFIGURACOES_SERVER_APP (X_SERVER_ATIVO) VALUES ('" & Cripto.clsCrypto("1", True) & "')")
-        Dim cancelouPeloX, fechouPeloX, fechouPeloBotao As Boolean
+        Dim cancelouPeloX, fechouPeloX, fechouNoCancelar, fechouPeloBotao As Boolean
+        Dim dialogos As New Dialogos
 
-        Call New Dialogos().Executar(Sub()
-                                         Dim principal = PorTrasDaLicenca()
-                                         Dim peloX As New FormClosingEventArgs(CloseReason.UserClosing, False)
-                                         Chamar(principal, "frm_Principal_FormClosing", principal, peloX)
-                                         cancelouPeloX = peloX.Cancel
-                                         fechouPeloX = CBool(Campo(principal, "X_Fechar"))
-                                         Chamar(principal, "btn_Fechar_Click", principal.btn_Fechar, EventArgs.Empty)
-                                         fechouPeloBotao = CBool(Campo(principal, "X_Fechar"))
-                                     End Sub)
+        dialogos.Executar(Sub()
+                              Dim principal = PorTrasDaLicenca()
+                              Dim peloX As New FormClosingEventArgs(CloseReason.UserClosing, False)
+                              Chamar(principal, "frm_Principal_FormClosing", principal, peloX)
+                              cancelouPeloX = peloX.Cancel
+                              fechouPeloX = CBool(Campo(principal, "X_Fechar"))
+                              Chamar(principal, "btn_Fechar_Click", principal.btn_Fechar, EventArgs.Empty)
+                              fechouNoCancelar = CBool(Campo(principal, "X_Fechar"))
+                              dialogos.Respostas("Servidor de Aplicação") = Sub(confirmacao) confirmacao.DialogResult = DialogResult.Yes
+                              Chamar(principal, "btn_Fechar_Click", principal.btn_Fechar, EventArgs.Empty)
+                              fechouPeloBotao = CBool(Campo(principal, "X_Fechar"))
+                          End Sub)
 
         Assert.True(cancelouPeloX)
         Assert.False(fechouPeloX)
+        Assert.Equal(2, dialogos.Titulos.Where(Function(titulo) titulo.Contains("Confirma Fechar")).Count())
+        Assert.False(fechouNoCancelar)
         Assert.True(fechouPeloBotao)
         Assert.Equal(Cripto.clsCrypto("0", True), CStr(Consultar("SELECT X_SERVER_ATIVO FROM TBL_CONFIGURACOES_SERVER_APP")))
     End Sub
