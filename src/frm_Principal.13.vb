@@ -458,7 +458,7 @@ Partial Public Class frm_Principal
 
                 timRemocaoDuplicados.Enabled = retornarValorConsulta(Of Boolean)("SELECT X_ELIMINAR_DUPLICACAO_KARDEX FROM TBL_CONFIGURACOES_SERVER_APP", False, False)
 
-                timFaturamentoAgrupado.Enabled = retornarValorConsulta(Of Boolean)("SELECT CASE CD_SERIE WHEN NULL THEN 0 ELSE 1 END FROM TBL_CONFIGURACOES_SERVER_APP", False, False)
+                timFaturamentoAgrupado.Enabled = retornarValorConsulta(Of Boolean)("SELECT CASE WHEN CD_SERIE IS NULL THEN 0 ELSE 1 END FROM TBL_CONFIGURACOES_SERVER_APP", False, False)
 
                 VerificarThreadAtualizacaoEstoque()
 
