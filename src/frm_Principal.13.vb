@@ -465,7 +465,7 @@ Partial Public Class frm_Principal
                 timProcessamentoEstoque.Enabled = True
                 timProcessamentoCalculoImpostoPedidoApi.Enabled = True
 
-                If RepositorioBaseEmpresarial.ObterInstancia.BuscarPorQuery(Of Integer)("SELECT COUNT(*) FROM TBL_CONFIGURACOES_PADRAO_SISTEMA WHERE DS_DIRETORIO_GERACAO_ARQUIVOS_DANFE IS NOT NULL OR DS_DIRETORIO_GERACAO_ARQUIVOS_DANFE <> ''") > 0 Then
+                If RepositorioBaseEmpresarial.ObterInstancia.BuscarPorQuery(Of Integer)("SELECT COUNT(*) FROM TBL_CONFIGURACOES_PADRAO_SISTEMA WHERE DS_DIRETORIO_GERACAO_ARQUIVOS_DANFE IS NOT NULL AND DS_DIRETORIO_GERACAO_ARQUIVOS_DANFE <> ''") > 0 Then
                     timExportacaoArquivos.Enabled = True
                 End If
 
