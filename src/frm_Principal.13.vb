@@ -116,24 +116,24 @@ Partial Public Class frm_Principal
                 '-----------------------------------------------
                 ' Buscando o 1º no 
                 '-----------------------------------------------
-                Dim reader As XmlTextReader = New XmlTextReader(My.Application.Info.DirectoryPath & "\conexao_gerenciador.xml")
-                ' Every element is scanned. If several start with "conection_", the last one wins.
-                While reader.Read()
+                Using reader As XmlTextReader = New XmlTextReader(My.Application.Info.DirectoryPath & "\conexao_gerenciador.xml")
+                    ' Every element is scanned. If several start with "conection_", the last one wins.
+                    While reader.Read()
 
-                    If reader.NodeType = XmlNodeType.Element Then
+                        If reader.NodeType = XmlNodeType.Element Then
 
-                        If Mid(reader.Name, 1, 10) = "conection_" Then
+                            If Mid(reader.Name, 1, 10) = "conection_" Then
 
-                            ' Drops the 10-character prefix, so an element named "conection_SRV01"
-                            ' gives "SRV01".
-                            txt_Servidor.Text = Mid(reader.Name, 11, Len(reader.Name))
+                                ' Drops the 10-character prefix, so an element named "conection_SRV01"
+                                ' gives "SRV01".
+                                txt_Servidor.Text = Mid(reader.Name, 11, Len(reader.Name))
+
+                            End If
 
                         End If
 
-                    End If
-
-                End While
-                reader.Close()
+                    End While
+                End Using
 
                 Dim doc As New XmlDocument
                 Dim node As XmlNode
