@@ -181,6 +181,8 @@ Partial Public Class frm_Principal
 
                 End If
 
+                .Close()
+
             End With
 
         Catch ex As Exception

@@ -176,6 +176,7 @@ Partial Public Class frm_Principal
 
             End If
 
+            Rst_Lctos.Close()
             Rst_Lctos = Nothing
 
         Catch ex As Exception

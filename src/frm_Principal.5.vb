@@ -210,6 +210,8 @@ Partial Public Class frm_Principal
                     End If
                 End If
 
+                .Close()
+
             End With
 
 
@@ -277,6 +279,8 @@ Partial Public Class frm_Principal
                                     "           DT_HORA_LCTO, X_OK, DT_PROCESSAMENTO) VALUES(" & Cd_Empresa & "," & Cd_Filial & ", " & Cd_Origem & ", " & Cd_Lancamento & "," & Cd_Item & ", " & _
                                     Cd_Material & " , GETDATE(), '" & Dt_Lancamento & "'  ,'" & Dt_Lancamento & "', 1,'" & Dt_Lancamento & "'  )")
                 End If
+
+                .Close()
 
             End With
 

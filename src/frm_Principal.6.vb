@@ -133,7 +133,10 @@ Partial Public Class frm_Principal
 
                     End While
                 End If
+                .Close()
             End With
+            If rs.State = 1 Then rs.Close()
+            If rsMaterial.State = 1 Then rsMaterial.Close()
         Catch ex As Exception
             ' Single quotes are stripped so the message cannot end the SQL string literal.
             conexaoBanco.Execute("INSERT INTO DBO.TBL_HISTORICO_ERROS(CD_USUARIO, DS_FORM, DS_ERRO, DS_ERRO_ADICIONAL) VALUES (0, 'Server App - Pesquisa Estoque', '" & Replace(ex.Message, "'", "") & " - Natureza do Evento: " & System.Reflection.MethodBase.GetCurrentMethod().Name & "','')")

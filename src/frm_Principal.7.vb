@@ -95,6 +95,7 @@ Partial Public Class frm_Principal
                         conexaoBanco.Execute(" UPDATE dbo.TBL_MATERIAIS_ESTOQUE_FILA SET X_OK = 1, DT_PROCESSAMENTO = GETDATE() WHERE  CD_EMPRESA = " & itens("CD_EMPRESA").Value & " AND CD_FILIAL = " & itens("CD_FILIAL").Value & " AND CD_MATERIAL = " & itens("CD_MATERIAL").Value & " AND CD_ORIGEM = " & itens("CD_ORIGEM").Value & " AND CD_LANCAMENTO = " & itens("CD_LANCAMENTO").Value & " AND CD_ID_ITEM_LANCAMENTO = " & itens("CD_ITEM").Value & " AND DT_PROCESSAMENTO IS NULL")
                     End If
 
+                    filas.Close()
                     filas = Nothing
                     Me.MudarLabeMenu("ATUALIZANDO NULOS FORA DA FILA. (<2015) ")
                     Application.DoEvents()
@@ -102,6 +103,7 @@ Partial Public Class frm_Principal
                 End While
             End If
 
+            itens.Close()
             itens = Nothing
         Catch ex As Exception
             Procedures.Trata_Erros(ex.Message)

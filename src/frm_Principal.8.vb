@@ -608,6 +608,9 @@ Partial Public Class frm_Principal
                     conexaoBanco.Execute("UPDATE dbo.TBL_CONFIGURACOES_SERVER_APP SET X_FINALIZOU_AUDITORIA = 1")
                 End If
 
+                If rsEstoqueAuditoria.State = 1 Then rsEstoqueAuditoria.Close()
+                If rsAtualEstoque.State = 1 Then rsAtualEstoque.Close()
+                RsVerifica1.Close()
                 RsVerifica1 = Nothing
 
             Catch ex As Exception

@@ -120,6 +120,8 @@ Partial Public Class frm_Principal
                     conexaoBanco.Execute("DELETE dbo.TMP_MATERIAIS_MANUTENCAO_ESTOQUE_AUDITADO WHERE X_EXECUTOU_AUDITORIA = 1 AND CD_MATERIAL = " & CStr(Cd_Material))
                 End If
 
+                .Close()
+
             End With
 
             ' This is non-empty only when a row was found above, so the warehouse recalculation
