@@ -144,11 +144,11 @@ Partial Public Class frm_Principal
     ''' <remarks></remarks>
     Private Sub Auditar_Registros_Origem(ByRef conexaoBanco As Connection)
 
+        Dim rs As New ADODB.Recordset
         Try
 
             If X_Estoque_Importacao_Dados Then Exit Sub
 
-            Dim rs As New ADODB.Recordset
             Dim Sql As String
             Dim Dt_Inicio_Apuracao_Estoque As Date
 
@@ -281,6 +281,7 @@ Partial Public Class frm_Principal
             Application.DoEvents()
 
         Catch excecao As Exception
+            If rs IsNot Nothing AndAlso rs.State = 1 Then rs.Close()
             ' Single quotes are removed from the message so it cannot end the SQL string literal.
             ' If the connection itself failed, this insert throws out of the method.
             conexaoBanco.Execute("INSERT INTO DBO.TBL_HISTORICO_ERROS(CD_USUARIO, DS_FORM, DS_ERRO, DS_ERRO_ADICIONAL) VALUES (0, 'Server App - Pesquisa Estoque', '" & Replace(excecao.Message, "'", "") & " - Natureza do Evento: " & System.Reflection.MethodBase.GetCurrentMethod.Name & "','')")

@@ -376,8 +376,8 @@ Partial Public Class frm_Principal
     ''' TBL_MATERIAIS_ESTOQUE_AUDITADO, with the audit time taken from the server clock.
     ''' </summary>
     Private Sub Salva_Material_Estoque_Auditado(ByVal Cd_Empresa As Long, ByVal Cd_Material As Long, ByVal Cd_Filial As Long)
+        Dim TbAuditados As New ADODB.Recordset
         Try
-            Dim TbAuditados As New ADODB.Recordset
             Dim Ds_Sql As String = String.Empty
             With TbAuditados
                 .ActiveConnection = ConexaoBd.CnBanco
@@ -445,6 +445,7 @@ Partial Public Class frm_Principal
             End With
             TbAuditados = Nothing
         Catch Ex As Exception
+            If TbAuditados IsNot Nothing AndAlso TbAuditados.State = 1 Then TbAuditados.Close()
             ' Errors go to TBL_HISTORICO_ERROS with user 0 and the method name. Apostrophes are
             ' removed from the message rather than doubled. If this insert fails too, the
             ' exception leaves the method.
