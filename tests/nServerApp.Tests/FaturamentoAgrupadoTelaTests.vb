@@ -17,8 +17,8 @@ Public Class FaturamentoAgrupadoTelaTests
                  "(30, 1, 1, 5, 1, '100', 50, 100, 'Autorizado'), (31, 1, 1, 5, 1, '101', 70, 204, 'Duplicidade'), (32, 1, 1, 5, 2, '102', 90, NULL, NULL)")
     End Sub
 
-    ''' <summary>Clicks btnFaturamento; the answer runs on the screen while it is open.</summary>
-    Private Shared Sub Abrir(resposta As Action(Of frmFaturamentoAgrupado))
+    ''' <summary>Clicks btnFaturamento; the answer runs on the screen while it is open. Returns the dialogs seen.</summary>
+    Private Shared Function Abrir(resposta As Action(Of frmFaturamentoAgrupado)) As Dialogos
         Dim dialogos As New Dialogos
         dialogos.Respostas("Configuração de Faturamento Agrupado") = Sub(form)
                                                                            resposta(CType(form, frmFaturamentoAgrupado))
@@ -28,7 +28,8 @@ Public Class FaturamentoAgrupadoTelaTests
                               Dim principal = PorTrasDaLicenca()
                               Chamar(principal, "btnFaturamento_Click", principal.btnFaturamento, EventArgs.Empty)
                           End Sub)
-    End Sub
+        Return dialogos
+    End Function
 
     <Fact>
     Public Sub Botao_AbreATelaComAsConfiguracoesEAsNotasLiberadas()
@@ -71,17 +72,12 @@ Public Class FaturamentoAgrupadoTelaTests
     <Fact>
     Public Sub Faturar_UmaFalhaAoFaturarEAvisada()
         Preparar()
-        Dim dialogos As New Dialogos
-        dialogos.Respostas("Configuração de Faturamento Agrupado") = Sub(tela)
-                                                                           ' A released note with no company cannot be read.
-                                                                           Executar("INSERT INTO TBL_NOTAS_FATURAMENTO (CD_LANCAMENTO, CD_STATUS) VALUES (33, 1)")
-                                                                           Chamar(tela, "Button1_Click", Nothing, EventArgs.Empty)
-                                                                           tela.Close()
-                                                                       End Sub
-        dialogos.Executar(Sub()
-                              Dim principal = PorTrasDaLicenca()
-                              Chamar(principal, "btnFaturamento_Click", principal.btnFaturamento, EventArgs.Empty)
-                          End Sub)
+
+        Dim dialogos = Abrir(Sub(tela)
+                                 ' A released note with no company cannot be read.
+                                 Executar("INSERT INTO TBL_NOTAS_FATURAMENTO (CD_LANCAMENTO, CD_STATUS) VALUES (33, 1)")
+                                 Chamar(tela, "Button1_Click", Nothing, EventArgs.Empty)
+                             End Sub)
 
         ' One message for the billing, one for the grid reloaded after it.
         Assert.Equal(2, dialogos.Titulos.Where(Function(titulo) titulo.Contains("OCORREU UMA FALHA")).Count())
