@@ -43,7 +43,7 @@ Public Class LicencaTests
 
     <Theory>
     <InlineData("")>
-    <InlineData("1234567890")>
+    <InlineData("1.234567890123")>
     Public Sub CadastroDeEmpresa_SemCnpjOuComCnpjInvalido_SinalizaENaoGrava(cnpj As String)
         Limpar()
         Conectar()
