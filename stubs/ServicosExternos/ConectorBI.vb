@@ -8,22 +8,15 @@ Imports System.Text
 Namespace ServicosExternos
 
     Public Class ConectorBI
-        Implements IDisposable
-
-        Private ReadOnly _servidor As New HttpListener
+        Inherits ServicoHttp
 
         Public ReadOnly Property Recebidos As New Dictionary(Of String, List(Of String))
 
         Public Sub New(prefixo As String)
-            _servidor.Prefixes.Add(prefixo & "bi/")
-            _servidor.Start()
-            _servidor.BeginGetContext(AddressOf Atender, Nothing)
+            Iniciar(prefixo & "bi/")
         End Sub
 
-        Private Sub Atender(resultado As IAsyncResult)
-            If Not _servidor.IsListening Then Return
-            Dim contexto = _servidor.EndGetContext(resultado)
-            _servidor.BeginGetContext(AddressOf Atender, Nothing)
+        Protected Overrides Sub Atender(contexto As HttpListenerContext)
             Dim nome = contexto.Request.Url.AbsolutePath.TrimEnd("/"c).Split("/"c).Last()
             Using leitor As New StreamReader(contexto.Request.InputStream, Encoding.UTF8)
                 SyncLock Recebidos
@@ -31,14 +24,7 @@ Namespace ServicosExternos
                     Recebidos(nome).Add(leitor.ReadToEnd())
                 End SyncLock
             End Using
-            Dim corpo = Encoding.UTF8.GetBytes("{""ok"":true}")
-            contexto.Response.ContentType = "application/json"
-            contexto.Response.OutputStream.Write(corpo, 0, corpo.Length)
-            contexto.Response.Close()
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            _servidor.Close()
+            Responder(contexto, "{""ok"":true}")
         End Sub
 
     End Class

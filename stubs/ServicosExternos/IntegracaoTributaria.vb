@@ -8,15 +8,11 @@ Imports System.Text
 Namespace ServicosExternos
 
     Public Class IntegracaoTributaria
-        Implements IDisposable
-
-        Private ReadOnly _servidor As New HttpListener
+        Inherits ServicoHttp
         Private ReadOnly _recebidos As New List(Of String)
 
         Public Sub New(prefixo As String)
-            _servidor.Prefixes.Add(prefixo & "integracao/documentos/")
-            _servidor.Start()
-            _servidor.BeginGetContext(AddressOf Atender, Nothing)
+            Iniciar(prefixo & "integracao/documentos/")
         End Sub
 
         Public ReadOnly Property Recebidos As List(Of String)
@@ -27,10 +23,7 @@ Namespace ServicosExternos
             End Get
         End Property
 
-        Private Sub Atender(resultado As IAsyncResult)
-            If Not _servidor.IsListening Then Return
-            Dim contexto = _servidor.EndGetContext(resultado)
-            _servidor.BeginGetContext(AddressOf Atender, Nothing)
+        Protected Overrides Sub Atender(contexto As HttpListenerContext)
             Dim resposta As String
             If contexto.Request.HttpMethod = "POST" Then
                 Using leitor As New StreamReader(contexto.Request.InputStream, Encoding.UTF8)
@@ -43,14 +36,7 @@ Namespace ServicosExternos
             Else
                 resposta = "[" & String.Join(",", Recebidos) & "]"
             End If
-            Dim corpo = Encoding.UTF8.GetBytes(resposta)
-            contexto.Response.ContentType = "application/json"
-            contexto.Response.OutputStream.Write(corpo, 0, corpo.Length)
-            contexto.Response.Close()
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            _servidor.Close()
+            Responder(contexto, resposta)
         End Sub
 
     End Class

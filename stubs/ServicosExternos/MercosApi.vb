@@ -9,9 +9,7 @@ Imports System.Text
 Namespace ServicosExternos
 
     Public Class MercosApi
-        Implements IDisposable
-
-        Private ReadOnly _servidor As New HttpListener
+        Inherits ServicoHttp
         Private ReadOnly _chaveAplicacao As String
         Private ReadOnly _chaveEmpresa As String
 
@@ -21,15 +19,10 @@ Namespace ServicosExternos
         Public Sub New(prefixo As String, chaveAplicacao As String, chaveEmpresa As String)
             _chaveAplicacao = chaveAplicacao
             _chaveEmpresa = chaveEmpresa
-            _servidor.Prefixes.Add(prefixo & "mercos/")
-            _servidor.Start()
-            _servidor.BeginGetContext(AddressOf Atender, Nothing)
+            Iniciar(prefixo & "mercos/")
         End Sub
 
-        Private Sub Atender(resultado As IAsyncResult)
-            If Not _servidor.IsListening Then Return
-            Dim contexto = _servidor.EndGetContext(resultado)
-            _servidor.BeginGetContext(AddressOf Atender, Nothing)
+        Protected Overrides Sub Atender(contexto As HttpListenerContext)
             Dim recurso = contexto.Request.Url.AbsolutePath.Split("/"c).Last()
             Dim resposta = "[]"
             If contexto.Request.Headers("ApplicationToken") <> _chaveAplicacao OrElse contexto.Request.Headers("CompanyToken") <> _chaveEmpresa Then
@@ -46,14 +39,7 @@ Namespace ServicosExternos
             ElseIf Disponiveis.ContainsKey(recurso) Then
                 resposta = Disponiveis(recurso)
             End If
-            Dim corpo = Encoding.UTF8.GetBytes(resposta)
-            contexto.Response.ContentType = "application/json"
-            contexto.Response.OutputStream.Write(corpo, 0, corpo.Length)
-            contexto.Response.Close()
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            _servidor.Close()
+            Responder(contexto, resposta)
         End Sub
 
     End Class

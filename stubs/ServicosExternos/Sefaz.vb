@@ -11,31 +11,22 @@ Imports System.Xml
 Namespace ServicosExternos
 
     Public Class Sefaz
-        Implements IDisposable
+        Inherits ServicoHttp
 
         Private Const Nfe As String = "http://www.portalfiscal.inf.br/nfe"
-        Private ReadOnly _servidor As New HttpListener
         Private ReadOnly _lotes As New Dictionary(Of String, List(Of XmlElement))
 
         Public Sub New(prefixo As String)
-            _servidor.Prefixes.Add(prefixo & "nfe/")
-            _servidor.Start()
-            _servidor.BeginGetContext(AddressOf Atender, Nothing)
+            Iniciar(prefixo & "nfe/")
         End Sub
 
-        Private Sub Atender(resultado As IAsyncResult)
-            If Not _servidor.IsListening Then Return
-            Dim contexto = _servidor.EndGetContext(resultado)
-            _servidor.BeginGetContext(AddressOf Atender, Nothing)
+        Protected Overrides Sub Atender(contexto As HttpListenerContext)
             Dim pedido As New XmlDocument With {.PreserveWhitespace = True}
             pedido.Load(contexto.Request.InputStream)
             Dim servico = contexto.Request.Url.AbsolutePath.TrimEnd("/"c).Split("/"c).Last()
             Dim resposta = If(servico = "NFeAutorizacao4", Autorizar(pedido), Consultar(pedido))
-            Dim corpo = Encoding.UTF8.GetBytes("<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body>" &
-                                               "<nfeResultMsg xmlns=""http://www.portalfiscal.inf.br/nfe/wsdl/" & servico & """>" & resposta & "</nfeResultMsg></soap:Body></soap:Envelope>")
-            contexto.Response.ContentType = "text/xml; charset=utf-8"
-            contexto.Response.OutputStream.Write(corpo, 0, corpo.Length)
-            contexto.Response.Close()
+            Responder(contexto, "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body>" &
+                                "<nfeResultMsg xmlns=""http://www.portalfiscal.inf.br/nfe/wsdl/" & servico & """>" & resposta & "</nfeResultMsg></soap:Body></soap:Envelope>", "text/xml; charset=utf-8")
         End Sub
 
         ''' <summary>Keeps the batch's NF-e under a new receipt.</summary>
@@ -108,10 +99,6 @@ Namespace ServicosExternos
         Private Shared Function Agora() As String
             Return Now.ToString("yyyy-MM-dd\THH:mm:sszzz")
         End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            _servidor.Close()
-        End Sub
 
     End Class
 
