@@ -18,7 +18,7 @@ Public Class FaturamentoAgrupadoTelaTests
     End Sub
 
     ''' <summary>Clicks btnFaturamento; the answer runs on the screen while it is open. Returns the dialogs seen.</summary>
-    Private Shared Function Abrir(resposta As Action(Of frmFaturamentoAgrupado)) As Dialogos
+    Friend Shared Function Abrir(resposta As Action(Of frmFaturamentoAgrupado)) As Dialogos
         Dim dialogos As New Dialogos
         dialogos.Respostas("Configuração de Faturamento Agrupado") = Sub(form)
                                                                            resposta(CType(form, frmFaturamentoAgrupado))

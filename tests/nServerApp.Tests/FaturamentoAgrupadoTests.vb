@@ -91,15 +91,7 @@ Public Class FaturamentoAgrupadoTests
         Nota(50, 1, 0, 7, 12)
         Executar("INSERT INTO TBL_CONFIGURACOES_SERVER_APP (DS_SERIE_CERTIFICADO, CD_SERIE) SELECT 'ABC123', 3 WHERE NOT EXISTS (SELECT 1 FROM TBL_CONFIGURACOES_SERVER_APP)")
 
-        Dim dialogos As New Dialogos
-        dialogos.Respostas("Configuração de Faturamento Agrupado") = Sub(tela)
-                                                                           Chamar(tela, "Button1_Click", Nothing, EventArgs.Empty)
-                                                                           tela.Close()
-                                                                       End Sub
-        dialogos.Executar(Sub()
-                              Dim principal = PorTrasDaLicenca()
-                              Chamar(principal, "btnFaturamento_Click", principal.btnFaturamento, EventArgs.Empty)
-                          End Sub)
+        FaturamentoAgrupadoTelaTests.Abrir(Sub(tela) Chamar(tela, "Button1_Click", Nothing, EventArgs.Empty))
 
         Assert.Equal({"1;0"}, Lista("SELECT CD_STATUS, NR_DOCUMENTO FROM TBL_NOTAS_FATURAMENTO"))
         Assert.Equal({"3;7;PARAFUSO;10;12;-2"}, Lista("SELECT CD_USUARIO, CD_MATERIAL, DS_MATERIAL, NR_QUANTIDADE_DISPONIVEL, NR_QUANTIDADE_SOLICITADA, VL_DIFERENCA FROM TMP_VALIDACAO_ESTOQUE"))
