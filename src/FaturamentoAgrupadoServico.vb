@@ -27,7 +27,7 @@ Public Class FaturamentoAgrupadoServico
     ''' Repositories and services are built once per instance from the IoC kernel and reused for
     ''' every note of the batch.
     ''' </summary>
-    Dim _faturamentoAgrupadoServico As New Negocios.Faturamento.FaturamentoAgrupadoAutomaticoServico(IoC.Kernel.Get(Of BancoContexto))
+    Dim _faturamentoAgrupadoAutomaticoServico As New Negocios.Faturamento.FaturamentoAgrupadoAutomaticoServico(IoC.Kernel.Get(Of BancoContexto))
     Dim _faturamentoRepositorio As New FaturamentoRepositorio
     Dim _financeiroRepositorio As New Repositorio.Financeiro.FinanceiroRepositorio(Global.Mivorio.Empresarial.DBO.RepositorioBaseEmpresarial.ObterInstancia)
     Dim _empresaRepositorio As New Repositorio.ConfiguracoesEmpresa.EmpresaRepositorio(IoC.Kernel.Get(Of BancoContexto))
@@ -93,7 +93,7 @@ Public Class FaturamentoAgrupadoServico
             Dim numeroDocumento As String = String.Empty
             Dim SqlNota As String = String.Empty
 
-            Dim objLancamentoSerieAtual As LancamentosSerie = Me._faturamentoAgrupadoServico.VerificaNotaFaturada(notaFiscal)
+            Dim objLancamentoSerieAtual As LancamentosSerie = Me._faturamentoAgrupadoAutomaticoServico.VerificaNotaFaturada(notaFiscal)
 
             ' These shared Variaveis values must be set before the stock check.
             ' Get_Configuracoes_Pedidos, Get_Configuracoes_Orcamentos,
@@ -116,12 +116,12 @@ Public Class FaturamentoAgrupadoServico
             End If
 
             'inserindo mensagens de retorno no sistema
-            _faturamentoAgrupadoServico.GeraMensagens(notaFiscal.Codigo)
+            _faturamentoAgrupadoAutomaticoServico.GeraMensagens(notaFiscal.Codigo)
 
             ' The first item without enough stock stops the whole note with False. Nothing has
             ' been numbered or written yet at this point, apart from the messages above and the
             ' rows Verifica_Estoque_Material adds to TMP_VALIDACAO_ESTOQUE.
-            For Each item In Me._faturamentoAgrupadoServico.ObterNotasFaturamentoItens(notaFiscal.Codigo)
+            For Each item In Me._faturamentoAgrupadoAutomaticoServico.ObterNotasFaturamentoItens(notaFiscal.Codigo)
 
                 If Not Verifica_Estoque_Material(item.CodigoCme, item.CodigoMaterial, notaFiscal.CodigoFilial, item.Quantidade, item.CodigoLote, item.CodigoAlmoxarifado, False, 0, False) Then
                     Return False
@@ -149,7 +149,7 @@ Public Class FaturamentoAgrupadoServico
                 ' The returned object replaces the local note. Every later step reads it,
                 ' including the Faturado test that decides whether a bank slip is generated. Other
                 ' statuses keep the object as loaded.
-                notaFiscal = _faturamentoAgrupadoServico.AtualizarStatusNotaFiscal(notaFiscal)
+                notaFiscal = _faturamentoAgrupadoAutomaticoServico.AtualizarStatusNotaFiscal(notaFiscal)
             End If
 
             'ATUALIZAR CÁLCULO DO CUSTO DA NOTA NO KARDEX
@@ -385,7 +385,7 @@ Public Class FaturamentoAgrupadoServico
 
                     ' The same Recordset is reused for the GNRE titles, and ADO refuses to open a
                     ' Recordset that is already open, so it is closed first.
-                    If .State = 1 Then .Close()
+                    If .State = ObjectStateEnum.adStateOpen Then .Close()
 
                     sql = "SELECT CD_LANCAMENTO " &
                           "FROM DBO.TBL_FINANCEIRO_TITULOS_ARECEBER " &
@@ -544,7 +544,6 @@ Public Class FaturamentoAgrupadoServico
 
             'Verificando se somente recolhedora dentro do estado executa estorno de impostos cumulativos sempre que cancelar uma nota de venda
             Ds_Impostos_Cumulativos = False
-            Tb_Parametros = New Data.DataSet()
             Tb_Parametros = Funcoes.Get_Configuracoes_Impostos()
 
             If ((Tb_Parametros.Tables.Count > 0 And Tb_Parametros.Tables(0).Rows.Count > 0)) Then
@@ -776,8 +775,7 @@ Public Class FaturamentoAgrupadoServico
             Dim Estoque_Valida_Quantidade_Outras_Pedidos_Anterior As Boolean = False
             Dim Estoque_Valida_Quantidade_Outras_Pedidos_Faturamento As Boolean = False
 
-            Dim Tb_Configuracoes As New Data.DataSet()
-            Tb_Configuracoes = Get_Configuracoes_Pedidos()
+            Dim Tb_Configuracoes As Data.DataSet = Get_Configuracoes_Pedidos()
 
             ' INFORMACOES DE PEDIDOS
             If (Tb_Configuracoes.Tables.Count > 0 AndAlso Tb_Configuracoes.Tables(0).Rows.Count > 0) Then
@@ -786,7 +784,6 @@ Public Class FaturamentoAgrupadoServico
                 Estoque_Valida_Quantidade_Outras_Pedidos_Anterior = CType(Tb_Configuracoes.Tables(0).Rows(0).Item("X_VALIDA_ESTOQUE_QUANTIDADE_PEDIDO_ANTERIOR").ToString(), Boolean)
             End If
 
-            Tb_Configuracoes = New Data.DataSet()
             Tb_Configuracoes = Get_Configuracoes_Orcamentos()
 
             ' INFORMACOES DE  ORCAMENTOS
@@ -830,7 +827,7 @@ Public Class FaturamentoAgrupadoServico
                             BuscarConfiguracaoFaturamentoBuscaLotesAutomaticamente() = 0 _
                             OrElse atualizarLotes Then
 
-                        If TbDadosEstoque.State = 1 Then TbDadosEstoque.Close()
+                        If TbDadosEstoque.State = ObjectStateEnum.adStateOpen Then TbDadosEstoque.Close()
                         Sql = "SELECT CD_LOTE, DS_LOTE, CD_MATERIAL, DS_MATERIAL, " &
                               "SUM(NR_ENTRADA) - SUM(NR_SAIDA) AS NR_ESTOQUE_DISPONIVEL " &
                               "FROM DBO.SEL_MATERIAIS_KARDEX_ESTOQUE_LOTES " &
@@ -885,7 +882,7 @@ Public Class FaturamentoAgrupadoServico
                     ' without a warehouse skips this block.
                     If CDbl(Cod_Almoxarifado) > 0 Then
 
-                        If TbDadosEstoque.State = 1 Then TbDadosEstoque.Close()
+                        If TbDadosEstoque.State = ObjectStateEnum.adStateOpen Then TbDadosEstoque.Close()
 
                         Sql = "SELECT CD_ALMOXARIFADO, DS_ALMOXARIFADO, CD_MATERIAL, DS_MATERIAL, " &
                               "SUM(NR_ENTRADA) - SUM(NR_SAIDA) AS NR_ESTOQUE_DISPONIVEL " &
@@ -940,7 +937,7 @@ Public Class FaturamentoAgrupadoServico
                 ' item has no warehouse.
                 If CInt(Cod_Lote) <= 0 And (_controlePorAlmoxarifado = 0 Or CInt(Cod_Almoxarifado) <= 0) Then
 
-                    If TbDadosEstoque.State = 1 Then TbDadosEstoque.Close()
+                    If TbDadosEstoque.State = ObjectStateEnum.adStateOpen Then TbDadosEstoque.Close()
 
                     Sql = "SELECT CD_MATERIAL, DS_MATERIAL, NR_ESTOQUE AS NR_ESTOQUE_DISPONIVEL " &
                           "FROM DBO.SEL_CONSULTA_ESTOQUE_KARDEX" &
@@ -980,7 +977,7 @@ Public Class FaturamentoAgrupadoServico
 
                 End If
 
-                If TbDadosEstoque.State = 1 Then TbDadosEstoque.Close()
+                If TbDadosEstoque.State = ObjectStateEnum.adStateOpen Then TbDadosEstoque.Close()
                 TbDadosEstoque = Nothing
 
                 Variaveis.frm_Chamou = ""
@@ -1010,7 +1007,6 @@ Public Class FaturamentoAgrupadoServico
     Public Function Get_Configuracoes_Pedidos() As Data.DataSet
 
         Dim dataSet As New Data.DataSet
-        Dim recordSet As New ADODB.Recordset
 
         Try
 
@@ -1094,7 +1090,6 @@ Public Class FaturamentoAgrupadoServico
     Public Function Get_Configuracoes_Orcamentos() As Data.DataSet
 
         Dim dataSet As New Data.DataSet
-        Dim recordSet As New ADODB.Recordset
 
         Try
 
@@ -1172,12 +1167,9 @@ Public Class FaturamentoAgrupadoServico
     ''' A result of 0 enables the per-lot stock check in Verifica_Estoque_Material.
     ''' </summary>
     Public Function BuscarConfiguracaoFaturamentoBuscaLotesAutomaticamente() As Integer
-        Dim configBanco =
-                Global.Mivorio.Empresarial.DBO.RepositorioBaseEmpresarial.ObterInstancia.
+        Return Global.Mivorio.Empresarial.DBO.RepositorioBaseEmpresarial.ObterInstancia.
                 BuscarPorQuery(Of Integer)(
                     $"SELECT NR_BUSCAR_LOTE_AUTOMATICAMENTE FROM TBL_NOTAS_FATURAMENTO_CONFIGURACOES WHERE CD_EMPRESA = {Variaveis.Codigo_Empresa} AND CD_FILIAL = {Variaveis.Codigo_Filial}")
-
-        Return configBanco
     End Function
 
     ''' <summary>
@@ -1212,7 +1204,7 @@ Public Class FaturamentoAgrupadoServico
 
                 Sql = String.Empty
 
-                If .State = 1 Then
+                If .State = ObjectStateEnum.adStateOpen Then
 
                     If .RecordCount > 0 Then
                         If Not IsDBNull(.Fields("SOMA").Value) Then
@@ -1228,7 +1220,7 @@ Public Class FaturamentoAgrupadoServico
 
             End With
 
-            If TbFuncao.State = 1 Then TbFuncao.Close()
+            If TbFuncao.State = ObjectStateEnum.adStateOpen Then TbFuncao.Close()
             TbFuncao = Nothing
 
             Return Set_Resultado
@@ -1266,7 +1258,7 @@ Public Class FaturamentoAgrupadoServico
                 .ActiveConnection = ConexaoBd.CnBanco
                 .CursorLocation = CursorLocationEnum.adUseClient
 
-                If .State = 1 Then .Close()
+                If .State = ObjectStateEnum.adStateOpen Then .Close()
 
                 ' Ordem is appended after a single space, so it must carry its own ORDER BY. With
                 ' Ds_Calculo, the expression is aliased to Chave so the value is still read by
@@ -1292,7 +1284,7 @@ Public Class FaturamentoAgrupadoServico
                     Abrir_RecordSet(System.Reflection.MethodBase.GetCurrentMethod().Name, "", 0, TbFuncao, Sql)
                     Sql = String.Empty
 
-                    If .State = 1 Then
+                    If .State = ObjectStateEnum.adStateOpen Then
                         If .RecordCount > 0 Then
                             If Not IsDBNull(.Fields(Chave).Value) Then
                                 Set_Resultado = .Fields(Chave).Value
@@ -1304,7 +1296,7 @@ Public Class FaturamentoAgrupadoServico
                         End If
                     End If
 
-                    If .State = 1 Then .Close()
+                    If .State = ObjectStateEnum.adStateOpen Then .Close()
                     TbFuncao = Nothing
                 Else
                     Set_Resultado = ""
@@ -1361,7 +1353,7 @@ Public Class FaturamentoAgrupadoServico
         Procedures.Preencher_DataSet(dataSet, recordSet, tableName)
 
         ' LIBERANDO O RECORDSET
-        If recordSet.State = 1 Then recordSet.Close()
+        If recordSet.State = ObjectStateEnum.adStateOpen Then recordSet.Close()
         recordSet = Nothing
 
     End Sub
@@ -1522,7 +1514,7 @@ Public Class FaturamentoAgrupadoServico
                 .ActiveConnection = ConexaoBd.CnBanco
                 .CursorLocation = CursorLocationEnum.adUseClient
 
-                If .State = 1 Then .Close()
+                If .State = ObjectStateEnum.adStateOpen Then .Close()
 
                 Select Case Origem
 
@@ -1561,7 +1553,7 @@ Public Class FaturamentoAgrupadoServico
 
                     .ActiveConnection = ConexaoBd.CnBanco
                     .CursorLocation = CursorLocationEnum.adUseClient
-                    If .State = 1 Then .Close()
+                    If .State = ObjectStateEnum.adStateOpen Then .Close()
 
                     ' Second duplicate test: the same empresa, filial, series and number held by
                     ' another entry. NFV rows leave CD_NOTA NULL, and SQL treats a comparison with
@@ -1737,7 +1729,7 @@ Public Class FaturamentoAgrupadoServico
                 .ActiveConnection = ConexaoBd.CnBanco
                 .CursorLocation = CursorLocationEnum.adUseClient
 
-                If .State = 1 Then .Close()
+                If .State = ObjectStateEnum.adStateOpen Then .Close()
                 Sql = " SELECT *" &
                       "  FROM  DBO.TBL_LANCAMENTOS_SERIE" &
                       " WHERE CD_EMPRESA = " & CodEmpresa &
@@ -1862,11 +1854,8 @@ Public Class FaturamentoAgrupadoServico
     ''' </summary>
     Private Function RetornarObservacaoExistente(ByVal codigoLancamento As Integer) As String
 
-        Dim observacao =
-              Global.Mivorio.Empresarial.DBO.RepositorioBaseEmpresarial.ObterInstancia.
+        Return Global.Mivorio.Empresarial.DBO.RepositorioBaseEmpresarial.ObterInstancia.
                 BuscarPorQuery(Of String)(String.Format("SELECT DS_OBS FROM TBL_NOTAS_FATURAMENTO WHERE CD_LANCAMENTO = {0}", codigoLancamento))
-
-        Return observacao
 
     End Function
     ''' <summary>
@@ -1884,7 +1873,7 @@ Public Class FaturamentoAgrupadoServico
         ' returns Observacao unchanged. Faturar passes the observation as the cumulative tax step
         ' left it, and ignores the result.
         Dim observacaoImposto As New Text.StringBuilder
-        Dim obsTransparencia As New Text.StringBuilder
+        Dim sqlTransparencia As New Text.StringBuilder
         Dim tb As New ADODB.Recordset
 
         Try
@@ -1904,15 +1893,15 @@ Public Class FaturamentoAgrupadoServico
                 Return Observacao
             End If
 
-            obsTransparencia.Append("SELECT VL_TRIBUTOS_NF, NR_ALIQUOTA_TRIBUTOS_NF, VL_TRIBUTOS_NF_FEDERAL, ")
-            obsTransparencia.Append("       VL_TRIBUTOS_NF_ESTADUAL, VL_TRIBUTOS_NF_MUNICIPAL ")
-            obsTransparencia.Append("  FROM dbo.TBL_NOTAS_FATURAMENTO ")
-            obsTransparencia.Append($"WHERE DBO.TBL_NOTAS_FATURAMENTO.CD_LANCAMENTO = {CodigoLancamento}")
+            sqlTransparencia.Append("SELECT VL_TRIBUTOS_NF, NR_ALIQUOTA_TRIBUTOS_NF, VL_TRIBUTOS_NF_FEDERAL, ")
+            sqlTransparencia.Append("       VL_TRIBUTOS_NF_ESTADUAL, VL_TRIBUTOS_NF_MUNICIPAL ")
+            sqlTransparencia.Append("  FROM dbo.TBL_NOTAS_FATURAMENTO ")
+            sqlTransparencia.Append($"WHERE DBO.TBL_NOTAS_FATURAMENTO.CD_LANCAMENTO = {CodigoLancamento}")
 
             Try
                 tb.ActiveConnection = ConexaoBd.CnBanco
                 tb.CursorLocation = CursorLocationEnum.adUseClient
-                tb.Open(obsTransparencia.ToString, , CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockReadOnly)
+                tb.Open(sqlTransparencia.ToString, , CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockReadOnly)
 
                 If tb.RecordCount > 0 Then
                     Select Case empresa.PadraoLeiTransparencia
@@ -1951,7 +1940,7 @@ Public Class FaturamentoAgrupadoServico
                 End If
 
             Finally
-                If tb.State = 1 Then tb.Close()
+                If tb.State = ObjectStateEnum.adStateOpen Then tb.Close()
                 tb = Nothing
             End Try
 
@@ -2018,7 +2007,7 @@ Public Class FaturamentoAgrupadoServico
 
             Dim repositorio = Global.Mivorio.Empresarial.DBO.RepositorioBaseEmpresarial.ObterInstancia
 
-            Dim cliente = repositorio.BuscarPorQuery(String.Format("SELECT * FROM SEL_NFE_FATURAMENTO_TOTAIS_PRODUTOS WHERE CD_LANCAMENTO = {0}", codigoLancamento))
+            Dim totaisProdutos = repositorio.BuscarPorQuery(String.Format("SELECT * FROM SEL_NFE_FATURAMENTO_TOTAIS_PRODUTOS WHERE CD_LANCAMENTO = {0}", codigoLancamento))
             Dim notaFiscal = repositorio.BuscarPorQuery(String.Format("SELECT * FROM TBL_NOTAS_FATURAMENTO WHERE CD_LANCAMENTO = {0}", codigoLancamento))
 
 
@@ -2031,8 +2020,8 @@ Public Class FaturamentoAgrupadoServico
                     strDifal.AppendLine($"Valor total do ICMS Interestadual para a UF do remetente: {Replace(Format(CDbl(notaFiscal.VL_ICMS_TOTAL_UF_REMET), "0.00"), ",", ".")}")
                 End If
 
-                If cliente IsNot Nothing AndAlso cliente.VFCPUFDEST > 0 Then
-                    strDifal.AppendLine($"Valor do ICMS relativo Fundo Combate Pobreza (FCP) da UF destino: {Replace(Format(CDbl(cliente.VFCPUFDEST), "0.00"), ",", ".")}")
+                If totaisProdutos IsNot Nothing AndAlso totaisProdutos.VFCPUFDEST > 0 Then
+                    strDifal.AppendLine($"Valor do ICMS relativo Fundo Combate Pobreza (FCP) da UF destino: {Replace(Format(CDbl(totaisProdutos.VFCPUFDEST), "0.00"), ",", ".")}")
                 End If
 
                 ' Each AppendLine puts one value on its own line with a dot decimal.
@@ -2059,7 +2048,7 @@ Public Class FaturamentoAgrupadoServico
                 Exit Sub
             End If
 
-            Dim Ds_Classificacao As String = ""
+            Dim Cd_Classificacao As String = ""
             Dim TbClassificacao As New ADODB.Recordset
             Dim Sql As String = ""
             ' Reset for every call, so a previous note in the batch never carries its value over.
@@ -2070,7 +2059,7 @@ Public Class FaturamentoAgrupadoServico
 
                 .ActiveConnection = ConexaoBd.CnBanco
                 .CursorLocation = CursorLocationEnum.adUseClient
-                If .State = 1 Then .Close()
+                If .State = ObjectStateEnum.adStateOpen Then .Close()
 
                 Sql = "SELECT CD_CLASSIFICACAO, DS_UF, NR_INDICADOR_INSC_ESTADUAL, X_ENTIDADE_PUBLICA FROM DBO.SEL_ENTIDADES" &
                       " WHERE CD_ENTIDADE = " & Cod_Entidade
@@ -2088,7 +2077,7 @@ Public Class FaturamentoAgrupadoServico
                             ' delivery address, the entity's own UF is compared with _uf instead.
                             If ValidaUfEnderecoEntrega(Cod_Entidade, codigoLancamento) OrElse Me._uf <> .Fields("DS_UF").Value Then
                                 _geraGrupoDifalNfe = True
-                                Ds_Classificacao = .Fields("CD_CLASSIFICACAO").Value
+                                Cd_Classificacao = .Fields("CD_CLASSIFICACAO").Value
                             Else
                                 _geraGrupoDifalNfe = False
                             End If
@@ -2104,11 +2093,11 @@ Public Class FaturamentoAgrupadoServico
                     ' X_GERAR_GRUPO_DIFAL_NFE set.
                     If _geraGrupoDifalNfe Then
 
-                        If .State = 1 Then .Close()
+                        If .State = ObjectStateEnum.adStateOpen Then .Close()
 
                         Sql = "SELECT NR_TIPO_CLASSFICACAO, X_CONTRIBUINTE, X_GERAR_GRUPO_DIFAL_NFE" &
                               " FROM DBO.TBL_ENTIDADES_CLASSIFICACAO" &
-                              " WHERE CD_CLASSIFICACAO = " & Ds_Classificacao
+                              " WHERE CD_CLASSIFICACAO = " & Cd_Classificacao
 
                         Abrir_RecordSet(System.Reflection.MethodBase.GetCurrentMethod().Name, "", 0, TbClassificacao, Sql)
 
@@ -2182,18 +2171,18 @@ Public Class FaturamentoAgrupadoServico
     Private Sub gerarObservacaoFCPST(lancamento As String)
         Try
 
-            Dim strDifal As New Text.StringBuilder
+            Dim strFcpSt As New Text.StringBuilder
 
             Dim repositorio = Global.Mivorio.Empresarial.DBO.RepositorioBaseEmpresarial.ObterInstancia
 
-            Dim cliente = repositorio.BuscarPorQuery(String.Format("SELECT * FROM SEL_NFE_FATURAMENTO_TOTAIS_PRODUTOS WHERE CD_LANCAMENTO = {0}", lancamento))
+            Dim totaisProdutos = repositorio.BuscarPorQuery(String.Format("SELECT * FROM SEL_NFE_FATURAMENTO_TOTAIS_PRODUTOS WHERE CD_LANCAMENTO = {0}", lancamento))
 
-            If cliente IsNot Nothing AndAlso cliente.VL_FCP_ST > 0 Then
-                strDifal.AppendLine($"Valor do ICMS ST relativo Fundo Combate Pobreza (FCP): {Replace(Format(CDbl(cliente.VL_FCP_ST), "0.00"), ",", ".")}")
+            If totaisProdutos IsNot Nothing AndAlso totaisProdutos.VL_FCP_ST > 0 Then
+                strFcpSt.AppendLine($"Valor do ICMS ST relativo Fundo Combate Pobreza (FCP): {Replace(Format(CDbl(totaisProdutos.VL_FCP_ST), "0.00"), ",", ".")}")
             End If
 
             ' Runs even when there is no FCP ST value, appending an empty string.
-            repositorio.ExecutarComando($"UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DS_OBS = ISNULL(DS_OBS, '') + '{strDifal.ToString()}' WHERE CD_LANCAMENTO = {lancamento}")
+            repositorio.ExecutarComando($"UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DS_OBS = ISNULL(DS_OBS, '') + '{strFcpSt.ToString()}' WHERE CD_LANCAMENTO = {lancamento}")
 
         Catch ex As Exception
             _buscaLogServico.InserirLog(NOMEFORMULARIO, NOMETABELA, Me._codigoUsuario, CType(lancamento, Integer), String.Format("{0}: {1}", System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message))
@@ -2249,7 +2238,7 @@ Public Class FaturamentoAgrupadoServico
 
                 If Not registroNFe.ValidarCertificado(Certificado) Then Return False
 
-                Variaveis.Ds_Nome_Certificado = Certificado.SubjectName.Name.ToString()
+                Variaveis.Ds_Nome_Certificado = Certificado.SubjectName.Name
 
                 ' A certificate without a subject name cannot sign, so the note stops before any
                 ' XML is built.
@@ -2258,7 +2247,7 @@ Public Class FaturamentoAgrupadoServico
                     Return False
                 End If
 
-                registroNFe.CriaXmlNfeFaturamento(chave, CType(notaFiscal.Codigo, Integer))
+                registroNFe.CriaXmlNfeFaturamento(chave, notaFiscal.Codigo)
 
                 Dim resultado As String = registroNFe.Assinar(chave, "0", Variaveis.Ds_Nome_Certificado, "Assinadas")
 
@@ -2343,7 +2332,7 @@ Public Class FaturamentoAgrupadoServico
                 .ActiveConnection = ConexaoBd.CnBanco
                 .CursorLocation = CursorLocationEnum.adUseClient
 
-                If .State = 1 Then .Close()
+                If .State = ObjectStateEnum.adStateOpen Then .Close()
 
                 Sql = " SELECT NR_CHAVE_NFE, CD_ID" &
                         " FROM TBL_LANCAMENTOS_SERIE" &
