@@ -29,7 +29,7 @@ Public Class frmFaturamentoAgrupado
 
         Me.Consultar()
 
-        Me.SetarTootTip()
+        Me.SetarToolTip()
     End Sub
 
     Private Sub btnGravar_Click(sender As Object, e As EventArgs) Handles btnGravar.Click
@@ -190,7 +190,7 @@ Public Class frmFaturamentoAgrupado
         dgvNotas.Rows.Clear()
         Try
             For Each nota In Me._faturamentoAgrupadoAutomaticoServico.ObterNotasFiscais()
-                Dim Id = dgvNotas.Rows.Add(nota.Codigo,
+                Dim indiceLinha = dgvNotas.Rows.Add(nota.Codigo,
                                            nota.DataCadastro,
                                            nota.Cliente.Nome,
                                            nota.Status,
@@ -203,11 +203,11 @@ Public Class frmFaturamentoAgrupado
                 ' no value fails the first test and gives an empty ToString, so the cell keeps the
                 ' default style.
                 If nota.CodigoStatusNfeRetorno = "100" Then
-                    dgvNotas.Rows(Id).Cells("colStatusRetornoNfe").Style.ForeColor = Color.Black
-                    dgvNotas.Rows(Id).Cells("colStatusRetornoNfe").Style.BackColor = Color.LightGreen
+                    dgvNotas.Rows(indiceLinha).Cells("colStatusRetornoNfe").Style.ForeColor = Color.Black
+                    dgvNotas.Rows(indiceLinha).Cells("colStatusRetornoNfe").Style.BackColor = Color.LightGreen
                 ElseIf Not String.IsNullOrEmpty(nota.CodigoStatusNfeRetorno.ToString) Then
-                    dgvNotas.Rows(Id).Cells("colStatusRetornoNfe").Style.BackColor = Color.LightSalmon
-                    dgvNotas.Rows(Id).Cells("colStatusRetornoNfe").Style.ForeColor = Color.White
+                    dgvNotas.Rows(indiceLinha).Cells("colStatusRetornoNfe").Style.BackColor = Color.LightSalmon
+                    dgvNotas.Rows(indiceLinha).Cells("colStatusRetornoNfe").Style.ForeColor = Color.White
                 End If
             Next
         Catch ex As Exception
@@ -226,7 +226,7 @@ Public Class frmFaturamentoAgrupado
             Dim certificado As X509Certificate2 = UtilitarioCertificadoDigital.ObterCertificado(erro, False)
 
             If Not String.IsNullOrEmpty(erro) Then
-                MsgBox(erro, 48 + 0, My.Application.Info.Title)
+                MsgBox(erro, MsgBoxStyle.Exclamation, My.Application.Info.Title)
             End If
 
             Me.txtSerieCertificado.Text = certificado.SerialNumber
@@ -239,7 +239,7 @@ Public Class frmFaturamentoAgrupado
         End Try
     End Sub
 
-    Private Sub SetarTootTip()
+    Private Sub SetarToolTip()
         Me.ToolTip1.SetToolTip(Me.btnSerieCertificado, "Localizar um certificado!")
 
         Me.ToolTip1.SetToolTip(Me.btnPesquisarSerieNota, "Pesquisar serie da nota!")
