@@ -38,7 +38,6 @@ Partial Public Class NfeInvoiceProcessor
         Dim strXML As String
         Dim strTAG As String
 
-        oX509Cert = New Security.Cryptography.X509Certificates.X509Certificate2
         strXML = ""
         strTAG = ""
 
@@ -143,10 +142,9 @@ Partial Public Class NfeInvoiceProcessor
 
             If Not IsDBNull(oX509Cert) Then
 
-                cNomeCertificado = oX509Cert.Subject.ToString
+                cNomeCertificado = oX509Cert.Subject
 
                 Dim X509CertSign As Security.Cryptography.X509Certificates.X509Certificate2
-                X509CertSign = New Security.Cryptography.X509Certificates.X509Certificate2
 
                 oX509Store = New Security.Cryptography.X509Certificates.X509Store("MY", Security.Cryptography.X509Certificates.StoreLocation.CurrentUser)
                 oX509Store.Open(Security.Cryptography.X509Certificates.OpenFlags.OpenExistingOnly)
@@ -160,9 +158,6 @@ Partial Public Class NfeInvoiceProcessor
                     _buscaLogServico.InserirLog(NOMEFORMULARIO, NOMETABELA, _codigoUsuario, _notaFiscal.Codigo, $"{System.Reflection.MethodBase.GetCurrentMethod().Name}: Problemas no certificado digital")
                 Else
                     X509CertSign = oX509CertsSign.Item(0)
-
-                    Dim cAlgoritmoAss As String = ""
-                    cAlgoritmoAss = X509CertSign.GetKeyAlgorithm().ToString
 
                     Dim doc As XmlDocument
                     doc = New XmlDocument
@@ -195,14 +190,14 @@ Partial Public Class NfeInvoiceProcessor
                                 Dim Reference As Security.Cryptography.Xml.Reference
                                 Reference = New Security.Cryptography.Xml.Reference
 
-                                Dim XmlAttributeCollection As XmlAttributeCollection
-                                XmlAttributeCollection = doc.GetElementsByTagName(strTAG).Item(0).Attributes
-                                For Each XmlAttribute As XmlAttribute In XmlAttributeCollection
+                                Dim atributos As XmlAttributeCollection
+                                atributos = doc.GetElementsByTagName(strTAG).Item(0).Attributes
+                                For Each atributo As XmlAttribute In atributos
                                     ' The Reference URI points at the element's Id. If the element
                                     ' has no "Id" attribute, the loop ends without signing and the
                                     ' method returns Nothing with no log entry.
-                                    If XmlAttribute.Name = "Id" Then
-                                        Reference.Uri = "#" & XmlAttribute.InnerText
+                                    If atributo.Name = "Id" Then
+                                        Reference.Uri = "#" & atributo.InnerText
 
                                         ' The enveloped transform keeps the Signature element out
                                         ' of its own digest. Without it, appending the signature
@@ -230,12 +225,6 @@ Partial Public Class NfeInvoiceProcessor
                                         ' element, as a sibling after the signed element.
                                         doc.DocumentElement.AppendChild(doc.ImportNode(xmlDigitalSignature, True))
 
-                                        Dim doc1 As XmlDocument
-                                        doc1 = New XmlDocument
-                                        doc1.PreserveWhitespace = False
-
-                                        doc1 = doc
-
                                         If Cd_Referencia = 0 Then
                                             Dim ArqNFe As StreamWriter
                                             ' File.CreateText overwrites any existing file with
@@ -243,40 +232,40 @@ Partial Public Class NfeInvoiceProcessor
                                             ' "Canceladas" as Diretorio replaces the unsigned
                                             ' input with the signed output.
                                             ArqNFe = File.CreateText(My.Application.Info.DirectoryPath & "\NFe\" & Diretorio & "\" & Nr_ChaveNFE & "-nfe_sign.xml")
-                                            ArqNFe.WriteLine(doc1.OuterXml)
+                                            ArqNFe.WriteLine(doc.OuterXml)
                                             ArqNFe.Close()
                                         End If
 
                                         If Cd_Referencia = 1 Or Cd_Referencia = 5 Then
                                             Dim ArqCanc As StreamWriter
                                             ArqCanc = File.CreateText(My.Application.Info.DirectoryPath & "\NFe\" & Diretorio & "\" & Nr_ChaveNFE & "-ped-can.xml")
-                                            ArqCanc.WriteLine(doc1.OuterXml)
+                                            ArqCanc.WriteLine(doc.OuterXml)
                                             ArqCanc.Close()
                                         End If
 
                                         If Cd_Referencia = 2 Then
                                             Dim ArqInut As StreamWriter
                                             ArqInut = File.CreateText(My.Application.Info.DirectoryPath & "\NFe\" & Diretorio & "\" & Nr_ChaveNFE & "-ped-inu.xml")
-                                            ArqInut.WriteLine(doc1.OuterXml)
+                                            ArqInut.WriteLine(doc.OuterXml)
                                             ArqInut.Close()
                                         End If
 
                                         If Cd_Referencia = 4 Then
                                             Dim ArqCCe As StreamWriter
                                             ArqCCe = File.CreateText(My.Application.Info.DirectoryPath & "\CCe\" & Diretorio & "\ID110110" & Nr_ChaveNFE & ".xml")
-                                            ArqCCe.WriteLine(doc1.OuterXml)
+                                            ArqCCe.WriteLine(doc.OuterXml)
                                             ArqCCe.Close()
                                         End If
 
                                         If Cd_Referencia = 7 Then
                                             Dim ArqMDe As StreamWriter
                                             ArqMDe = File.CreateText(My.Application.Info.DirectoryPath & "\MDe\" & Diretorio & "\ID" & Cod_Evento_NFE & Nr_ChaveNFE & ".xml")
-                                            ArqMDe.WriteLine(doc1.OuterXml)
+                                            ArqMDe.WriteLine(doc.OuterXml)
                                             ArqMDe.Close()
                                         End If
                                         ' Returns after the first "Id" attribute, so the signature
                                         ' is computed once.
-                                        Return doc1.OuterXml
+                                        Return doc.OuterXml
 
                                     End If
                                 Next
