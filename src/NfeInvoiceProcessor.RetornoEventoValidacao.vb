@@ -24,34 +24,34 @@ Partial Public Class NfeInvoiceProcessor
     ''' row. Any failure is logged, and updates already executed stay in the table.
     ''' </summary>
     Public Sub Ler_XML_RetornoWS_Evento(ByVal Ds_WebService As String, ByVal Ds_Resposta_WS As String, ByVal Nr_Tela_NFe As Long)
-        Dim _xmlr As XmlTextReader = Nothing
+        Dim xmlLer_RetornoWS As XmlTextReader = Nothing
         Try
             ' Direciona o mesmo, de uma string para um arquivo, para ser manuseado pelo xmltextreader
-            Dim _SW As StreamWriter = File.CreateText(RetornarCaminhoDoArquivo(Ds_WebService))
+            Dim EscreverArq As StreamWriter = File.CreateText(RetornarCaminhoDoArquivo(Ds_WebService))
             ' When the state code is 99 the reply is written as it came. Otherwise it is wrapped
             ' in an element named after Ds_WebService so the file has a single root element.
             If GetStateCode(_uf) = 99 Then
-                _SW.Write(Ds_Resposta_WS)
+                EscreverArq.Write(Ds_Resposta_WS)
             Else
-                _SW.Write("<" & Ds_WebService & ">")
-                _SW.Write(Ds_Resposta_WS)
-                _SW.Write("</" & Ds_WebService & ">")
+                EscreverArq.Write("<" & Ds_WebService & ">")
+                EscreverArq.Write(Ds_Resposta_WS)
+                EscreverArq.Write("</" & Ds_WebService & ">")
             End If
-            _SW.Close()
+            EscreverArq.Close()
 
             'Declaração de variáveis utilizadas no processo de leitura do retorno do WS
             Threading.Thread.Sleep(200)
             ' The reader opens the file just written by the code above, so the writer has to be
             ' closed before this line.
-            _xmlr = New XmlTextReader(RetornarCaminhoDoArquivo(Ds_WebService))
+            xmlLer_RetornoWS = New XmlTextReader(RetornarCaminhoDoArquivo(Ds_WebService))
             ' With no resolver, the reader does not fetch external resources named in the reply.
-            _xmlr.XmlResolver = Nothing
+            xmlLer_RetornoWS.XmlResolver = Nothing
             Dim Ds_Status_Servico As String = ""
             Dim Cd_Atual As Integer = 0
             Dim Cd_Final As Integer = 0
             Dim Nm_WebService As String = ""
             Dim Ds_Ult_Status As String = "", Ds_Atual_Status = ""
-            Dim Nr_Versao_WS_NFe As String = "", Nr_Versao As String = ""
+            Dim Nr_Ambiente_NFe As String = "", Nr_Protocolo_NFe As String = ""
             Dim Dt_Protocolo_NFe As String = ""
             Dim Ds_Versao_Aplicativo_NFe As String = ""
             Dim Ds_Digest_Value_NFe As String = ""
@@ -59,11 +59,11 @@ Partial Public Class NfeInvoiceProcessor
             ' Names match both start and end tags. Nothing is processed until a retConsSitNFe or
             ' retConsReciNFe node is seen, and after that the name stays set for the rest of the
             ' file.
-            Do While (_xmlr.Read())
+            Do While (xmlLer_RetornoWS.Read())
 
                 'Retornar ID DO WEB SERVICE CONSULTADO
-                If _xmlr.Name = "retConsSitNFe" Then : Nm_WebService = "retConsSitNFe" : End If
-                If _xmlr.Name = "retConsReciNFe" Then : Nm_WebService = "retConsReciNFe" : End If
+                If xmlLer_RetornoWS.Name = "retConsSitNFe" Then : Nm_WebService = "retConsSitNFe" : End If
+                If xmlLer_RetornoWS.Name = "retConsReciNFe" Then : Nm_WebService = "retConsReciNFe" : End If
 
                 If Nm_WebService = "retConsSitNFe" Or Nm_WebService = "retConsReciNFe" Then 'Validação WebServices
 
@@ -73,29 +73,29 @@ Partial Public Class NfeInvoiceProcessor
                         ' Only reached once status 100 or 104 is in Cd_Final. The read stops at
                         ' the event section so its own tpAmb, nProt, cStat and xMotivo are not
                         ' written onto the invoice.
-                        If _xmlr.Name = "procEventoNFe" Then
+                        If xmlLer_RetornoWS.Name = "procEventoNFe" Then
                             Exit Do
                         End If
 
                         ' The fields below are saved only after a cStat of 100 or 104 has been
                         ' read. Elements that come before that cStat are skipped, and each later
                         ' occurrence overwrites the column.
-                        If _xmlr.Name = "tpAmb" Then
+                        If xmlLer_RetornoWS.Name = "tpAmb" Then
                             ' A non-numeric tpAmb makes CInt throw, which ends the whole read in
                             ' the Catch.
-                            Nr_Versao_WS_NFe = _xmlr.ReadElementString("tpAmb")
+                            Nr_Ambiente_NFe = xmlLer_RetornoWS.ReadElementString("tpAmb")
 
-                            ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET NR_AMBIENTE_NFE = " & CInt(Nr_Versao_WS_NFe) & " WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
+                            ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET NR_AMBIENTE_NFE = " & CInt(Nr_Ambiente_NFe) & " WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
                         End If
 
-                        If _xmlr.Name = "verAplic" Then
-                            Ds_Versao_Aplicativo_NFe = _xmlr.ReadElementString("verAplic")
+                        If xmlLer_RetornoWS.Name = "verAplic" Then
+                            Ds_Versao_Aplicativo_NFe = xmlLer_RetornoWS.ReadElementString("verAplic")
 
                             ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DS_VERSAO_NFE = '" & Replace(Ds_Versao_Aplicativo_NFe, "'", "''") & "' WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
                         End If
 
-                        If _xmlr.Name = "dhRegEvento" Then
-                            Dt_Protocolo_NFe = _xmlr.ReadElementString("dhRegEvento")
+                        If xmlLer_RetornoWS.Name = "dhRegEvento" Then
+                            Dt_Protocolo_NFe = xmlLer_RetornoWS.ReadElementString("dhRegEvento")
 
                             ' Keeps the first 19 characters, the date and time without the zone
                             ' offset, and turns the T into a space for CONVERT style 102.
@@ -104,20 +104,20 @@ Partial Public Class NfeInvoiceProcessor
 
                         ' Writes the same column as dhRegEvento, so whichever element comes later
                         ' wins.
-                        If _xmlr.Name = "dhRecbto" Then
-                            Dt_Protocolo_NFe = _xmlr.ReadElementString("dhRecbto")
+                        If xmlLer_RetornoWS.Name = "dhRecbto" Then
+                            Dt_Protocolo_NFe = xmlLer_RetornoWS.ReadElementString("dhRecbto")
 
                             ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DT_PROTOCOLO_NFE = CONVERT(DATETIME, '" & Replace(Replace(Mid(Dt_Protocolo_NFe, 1, 19), "T", " "), "'", "''") & "', 102) WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
                         End If
 
-                        If _xmlr.Name = "nProt" Then
-                            Nr_Versao = _xmlr.ReadElementString("nProt")
+                        If xmlLer_RetornoWS.Name = "nProt" Then
+                            Nr_Protocolo_NFe = xmlLer_RetornoWS.ReadElementString("nProt")
 
-                            ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET NR_PROTOCOLO_NFE = '" & Replace(Nr_Versao, "'", "''") & "' WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
+                            ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET NR_PROTOCOLO_NFE = '" & Replace(Nr_Protocolo_NFe, "'", "''") & "' WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
                         End If
 
-                        If _xmlr.Name = "digVal" Then
-                            Ds_Digest_Value_NFe = _xmlr.ReadElementString("digVal")
+                        If xmlLer_RetornoWS.Name = "digVal" Then
+                            Ds_Digest_Value_NFe = xmlLer_RetornoWS.ReadElementString("digVal")
 
                             ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DS_DIGEST_VALUE_NFE = '" & Replace(Ds_Digest_Value_NFe, "'", "''") & "' WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
                         End If
@@ -125,11 +125,11 @@ Partial Public Class NfeInvoiceProcessor
                     End If
 
                     'Retornar Ajustado a PC
-                    If _xmlr.Name = "cStat" Then
+                    If xmlLer_RetornoWS.Name = "cStat" Then
                         ' Cd_Atual always holds the last cStat read. For retConsSitNFe, Cd_Final
                         ' keeps the first nonzero code. For retConsReciNFe, it follows every new
                         ' code.
-                        Cd_Atual = CInt(_xmlr.ReadElementString("cStat"))
+                        Cd_Atual = CInt(xmlLer_RetornoWS.ReadElementString("cStat"))
 
                         If Cd_Final <> Cd_Atual Then
                             If Nm_WebService = "retConsSitNFe" Then
@@ -156,8 +156,8 @@ Partial Public Class NfeInvoiceProcessor
                     End If
 
                     'Retornar Descritivo do Status
-                    If _xmlr.Name = "xMotivo" Then
-                        Ds_Atual_Status = _xmlr.ReadElementString("xMotivo")
+                    If xmlLer_RetornoWS.Name = "xMotivo" Then
+                        Ds_Atual_Status = xmlLer_RetornoWS.ReadElementString("xMotivo")
 
                         ' For code 101 this sentence is removed from the reason text before it is
                         ' compared or listed.
@@ -223,11 +223,11 @@ Partial Public Class NfeInvoiceProcessor
             AtualizarObservacaoNota(Ds_WebService)
 
             'Fechar objeto XmlTextReader
-            _xmlr.Close()
+            xmlLer_RetornoWS.Close()
         Catch ex As Exception
             ' A failure here, for example malformed XML or a non-numeric cStat, skips the status
             ' write and the observation update; the reader is still closed.
-            If _xmlr IsNot Nothing Then _xmlr.Close()
+            If xmlLer_RetornoWS IsNot Nothing Then xmlLer_RetornoWS.Close()
             _buscaLogServico.InserirLog(NOMEFORMULARIO, NOMETABELA, _codigoUsuario, _notaFiscal.Codigo, String.Format("{0}: {1}", System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message))
         End Try
     End Sub
@@ -375,9 +375,9 @@ Partial Public Class NfeInvoiceProcessor
             ErrorMessage = ""
             ErrorsCount = 0
 
-            Dim _SW = File.OpenText(arquivoXml)
-            Dim xmlfile As String = _SW.ReadToEnd
-            _SW.Close()
+            Dim LerArq = File.OpenText(arquivoXml)
+            Dim conteudoXml As String = LerArq.ReadToEnd
+            LerArq.Close()
 
             ' Cria objeto e carrega o esquema em memória
             Dim schemaReader As XmlTextReader = Nothing
@@ -390,7 +390,7 @@ Partial Public Class NfeInvoiceProcessor
             ' checked against it.
             schemas.Add("http://www.portalfiscal.inf.br/nfe", schemaReader)
             schemaReader.Close()
-            vr = New XmlValidatingReader(xmlfile, XmlNodeType.Document, Nothing)
+            vr = New XmlValidatingReader(conteudoXml, XmlNodeType.Document, Nothing)
             vr.Schemas.Add(schemas)
             vr.ValidationType = ValidationType.Schema
             AddHandler vr.ValidationEventHandler, AddressOf ValidationHandler

@@ -32,16 +32,15 @@ Partial Public Class NfeInvoiceProcessor
             Catch
             End Try
 
-            Dim response_int As Integer = 0
-            Dim response_string As String = ""
-            Dim response_Ds_Resposta_WS As String = ""
+            Dim cStat As Integer = 0
+            Dim Ds_Status_Servico As String = ""
+            Dim xMotivo As String = ""
             Dim CanalResposta As String = ""
-            Dim Ds_Protocolo As String = ""
+            Dim Dt_Protocolo_NFe As String = ""
             Dim tpAmb As String = ""
             Dim verAplic As String = ""
             Dim DigestValue As String = ""
             Dim chNFe As String = ""
-            Dim _sResult As Object
             EscreverArq = File.CreateText(My.Application.Info.DirectoryPath & "\NFe\Retorno_WS_" & _codigoUsuario & ".xml")
 
             ' For every state code except 99, the reply is wrapped in an element named after
@@ -104,132 +103,132 @@ Partial Public Class NfeInvoiceProcessor
                         Dim Nr_Recibo_NFe As String = xmlLer_RetornoWS.ReadElementString("nRec")
                         ' CLng raises on a non-numeric receipt, which ends the method in the
                         ' catch.
-                        _sResult = ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET NR_RECIBO_NFE = " & CLng(Nr_Recibo_NFe) & " WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
+                        ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET NR_RECIBO_NFE = " & CLng(Nr_Recibo_NFe) & " WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
                     End If
 
                     If xmlLer_RetornoWS.Name = "cStat" Then
                         ' The string is converted implicitly to Integer. A non-numeric cStat
                         ' jumps to the catch and is logged.
-                        response_int = xmlLer_RetornoWS.ReadElementString("cStat")
-                        ' With cStat 103 and xMotivo "X", response_string grows by "103: X"
+                        cStat = xmlLer_RetornoWS.ReadElementString("cStat")
+                        ' With cStat 103 and xMotivo "X", Ds_Status_Servico grows by "103: X"
                         ' followed by vbCr.
-                        response_string = response_string & response_int & ": "
+                        Ds_Status_Servico = Ds_Status_Servico & cStat & ": "
                     End If
 
                     If xmlLer_RetornoWS.Name = "xMotivo" Then
-                        response_Ds_Resposta_WS = xmlLer_RetornoWS.ReadElementString("xMotivo")
-                        response_string = response_string & response_Ds_Resposta_WS & vbCr
+                        xMotivo = xmlLer_RetornoWS.ReadElementString("xMotivo")
+                        Ds_Status_Servico = Ds_Status_Servico & xMotivo & vbCr
                     End If
                 End If
 
                 If CanalResposta = "retConsSitNFe" Then
                     If xmlLer_RetornoWS.Name = "tpAmb" Then
                         tpAmb = xmlLer_RetornoWS.ReadElementString("tpAmb")
-                        _sResult = ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET NR_AMBIENTE_NFE = " & CInt(tpAmb) & " WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
+                        ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET NR_AMBIENTE_NFE = " & CInt(tpAmb) & " WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
                     End If
                     If xmlLer_RetornoWS.Name = "verAplic" Then
                         verAplic = xmlLer_RetornoWS.ReadElementString("verAplic")
-                        _sResult = ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DS_VERSAO_NFE = '" & Replace(verAplic, "'", "''") & "' WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
+                        ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DS_VERSAO_NFE = '" & Replace(verAplic, "'", "''") & "' WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
                     End If
                     If xmlLer_RetornoWS.Name = "dhRecbto" Then
-                        Ds_Protocolo = xmlLer_RetornoWS.ReadElementString("dhRecbto")
+                        Dt_Protocolo_NFe = xmlLer_RetornoWS.ReadElementString("dhRecbto")
                         ' Only the date and time are kept, without the time zone offset, and the 'T'
                         ' between them becomes a space so CONVERT with style 102 can read the value.
-                        _sResult = ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DT_PROTOCOLO_NFE = CONVERT(DATETIME, '" & Replace(Replace(Mid(Ds_Protocolo, 1, 19), "T", " "), "'", "''") & "', 102) WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
+                        ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DT_PROTOCOLO_NFE = CONVERT(DATETIME, '" & Replace(Replace(Mid(Dt_Protocolo_NFe, 1, 19), "T", " "), "'", "''") & "', 102) WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
                     End If
                     If xmlLer_RetornoWS.Name = "nProt" Then
-                        _sResult = ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET NR_PROTOCOLO_NFE = '" & Replace(xmlLer_RetornoWS.ReadElementString("nProt"), "'", "''") & "' WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
+                        ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET NR_PROTOCOLO_NFE = '" & Replace(xmlLer_RetornoWS.ReadElementString("nProt"), "'", "''") & "' WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
                     End If
                     If xmlLer_RetornoWS.Name = "digVal" Then
                         DigestValue = xmlLer_RetornoWS.ReadElementString("digVal")
-                        _sResult = ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DS_DIGEST_VALUE_NFE = '" & Replace(DigestValue, "'", "''") & "' WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
+                        ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DS_DIGEST_VALUE_NFE = '" & Replace(DigestValue, "'", "''") & "' WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
                     End If
 
-                    ' A reply can carry several cStat/xMotivo pairs. response_int keeps the
-                    ' last one and response_string keeps them all.
+                    ' A reply can carry several cStat/xMotivo pairs. cStat keeps the
+                    ' last one and Ds_Status_Servico keeps them all.
                     If xmlLer_RetornoWS.Name = "cStat" Then
-                        response_int = xmlLer_RetornoWS.ReadElementString("cStat")
-                        response_string = response_string & response_int & ": "
+                        cStat = xmlLer_RetornoWS.ReadElementString("cStat")
+                        Ds_Status_Servico = Ds_Status_Servico & cStat & ": "
                     End If
 
                     If xmlLer_RetornoWS.Name = "xMotivo" Then
-                        response_Ds_Resposta_WS = xmlLer_RetornoWS.ReadElementString("xMotivo")
-                        response_string = response_string & response_Ds_Resposta_WS & vbCr
+                        xMotivo = xmlLer_RetornoWS.ReadElementString("xMotivo")
+                        Ds_Status_Servico = Ds_Status_Servico & xMotivo & vbCr
                     End If
                 End If
 
                 If CanalResposta = "retConsReciNFe" Then
                     If xmlLer_RetornoWS.Name = "tpAmb" Then
                         tpAmb = xmlLer_RetornoWS.ReadElementString("tpAmb")
-                        _sResult = ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET NR_AMBIENTE_NFE = " & CInt(tpAmb) & " WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
+                        ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET NR_AMBIENTE_NFE = " & CInt(tpAmb) & " WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
                     End If
                     If xmlLer_RetornoWS.Name = "verAplic" Then
                         verAplic = xmlLer_RetornoWS.ReadElementString("verAplic")
-                        _sResult = ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DS_VERSAO_NFE = '" & Replace(verAplic, "'", "''") & "' WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
+                        ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DS_VERSAO_NFE = '" & Replace(verAplic, "'", "''") & "' WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
                     End If
                     If xmlLer_RetornoWS.Name = "dhRecbto" Then
-                        Ds_Protocolo = xmlLer_RetornoWS.ReadElementString("dhRecbto")
-                        _sResult = ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DT_PROTOCOLO_NFE = CONVERT(DATETIME, '" & Replace(Replace(Mid(Ds_Protocolo, 1, 19), "T", " "), "'", "''") & "', 102) WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
+                        Dt_Protocolo_NFe = xmlLer_RetornoWS.ReadElementString("dhRecbto")
+                        ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DT_PROTOCOLO_NFE = CONVERT(DATETIME, '" & Replace(Replace(Mid(Dt_Protocolo_NFe, 1, 19), "T", " "), "'", "''") & "', 102) WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
                     End If
                     If xmlLer_RetornoWS.Name = "nProt" Then
-                        _sResult = ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET NR_PROTOCOLO_NFE = '" & Replace(xmlLer_RetornoWS.ReadElementString("nProt"), "'", "''") & "' WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
+                        ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET NR_PROTOCOLO_NFE = '" & Replace(xmlLer_RetornoWS.ReadElementString("nProt"), "'", "''") & "' WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
                     End If
                     If xmlLer_RetornoWS.Name = "digVal" Then
-                        _sResult = ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DS_DIGEST_VALUE_NFE = '" & Replace(xmlLer_RetornoWS.ReadElementString("digVal"), "'", "''") & "' WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
+                        ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DS_DIGEST_VALUE_NFE = '" & Replace(xmlLer_RetornoWS.ReadElementString("digVal"), "'", "''") & "' WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
                     End If
 
 
                     If xmlLer_RetornoWS.Name = "cStat" Then
-                        response_int = xmlLer_RetornoWS.ReadElementString("cStat")
-                        response_string = response_string & response_int & ": "
+                        cStat = xmlLer_RetornoWS.ReadElementString("cStat")
+                        Ds_Status_Servico = Ds_Status_Servico & cStat & ": "
                     End If
 
                     If xmlLer_RetornoWS.Name = "xMotivo" Then
-                        response_Ds_Resposta_WS = xmlLer_RetornoWS.ReadElementString("xMotivo")
-                        response_string = response_string & response_Ds_Resposta_WS & vbCr
+                        xMotivo = xmlLer_RetornoWS.ReadElementString("xMotivo")
+                        Ds_Status_Servico = Ds_Status_Servico & xMotivo & vbCr
                     End If
 
                     ' This runs for every node read in this channel, so the column ends up
                     ' with the latest xMotivo. Here quotes are removed, not doubled.
-                    If response_int = 100 Then
-                        _sResult = ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DS_STATUS_RETORNO_NFE = '" & Replace(response_Ds_Resposta_WS, "'", "") & "' WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
+                    If cStat = 100 Then
+                        ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DS_STATUS_RETORNO_NFE = '" & Replace(xMotivo, "'", "") & "' WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
                     Else
-                        _sResult = ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DS_STATUS_RETORNO_NFE = '" & Replace(response_Ds_Resposta_WS, "'", "") & "' WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
+                        ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET DS_STATUS_RETORNO_NFE = '" & Replace(xMotivo, "'", "") & "' WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
                     End If
                 End If
 
                 If CanalResposta = "retConsStatServ" Then
                     If xmlLer_RetornoWS.Name = "cStat" Then
-                        response_int = xmlLer_RetornoWS.ReadElementString("cStat")
-                        response_string = response_string & response_int & ": "
+                        cStat = xmlLer_RetornoWS.ReadElementString("cStat")
+                        Ds_Status_Servico = Ds_Status_Servico & cStat & ": "
                     End If
                     If xmlLer_RetornoWS.Name = "xMotivo" Then
-                        response_Ds_Resposta_WS = xmlLer_RetornoWS.ReadElementString("xMotivo")
-                        response_string = response_string & response_Ds_Resposta_WS & vbCr
+                        xMotivo = xmlLer_RetornoWS.ReadElementString("xMotivo")
+                        Ds_Status_Servico = Ds_Status_Servico & xMotivo & vbCr
                     End If
                 End If
                 If CanalResposta = "retConsCad" Then
                     If xmlLer_RetornoWS.Name = "cStat" Then
-                        response_int = xmlLer_RetornoWS.ReadElementString("cStat")
-                        response_string = response_string & response_int & ": "
+                        cStat = xmlLer_RetornoWS.ReadElementString("cStat")
+                        Ds_Status_Servico = Ds_Status_Servico & cStat & ": "
                     End If
                     If xmlLer_RetornoWS.Name = "xMotivo" Then
-                        response_Ds_Resposta_WS = xmlLer_RetornoWS.ReadElementString("xMotivo")
-                        response_string = response_string & response_Ds_Resposta_WS & vbCr
+                        xMotivo = xmlLer_RetornoWS.ReadElementString("xMotivo")
+                        Ds_Status_Servico = Ds_Status_Servico & xMotivo & vbCr
                     End If
                 End If
                 If CanalResposta = "retDownloadNFe" Then
                     If xmlLer_RetornoWS.Name = "cStat" Then
-                        response_int = xmlLer_RetornoWS.ReadElementString("cStat")
-                        response_string = response_string & response_int & ": "
+                        cStat = xmlLer_RetornoWS.ReadElementString("cStat")
+                        Ds_Status_Servico = Ds_Status_Servico & cStat & ": "
                     End If
                     If xmlLer_RetornoWS.Name = "xMotivo" Then
-                        response_Ds_Resposta_WS = xmlLer_RetornoWS.ReadElementString("xMotivo")
-                        response_string = response_string & response_Ds_Resposta_WS & vbCr
+                        xMotivo = xmlLer_RetornoWS.ReadElementString("xMotivo")
+                        Ds_Status_Servico = Ds_Status_Servico & xMotivo & vbCr
                     End If
                     ' The check runs on every node after cStat 140 is read. Whether or not
                     ' nfeProc and protNFe are found, reading stops here.
-                    If response_int = 140 Then
+                    If cStat = 140 Then
                         Dim arquivoDownload As XDocument = XDocument.Load(My.Application.Info.DirectoryPath & "\NFe\Retorno_WS_" & _codigoUsuario & ".xml")
                         ' The root namespace is the portalfiscal one from the wrapper written
                         ' above. When the reply was written unwrapped, it is the reply's own.
@@ -263,41 +262,41 @@ Partial Public Class NfeInvoiceProcessor
 
                 If CanalResposta = "retconsNFeDest" Then
                     If xmlLer_RetornoWS.Name = "cStat" Then
-                        response_int = xmlLer_RetornoWS.ReadElementString("cStat")
-                        response_string = response_string & response_int & ": "
+                        cStat = xmlLer_RetornoWS.ReadElementString("cStat")
+                        Ds_Status_Servico = Ds_Status_Servico & cStat & ": "
                     End If
                     If xmlLer_RetornoWS.Name = "xMotivo" Then
-                        response_Ds_Resposta_WS = xmlLer_RetornoWS.ReadElementString("xMotivo")
-                        response_string = response_string & response_Ds_Resposta_WS & vbCr
+                        xMotivo = xmlLer_RetornoWS.ReadElementString("xMotivo")
+                        Ds_Status_Servico = Ds_Status_Servico & xMotivo & vbCr
                     End If
                 End If
             Loop
 
-            ' response_int is an Integer, so this check always passes. With no cStat in the
+            ' cStat is an Integer, so this check always passes. With no cStat in the
             ' reply, 0 is recorded as the status.
-            If IsNumeric(response_int) Then
-                Validar_Status_Retorno_NFe(response_int, response_Ds_Resposta_WS)
-                _sResult = ConexaoBd.CnBanco.Execute(String.Format("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET CD_STATUS_NFE_RETORNO = {0} WHERE CD_LANCAMENTO = {1}", response_int, _notaFiscal.Codigo))
+            If IsNumeric(cStat) Then
+                Validar_Status_Retorno_NFe(cStat, xMotivo)
+                ConexaoBd.CnBanco.Execute(String.Format("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET CD_STATUS_NFE_RETORNO = {0} WHERE CD_LANCAMENTO = {1}", cStat, _notaFiscal.Codigo))
             End If
 
             ' Codes up to 112, including 0, are only logged, and 100 and 103 are not logged.
             ' Higher codes open a modal message box that blocks this thread until it is
             ' closed.
-            If response_int <= 112 Then
-                If response_int <> 103 And response_int <> 100 Then
-                    _buscaLogServico.InserirLog(NOMEFORMULARIO, NOMETABELA, _codigoUsuario, _notaFiscal.Codigo, String.Format("{0}: {1}", System.Reflection.MethodBase.GetCurrentMethod().Name, response_string))
+            If cStat <= 112 Then
+                If cStat <> 103 And cStat <> 100 Then
+                    _buscaLogServico.InserirLog(NOMEFORMULARIO, NOMETABELA, _codigoUsuario, _notaFiscal.Codigo, String.Format("{0}: {1}", System.Reflection.MethodBase.GetCurrentMethod().Name, Ds_Status_Servico))
                 End If
             Else
-                MsgBox(response_string, MsgBoxStyle.Critical, My.Application.Info.Title)
+                MsgBox(Ds_Status_Servico, MsgBoxStyle.Critical, My.Application.Info.Title)
             End If
             ' 110 is also logged by the range rule above. 301 and 302 also raise the message
             ' box.
-            If response_int = 110 Or response_int = 301 Or response_int = 302 Then
+            If cStat = 110 Or cStat = 301 Or cStat = 302 Then
                 _buscaLogServico.InserirLog(NOMEFORMULARIO, NOMETABELA, _codigoUsuario, _notaFiscal.Codigo, String.Format("{0}: NOTA FISCAL COM USO DENEGADO!{1}" & vbCrLf & "EFETUE O CANCELAMENTO DA NOTA FISCAL PRA ESTORNAR OS DADOS FINANCEIROS!", System.Reflection.MethodBase.GetCurrentMethod().Name, vbNewLine))
             End If
 
-            Retorno_WS_Envio = response_string
-            Cd_Status_Retorno_WS_Envio = response_int
+            Retorno_WS_Envio = Ds_Status_Servico
+            Cd_Status_Retorno_WS_Envio = cStat
 
             If xmlLer_RetornoWS IsNot Nothing Then
                 xmlLer_RetornoWS.Close()
@@ -345,7 +344,7 @@ Partial Public Class NfeInvoiceProcessor
             EscreverArq.Write("</enviNFe>")
             EscreverArq.Close()
 
-            Dim _sResult = ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET NR_LOTE_NFE = " & Mid(Nr_ChaveNFE, 35, 42) & " WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
+            ConexaoBd.CnBanco.Execute("UPDATE DBO.TBL_NOTAS_FATURAMENTO SET NR_LOTE_NFE = " & Mid(Nr_ChaveNFE, 35, 42) & " WHERE CD_LANCAMENTO = " & _notaFiscal.Codigo)
         Catch ex As Exception
             _buscaLogServico.InserirLog(NOMEFORMULARIO, NOMETABELA, _codigoUsuario, _notaFiscal.Codigo, String.Format("{0}: {1}", System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message))
         End Try
@@ -361,7 +360,7 @@ Partial Public Class NfeInvoiceProcessor
     Public Sub Validar_Status_Retorno_NFe(cStat As Integer, xMotivo As String)
         Try
             If Funcoes.Busca_Count("TBL_NFE_STATUS_RETORNO", "CD_STATUS_RETORNO = " & cStat) = 0 Then
-                Dim _sResult = ConexaoBd.CnBanco.Execute("INSERT INTO DBO.TBL_NFE_STATUS_RETORNO (CD_STATUS_RETORNO, DS_STATUS_RETORNO) " &
+                ConexaoBd.CnBanco.Execute("INSERT INTO DBO.TBL_NFE_STATUS_RETORNO (CD_STATUS_RETORNO, DS_STATUS_RETORNO) " &
                                                          "                                 VALUES(" & cStat & ",'" & Replace(Mid(xMotivo, 1, 255), "'", "''") & "' )")
             End If
         Catch ex As Exception
@@ -387,16 +386,16 @@ Partial Public Class NfeInvoiceProcessor
     End Function
 
     Private Function MontarQueryCstProduto(codigoProduto As String, tipo As Integer) As String
-        Dim cst As New System.Text.StringBuilder
+        Dim query As New System.Text.StringBuilder
         If tipo = 1 Then
-            cst.Append(" SELECT CD_SITTRIBUTARIA_PIS_MATERIAL ")
+            query.Append(" SELECT CD_SITTRIBUTARIA_PIS_MATERIAL ")
         Else
-            cst.Append(" SELECT CD_SITTRIBUTARIA_COFINS_MATERIAL ")
+            query.Append(" SELECT CD_SITTRIBUTARIA_COFINS_MATERIAL ")
         End If
-        cst.Append(" FROM TBL_MATERIAIS ")
+        query.Append(" FROM TBL_MATERIAIS ")
         ' codigoProduto goes into the SQL unquoted, so it must be numeric.
-        cst.Append(String.Format(" WHERE CD_MATERIAL = {0} ", codigoProduto))
-        Return cst.ToString
+        query.Append(String.Format(" WHERE CD_MATERIAL = {0} ", codigoProduto))
+        Return query.ToString
 
     End Function
 
