@@ -81,10 +81,10 @@ Partial Public Class NfeInvoiceProcessor
                 Exit Sub
             End If
 
-            Dim itemClass As String
+            Dim Cd_Classificacao As String
             Dim strSql As String
             System.Windows.Forms.Application.DoEvents()
-            itemClass = ""
+            Cd_Classificacao = ""
             rst = New ADODB.Recordset
             strSql = ""
             ' The flag is reset before querying, so a result from an earlier call never carries
@@ -107,7 +107,7 @@ Partial Public Class NfeInvoiceProcessor
                             ' compared only when that check fails.
                             If ValidaUfEnderecoEntrega(Cod_Entidade, codigoLancamento) OrElse _uf <> .Fields("DS_UF").Value Then
                                 Gera_Grupo_Difal_NFe = True
-                                itemClass = .Fields("CD_CLASSIFICACAO").Value
+                                Cd_Classificacao = .Fields("CD_CLASSIFICACAO").Value
                             Else
                                 Gera_Grupo_Difal_NFe = False
                             End If
@@ -121,7 +121,7 @@ Partial Public Class NfeInvoiceProcessor
                         ' The same recordset is reused, so it must be closed before opening the
                         ' classification query.
                         If .State = ADODB.ObjectStateEnum.adStateOpen Then .Close()
-                        strSql = "SELECT NR_TIPO_CLASSFICACAO, X_CONTRIBUINTE, X_GERAR_GRUPO_DIFAL_NFE FROM DBO.TBL_ENTIDADES_CLASSIFICACAO WHERE CD_CLASSIFICACAO = " & itemClass
+                        strSql = "SELECT NR_TIPO_CLASSFICACAO, X_CONTRIBUINTE, X_GERAR_GRUPO_DIFAL_NFE FROM DBO.TBL_ENTIDADES_CLASSIFICACAO WHERE CD_CLASSIFICACAO = " & Cd_Classificacao
                         Procedures.Abrir_RecordSet(System.Reflection.MethodBase.GetCurrentMethod.Name, "", 0, rst, strSql)
                         strSql = String.Empty
                         ' If no classification row exists, the flag set by the first query stays

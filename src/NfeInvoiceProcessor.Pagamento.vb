@@ -38,7 +38,7 @@ Partial Public Class NfeInvoiceProcessor
         Dim tipoAmbiente As String = Ambiente_NFE()
 
         ' Only "2" selects Homologacao; any other value falls back to Producao.
-        Dim estruturaMetodo As String =
+        Dim nomeAmbiente As String =
             If(tipoAmbiente = "2", "Homologacao", "Producao")
 
         ' Returns "" when the file is missing or no matching node exists, so callers must
@@ -48,7 +48,7 @@ Partial Public Class NfeInvoiceProcessor
             ' names match case-sensitively, and the first match wins.
             Dim Ws As XElement = XDocument.Load(My.Application.Info.DirectoryPath & "\webservices.xml").Descendants("WebServices") _
                 .Elements _
-                .Where(Function(x) x.Name = estruturaMetodo) _
+                .Where(Function(x) x.Name = nomeAmbiente) _
                 .Elements _
                 .Where(Function(x) x.Name = UF) _
                 .Elements _
@@ -151,13 +151,11 @@ Partial Public Class NfeInvoiceProcessor
         Return RepositorioBaseEmpresarial.ObterInstancia().BuscarPorQuery(Of Integer)(query.ToString())
     End Function
 
-    Private Sub GerarDadosPagamentoOutrosPagamentos(ByRef xml As XmlTextWriter, codigoNota As Integer, origemPagamento As OrigemPagamento, codigoIntermediadoriPagamento As Integer)
-        ' These locals are created here and shadow the class fields of the same names, which
-        ' are not used in this method.
-        Dim _faturamentoRepositorio As New FaturamentoRepositorio()
-        Dim lancamentoFiscal As ILancamentoFiscal = _faturamentoRepositorio.ObterLancamento(origemPagamento, codigoNota)
-        Dim _financeiroRepositorio As New FinanceiroRepositorio(RepositorioBaseEmpresarial.ObterInstancia())
-        Dim formaPagamento = _financeiroRepositorio.ObterFormaPagamento(lancamentoFiscal.CodigoFormaPagamento)
+    Private Sub GerarDadosPagamentoOutrosPagamentos(ByRef xml As XmlTextWriter, codigoNota As Integer, origemPagamento As OrigemPagamento, codigoIntermediadorPagamento As Integer)
+        Dim faturamentoRepositorio As New FaturamentoRepositorio()
+        Dim lancamentoFiscal As ILancamentoFiscal = faturamentoRepositorio.ObterLancamento(origemPagamento, codigoNota)
+        Dim financeiroRepositorio As New FinanceiroRepositorio(RepositorioBaseEmpresarial.ObterInstancia())
+        Dim formaPagamento = financeiroRepositorio.ObterFormaPagamento(lancamentoFiscal.CodigoFormaPagamento)
 
         xml.WriteStartElement("pag")
         xml.WriteStartElement("detPag")
@@ -167,7 +165,7 @@ Partial Public Class NfeInvoiceProcessor
         xml.WriteElementString("vPag", RetornarValorPagamentoAjustado(formaPagamento.FormaPagamentoNfe, lancamentoFiscal.Valor))
 
         'Dados do Cartão - NT 2015/002
-        GerarTagCardEntidadeIntermediadoraPagador(xml, codigoIntermediadoriPagamento)
+        GerarTagCardEntidadeIntermediadoraPagador(xml, codigoIntermediadorPagamento)
 
         xml.WriteEndElement()
         xml.WriteEndElement()
@@ -175,8 +173,8 @@ Partial Public Class NfeInvoiceProcessor
 
     Private Function RetornarValorPagamentoAjustado(CodigoFormaPagamentoNfe As Integer, valor As Decimal) As String
         Dim valorPagamento As String
-        ' Code 90 always reports a zero payment value, whatever the launch total is.
-        If CodigoFormaPagamentoNfe = 90 Then
+        ' SemPagamento always reports a zero payment value, whatever the launch total is.
+        If CodigoFormaPagamentoNfe = ETipoPagamentoTefNfe.SemPagamento Then
             valorPagamento = "0.00"
         Else
             ' Expects a culture where "." groups thousands and "," is the decimal mark: 1234.5
@@ -207,12 +205,12 @@ Partial Public Class NfeInvoiceProcessor
         End If
     End Sub
 
-    Private Sub GerarDadosPagamento(ByRef xml As XmlTextWriter, codigoNota As Integer, origemPagamento As OrigemPagamento, Optional codigoIntermediadoriPagamento As Integer = 0)
+    Private Sub GerarDadosPagamento(ByRef xml As XmlTextWriter, codigoNota As Integer, origemPagamento As OrigemPagamento, Optional codigoIntermediadorPagamento As Integer = 0)
         Dim pagamentos As List(Of Pagamento) = _faturamentoRepositorio.BuscarPagamentosAtivos(origemPagamento, codigoNota)
 
         ' With no active payments, a single detPag is built from the launch itself instead.
         If pagamentos.Count = 0 Then
-            GerarDadosPagamentoOutrosPagamentos(xml, codigoNota, origemPagamento, codigoIntermediadoriPagamento)
+            GerarDadosPagamentoOutrosPagamentos(xml, codigoNota, origemPagamento, codigoIntermediadorPagamento)
             Return
         End If
 
@@ -222,7 +220,7 @@ Partial Public Class NfeInvoiceProcessor
             Dim formaPagamento As FormaPagamento = _financeiroRepositorio.ObterFormaPagamento(pagamento.CodigoFormaPagamento)
 
             ' Outros is sent as indPag 0; every other type is sent as its enum value.
-            Dim tipoPagamento As Integer = If(formaPagamento.TipoPagamento = Mivorio.Empresarial.Entities.Faturamento.Enumeradores.TipoPagamento.Outros, 0, formaPagamento.TipoPagamento)
+            Dim tipoPagamento As Integer = If(formaPagamento.TipoPagamento = Mivorio.Empresarial.Entities.Faturamento.Enumeradores.TipoPagamento.Outros, Mivorio.Empresarial.Entities.Faturamento.Enumeradores.TipoPagamento.Vista, formaPagamento.TipoPagamento)
             Dim formaPagamentoNfe As ETipoPagamentoTefNfe = formaPagamento.FormaPagamentoNfe
 
             xml.WriteStartElement("detPag")
@@ -243,7 +241,7 @@ Partial Public Class NfeInvoiceProcessor
 
 
             'Dados do Cartão - NT 2015/002
-            GerarTagCardEntidadeIntermediadoraPagador(xml, codigoIntermediadoriPagamento)
+            GerarTagCardEntidadeIntermediadoraPagador(xml, codigoIntermediadorPagamento)
 
             xml.WriteEndElement()
         Next
