@@ -76,7 +76,7 @@ Module Funcoes
             ' DEFINE PARAMETROS DO RECORDSET
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''''
             Rst.ActiveConnection = CnBanco
-            Rst.CursorLocation = 3
+            Rst.CursorLocation = CursorLocationEnum.adUseClient
 
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''''
             ' MONTA SQL COM FILTRO
@@ -94,7 +94,7 @@ Module Funcoes
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''''
             ' ABRE RECORDSET
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''''
-            Rst.Open(sql, , 2, 1)
+            Rst.Open(sql, , CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockReadOnly)
 
             sql = String.Empty
 
@@ -141,7 +141,7 @@ Module Funcoes
             ' DEFINE PARAMETROS DO RECORDSET
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''''
             Rst.ActiveConnection = CnBanco
-            Rst.CursorLocation = 3
+            Rst.CursorLocation = CursorLocationEnum.adUseClient
 
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''''
             ' MONTA SQL COM FILTRO
@@ -159,7 +159,7 @@ Module Funcoes
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''''
             ' ABRE RECORDSET
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''''
-            Rst.Open(sql, , 2, 1)
+            Rst.Open(sql, , CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockReadOnly)
 
             sql = String.Empty
 
@@ -238,7 +238,7 @@ Module Funcoes
             ' DEFINE PARAMETROS DO RECORDSET
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''
             Rst.ActiveConnection = CnBanco
-            Rst.CursorLocation = 3
+            Rst.CursorLocation = CursorLocationEnum.adUseClient
 
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''
             ' MONTA SQL COM FILTRO
@@ -248,7 +248,7 @@ Module Funcoes
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''
             ' ABRE RECORDSET
             ''''''''''''''''''''''''''''''''''''''''''
-            Rst.Open(Sql, , 2, 1)
+            Rst.Open(Sql, , CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockReadOnly)
 
             Sql = String.Empty
 
@@ -292,7 +292,7 @@ Module Funcoes
             ' DEFINE PARAMETROS DO RECORDSET
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''
             Rst.ActiveConnection = CnBanco
-            Rst.CursorLocation = 3
+            Rst.CursorLocation = CursorLocationEnum.adUseClient
 
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''
             ' MONTA SQL COM FILTRO
@@ -310,7 +310,7 @@ Module Funcoes
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''
             ' ABRE RECORDSET
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''
-            Rst.Open(Sql, , 2, 1)
+            Rst.Open(Sql, , CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockReadOnly)
 
             Sql = String.Empty
 
@@ -354,7 +354,7 @@ Module Funcoes
             ' DEFINE PARAMETROS DO RECORDSET
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''
             Rst.ActiveConnection = CnBanco
-            Rst.CursorLocation = 3
+            Rst.CursorLocation = CursorLocationEnum.adUseClient
 
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''
             ' MONTA SQL COM FILTRO
@@ -365,7 +365,7 @@ Module Funcoes
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''
             ' ABRE RECORDSET
             ''''''''''''''''''''''''''''''''''''''''''
-            Rst.Open(Sql, , 2, 1)
+            Rst.Open(Sql, , CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockReadOnly)
 
             Sql = String.Empty
 
@@ -414,7 +414,7 @@ Module Funcoes
             ' DEFINE PARAMETROS DO RECORDSET
             ''''''''''''''''''''''''''''''''''
             rst.ActiveConnection = CnBanco
-            rst.CursorLocation = 3
+            rst.CursorLocation = CursorLocationEnum.adUseClient
 
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
             ' MONTA SQL COM FILTRO
@@ -424,7 +424,7 @@ Module Funcoes
             ''''''''''''''''''''''''''''''''''''
             ' ABRE RECORDSET
             ''''''''''''''''''''''''''''''''''''
-            rst.Open(Sql, , 2, 1)
+            rst.Open(Sql, , CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockReadOnly)
 
             Sql = String.Empty
 
@@ -502,7 +502,7 @@ Module Funcoes
             ' DEFINE PARAMETROS DO RECORDSET
             ''''''''''''''''''''''''''''''''''
             rst.ActiveConnection = CnBanco
-            rst.CursorLocation = 3
+            rst.CursorLocation = CursorLocationEnum.adUseClient
 
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
             ' MONTA SQL COM FILTRO
@@ -515,7 +515,7 @@ Module Funcoes
             ''''''''''''''''''''''''''''''''''''
             ' ABRE RECORDSET
             ''''''''''''''''''''''''''''''''''''
-            rst.Open(Sql, , 2, 1)
+            rst.Open(Sql, , CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockReadOnly)
 
             Sql = String.Empty
 
@@ -536,7 +536,7 @@ Module Funcoes
             ''''''''''''''''''''''''''''''''''''''''''
             ' ABRE RECORDSET
             ''''''''''''''''''''''''''''''''''''''''''
-            rst.Open(Sql, , 2, 1)
+            rst.Open(Sql, , CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockReadOnly)
 
             Sql = String.Empty
 
@@ -588,7 +588,7 @@ Module Funcoes
             ' DEFINE PARAMETROS DO RECORDSET
             ''''''''''''''''''''''''''''''''''''''''''
             rst.ActiveConnection = CnBanco
-            rst.CursorLocation = 3
+            rst.CursorLocation = CursorLocationEnum.adUseClient
 
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
             ' MONTA SQL PARA PEGAR IE DA ENTIDADE
@@ -600,7 +600,7 @@ Module Funcoes
             ''''''''''''''''''''''''''''''''''''''''''
             ' ABRE RECORDSET
             ''''''''''''''''''''''''''''''''''''''''''
-            rst.Open(Sql, , 2, 1)
+            rst.Open(Sql, , CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockReadOnly)
 
             Sql = String.Empty
 
@@ -1125,7 +1125,7 @@ Module Funcoes
                 End If
 
                 ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
-                ' SE EXISTIR UM GROUPPBOX NO FORMULARIO
+                ' SE EXISTIR UM GROUPBOX NO FORMULARIO
                 ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
                 If TypeName(CP_Control) = "GroupBox" Then
 
@@ -1303,20 +1303,20 @@ Module Funcoes
             html = Regex.Replace(html, "(" & vbCr & ")(" & Chr(9) & ")+", vbCr & Chr(9), RegexOptions.IgnoreCase)
 
             Dim remove As String = vbCr & vbCr & vbCr
-            Dim removeDocus As String = Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9)
+            Dim removeTabs As String = Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9)
 
             For i As Integer = 0 To html.Length - 1
                 ' Remove excessive newlines
                 html = html.Replace(remove, vbCr & vbCr)
 
                 ' Remove excessive tabs
-                html = html.Replace(removeDocus, Chr(9) & Chr(9) & Chr(9) & Chr(9))
+                html = html.Replace(removeTabs, Chr(9) & Chr(9) & Chr(9) & Chr(9))
 
                 ' increase the new "remove" set
                 remove = remove & vbCr
 
-                ' increase the new "removeDocus" set
-                removeDocus = removeDocus & Chr(9)
+                ' increase the new "removeTabs" set
+                removeTabs = removeTabs & Chr(9)
             Next i
             Return html
         Catch
@@ -1640,7 +1640,7 @@ Module Funcoes
             rst.ActiveConnection = CnBanco
             rst.CursorLocation = CursorLocationEnum.adUseClient
 
-            rst.Open(Sql, , 2, 2)
+            rst.Open(Sql, , CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockPessimistic)
 
             If rst.RecordCount > 0 Then
                 Resultado = rst.Fields("RETORNO").Value
@@ -1654,7 +1654,7 @@ Module Funcoes
 
         Finally
 
-            If rst.State = 1 Then
+            If rst.State = ObjectStateEnum.adStateOpen Then
                 rst.Close()
             End If
 
@@ -1769,7 +1769,7 @@ Module Funcoes
             '''''''''''''''''''''''''''''''''''''''''''''''''''''''''
             With Rst
                 .ActiveConnection = CnBanco
-                .CursorLocation = 3
+                .CursorLocation = CursorLocationEnum.adUseClient
 
                 '''''''''''''''''''''''''''''''''''''''''''''''''''''''''
                 ' MONTA SQL COM FILTRO
@@ -1791,7 +1791,7 @@ Module Funcoes
                 '''''''''''''''''''''''''''''''''''''''''''''''''''''''''
                 ' SE ENCONTROU REGISTROS VAI PARA O ULTIMO
                 '''''''''''''''''''''''''''''''''''''''''''''''''''''''''
-                If .State = 1 Then
+                If .State = ObjectStateEnum.adStateOpen Then
 
                     If .RecordCount > 0 Then
 
@@ -1820,7 +1820,7 @@ Module Funcoes
             ''''''''''''''''''''
             ' FECHA RECORDSET
             ''''''''''''''''''''
-            If Rst.State = 1 Then Rst.Close()
+            If Rst.State = ObjectStateEnum.adStateOpen Then Rst.Close()
             Rst = Nothing
 
             ''''''''''''''''''''
@@ -2003,12 +2003,9 @@ Module Funcoes
     Public Function Get_Configuracoes_Impostos() As DataSet
 
         Dim dtsRetorno As New DataSet
-        Dim rst As New Recordset
 
         Try
             Procedures.Set_Data_Pesquisa("SELECT CD_TRIBUTACAO, X_REGRA_PIS_COFINS_CSLL_CUMULATIVA, PR_CREDITO_SIMPLES_NACIONAL, NR_BASE_CREDITO_SIMPLES_NACIONAL FROM DBO.SEL_IMPOSTOS WHERE CD_EMPRESA = " & Variaveis.Codigo_Empresa, dtsRetorno, "SEL_IMPOSTOS", 0)
-
-            Dim Sql As String = String.Empty
 
             Return dtsRetorno
 

@@ -8,7 +8,7 @@ Module Procedures
     Public Sub Abrir_RecordSet(ByVal Ds_Natureza_Evento As String, ByVal Ds_Formulario As String, ByVal Cod_Tipo As Long, ByRef Tabela As ADODB.Recordset, ByVal SqlPesq As String)
         Try
 
-            If SqlPesq.ToUpper().ToUpper().IndexOf(" JOIN ") < 0 Then
+            If SqlPesq.ToUpper().IndexOf(" JOIN ") < 0 Then
                 SqlPesq = Replace(SqlPesq, " WHERE ", " WITH (NOLOCK) WHERE ", 1)
             End If
 
@@ -49,7 +49,7 @@ Module Procedures
     Public Function Get_DeadLock(ByVal Ds_Natureza_Evento As String, ByVal Ds_Formulario As String, ByVal Erro As String) As Boolean
         Try
 
-            If Trim(Erro.ToString.IndexOf("deadlock") < 0) Then
+            If Trim(Erro.IndexOf("deadlock") < 0) Then
                 Trata_Erros(Erro & vbNewLine & "Natureza do Evento: " & Ds_Natureza_Evento)
                 Return False
             End If
@@ -126,19 +126,19 @@ Module Procedures
 
     Public Sub Seta_Foco_Erro(ByVal Provider As ErrorProvider, ByVal Formulario As Form)
         Try
-            Dim z As Object
+            Dim CP_Control As Object
             Dim intMenorTabIndex As Long
 
             intMenorTabIndex = 9999
 
-            For Each z In Formulario.Controls
-                If TypeName(z) = "TextBox" _
-                  AndAlso Provider.GetError(z) <> "" _
-                  AndAlso intMenorTabIndex > z.TabIndex Then
-                    z.Focus()
-                    intMenorTabIndex = z.tabindex
+            For Each CP_Control In Formulario.Controls
+                If TypeName(CP_Control) = "TextBox" _
+                  AndAlso Provider.GetError(CP_Control) <> "" _
+                  AndAlso intMenorTabIndex > CP_Control.TabIndex Then
+                    CP_Control.Focus()
+                    intMenorTabIndex = CP_Control.tabindex
                 End If
-            Next z
+            Next CP_Control
 
         Catch Exc As Exception
             Trata_Erros(Exc.Message)
@@ -275,7 +275,7 @@ FIM:
                 .ActiveConnection = ConexaoBD.CnBanco
                 .CursorLocation = ADODB.CursorLocationEnum.adUseClient
 
-                If Rst_Combo.State = 1 Then
+                If Rst_Combo.State = ADODB.ObjectStateEnum.adStateOpen Then
                     Rst_Combo.Close()
                 End If
 
@@ -297,7 +297,7 @@ FIM:
                     Abrir_RecordSet(System.Reflection.MethodInfo.GetCurrentMethod.Name, "", 0, Rst_Combo, Ds_Comando)
                     Ds_Comando = String.Empty
 
-                    If Rst_Combo.State = 1 Then
+                    If Rst_Combo.State = ADODB.ObjectStateEnum.adStateOpen Then
                         If Rst_Combo.RecordCount > 0 Then
                             If IsDBNull(Rst_Combo.Fields(Chave).Value) = False Then
                                 Ds_Retorno_Funcao = .Fields(Chave).Value
@@ -309,7 +309,7 @@ FIM:
                         End If
                     End If
 
-                    If Rst_Combo.State = 1 Then
+                    If Rst_Combo.State = ADODB.ObjectStateEnum.adStateOpen Then
                         Rst_Combo.Close()
                     End If
 
@@ -475,8 +475,8 @@ FIM:
             If Trim(Palavra) <> "" Then
                 For ind = 0 To Palavra.Length - 1
                     If vc_Com_Acento.IndexOf(Convert.ToChar(Palavra.Substring(ind, 1))) >= 0 Then
-                        Dim dessa As Integer = vc_Com_Acento.IndexOf(Convert.ToChar(Palavra.Substring(ind, 1)))
-                        _retorno += vc_Sem_Acento.Substring(dessa, 1)
+                        Dim posicaoAcento As Integer = vc_Com_Acento.IndexOf(Convert.ToChar(Palavra.Substring(ind, 1)))
+                        _retorno += vc_Sem_Acento.Substring(posicaoAcento, 1)
                     Else
                         _retorno += Palavra.Substring(ind, 1)
                     End If
@@ -511,7 +511,7 @@ FIM:
 
             Dim table As CrystalDecisions.CrystalReports.Engine.Table
             Dim _database As CrystalDecisions.CrystalReports.Engine.Database = Rel_Relatorio.Database
-            Dim _logonInfo As New CrystalDecisions.Shared.TableLogOnInfo
+            Dim _logonInfo As CrystalDecisions.Shared.TableLogOnInfo
 
             For Each table In _database.Tables
                 _logonInfo = table.LogOnInfo
@@ -598,8 +598,8 @@ FIM:
             Exit Sub
         End If
 
-        Dim RST03 As New ADODB.RecordsetClass
-        With RST03
+        Dim Rst_Pesquisa As New ADODB.RecordsetClass
+        With Rst_Pesquisa
             Select Case codigoOrigem
                 Case 0
                     .ActiveConnection = ConexaoBD.CnBanco
@@ -618,13 +618,13 @@ FIM:
                 End Try
             Loop
 
-            Preencher_DataSet(dataSet, RST03, tableName)
+            Preencher_DataSet(dataSet, Rst_Pesquisa, tableName)
 
-            If .State = 1 Then
+            If .State = ADODB.ObjectStateEnum.adStateOpen Then
                 .Close()
             End If
 
-            RST03 = Nothing
+            Rst_Pesquisa = Nothing
         End With
 
     End Sub
