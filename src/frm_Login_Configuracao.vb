@@ -11,7 +11,7 @@ Public Class frm_Login_Configuracao
     '------------------------------------------------------------------------------------------------
     ' Botão Gravar
     '------------------------------------------------------------------------------------------------
-    Private Sub btn_Gravar_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmd_Gravar.Click
+    Private Sub cmd_Gravar_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmd_Gravar.Click
 
         ' Any error from reading or writing the file is reported through Trata_Erros and the
         ' dialog stays open.
@@ -194,9 +194,9 @@ Public Class frm_Login_Configuracao
                     With lvNo
 
                         txt_Conexao.Text = frm_Principal.txt_Servidor.Text
-                        txt_IP.Text = .ChildNodes.Item(0).InnerText.ToString()
-                        txt_Database.Text = .ChildNodes.Item(1).InnerText.ToString()
-                        txt_Usuario.Text = .ChildNodes.Item(2).InnerText.ToString()
+                        txt_IP.Text = .ChildNodes.Item(0).InnerText
+                        txt_Database.Text = .ChildNodes.Item(1).InnerText
+                        txt_Usuario.Text = .ChildNodes.Item(2).InnerText
                         ' The flag selects the direction: save passes True and load passes False.
                         ' The stored text only round-trips if both sides use the same
                         ' Cryptografia.
@@ -399,12 +399,9 @@ Public Class frm_Login_Configuracao
         Try
 
             Dim lvConexao As String
-            Dim lvPermissao As String
 
             ' The test uses the typed password as is, not the encrypted form stored in the file.
             lvConexao = "Provider=SQLOLEDB.1;Password = " & txt_Senha.Text & ";Persist Security Info = True; User ID = " & txt_Usuario.Text & " ;Initial Catalog = " & txt_Database.Text & "; Data Source = " & txt_IP.Text
-
-            lvPermissao = String.Empty
 
             ' CnBanco is not declared in this form, so the test closes and reopens that same
             ' connection with the entered settings. On success it is left open on them.
