@@ -35,7 +35,7 @@ Partial Public Class frm_Principal
                 Dim nCd_Filial As Long = 0
                 Dim Cd_Material_Auditado As Long = 0
                 Dim Nr_Contador_ORIGEM As Long = 0
-                Dim nExisteAlteracao As Boolean = False
+                Dim X_Saldo_Diferente As Boolean = False
                 Dim Cd_Lancamento_Origem As String = String.Empty
                 Dim Cd_Origem As String = String.Empty
                 Dim Cd_Almoxarifado As String = String.Empty
@@ -54,17 +54,12 @@ Partial Public Class frm_Principal
                 rsAtualEstoque.CursorLocation = ADODB.CursorLocationEnum.adUseClient
 
                 X_Finalizou_Auditoria = False
-                Dim RsVerifica1 As ADODB.Recordset
-
-                ' RsVerifica1, RsVerifica2 and RsVerifica3 are aliases of the recordsets declared
-                ' above, not copies, so closing an alias closes the shared object.
-                RsVerifica1 = rsCustoMinimoVerifica
-                With RsVerifica1
+                With rsCustoMinimoVerifica
                     .ActiveConnection = conexaoBanco
                     .CursorLocation = ADODB.CursorLocationEnum.adUseClient
-                    ' State 1 means open. Opening a recordset that is already open raises an
-                    ' error, so each reuse closes it first.
-                    If (.State = 1) Then .Close()
+                    ' Opening a recordset that is already open raises an error, so each reuse
+                    ' closes it first.
+                    If (.State = ADODB.ObjectStateEnum.adStateOpen) Then .Close()
 
                     ' IsNumeric rejects the empty default, so calls without a material fall
                     ' through to the batch modes. This mode returns the pair whenever any joined
@@ -170,14 +165,9 @@ Partial Public Class frm_Principal
                             nCd_Filial = .Fields("CD_FILIAL").Value
                             Cd_Material_Auditado = .Fields("CD_MATERIAL").Value
 
-                            Dim RsVerifica2 As ADODB.Recordset
-
-                            ' This is the same object as rsEstoqueAuditoria, which the status
-                            ' messages and updates below read through its own name.
-                            RsVerifica2 = rsEstoqueAuditoria
                             Dim Nr_CD_Contador_OK As Long = 0
-                            With RsVerifica2
-                                If (.State = 1) Then .Close()
+                            With rsEstoqueAuditoria
+                                If (.State = ADODB.ObjectStateEnum.adStateOpen) Then .Close()
 
                                 If Ds_DateFormat = "dmy" Then
                                     ' Picks the earliest mismatching entry of the pair, ordered by
@@ -248,12 +238,12 @@ Partial Public Class frm_Principal
 
                                         ' Reset for each row so that one row's balance difference
                                         ' does not carry over to the next.
-                                        nExisteAlteracao = False
+                                        X_Saldo_Diferente = False
 
                                         ' A NULL balance in either ledger makes CDbl throw here,
                                         ' outside the per-row Try. The whole pass then ends in the
                                         ' first Catch after the loops.
-                                        If CDbl(.Fields("NR_SALDO_ESTOQUE").Value) <> CDbl(.Fields("NR_SALDO_CUSTO").Value) Then nExisteAlteracao = True
+                                        If CDbl(.Fields("NR_SALDO_ESTOQUE").Value) <> CDbl(.Fields("NR_SALDO_CUSTO").Value) Then X_Saldo_Diferente = True
 
                                         ' The detail join requires the two CD_CONTADOR values to
                                         ' differ, and a NULL on either side fails that test, so
@@ -278,12 +268,9 @@ Partial Public Class frm_Principal
 
                                             Try
 
-                                                Dim RsVerifica3 As ADODB.Recordset
-
-                                                RsVerifica3 = rsAtualEstoque
                                                 ' Closes whatever the previous row left open after
                                                 ' its last lookup.
-                                                If (RsVerifica3.State = 1) Then RsVerifica3.Close()
+                                                If (rsAtualEstoque.State = ADODB.ObjectStateEnum.adStateOpen) Then rsAtualEstoque.Close()
 
                                                 MudarLabeMenu("AUDITANDO MATERIAL: " &
                                                           rsEstoqueAuditoria.Fields("CD_MATERIAL").Value &
@@ -316,23 +303,23 @@ Partial Public Class frm_Principal
                                                             " ORDER BY CD_CONTADOR"
                                                 End If
 
-                                                RsVerifica3.Open(sSQL)
+                                                rsAtualEstoque.Open(sSQL)
                                                 sSQL = String.Empty
-                                                If RsVerifica3.RecordCount > 0 Then
-                                                    RsVerifica3.MoveFirst()
-                                                    If Not IsDBNull(RsVerifica3.Fields("CD_CONTADOR").Value) Then
+                                                If rsAtualEstoque.RecordCount > 0 Then
+                                                    rsAtualEstoque.MoveFirst()
+                                                    If Not IsDBNull(rsAtualEstoque.Fields("CD_CONTADOR").Value) Then
                                                         ' Each lookup below can only lower
                                                         ' Nr_CD_Contador_OK, never raise it. The duplicate
                                                         ' query orders by CD_CONTADOR, so its first row
                                                         ' holds the lowest repeated counter. Example:
                                                         ' starting at 95 with cost counters 40 and 70 each
                                                         ' used twice, the value drops to 40.
-                                                        If Nr_CD_Contador_OK > RsVerifica3.Fields("CD_CONTADOR").Value Then
-                                                            Nr_CD_Contador_OK = RsVerifica3.Fields("CD_CONTADOR").Value
+                                                        If Nr_CD_Contador_OK > rsAtualEstoque.Fields("CD_CONTADOR").Value Then
+                                                            Nr_CD_Contador_OK = rsAtualEstoque.Fields("CD_CONTADOR").Value
                                                         End If
                                                     End If
                                                 End If
-                                                If RsVerifica3.State = 1 Then RsVerifica3.Close()
+                                                If rsAtualEstoque.State = ADODB.ObjectStateEnum.adStateOpen Then rsAtualEstoque.Close()
 
                                                 MudarLabeMenu("AUDITANDO MATERIAL: " &
                                                           rsEstoqueAuditoria.Fields("CD_MATERIAL").Value &
@@ -363,18 +350,18 @@ Partial Public Class frm_Principal
                                                 End If
 
 
-                                                RsVerifica3.Open(sSQL)
+                                                rsAtualEstoque.Open(sSQL)
                                                 sSQL = String.Empty
 
-                                                If RsVerifica3.RecordCount > 0 Then
-                                                    RsVerifica3.MoveFirst()
-                                                    If Not IsDBNull(RsVerifica3.Fields("CD_CONTADOR").Value) Then
-                                                        If Nr_CD_Contador_OK > RsVerifica3.Fields("CD_CONTADOR").Value Then
-                                                            Nr_CD_Contador_OK = RsVerifica3.Fields("CD_CONTADOR").Value
+                                                If rsAtualEstoque.RecordCount > 0 Then
+                                                    rsAtualEstoque.MoveFirst()
+                                                    If Not IsDBNull(rsAtualEstoque.Fields("CD_CONTADOR").Value) Then
+                                                        If Nr_CD_Contador_OK > rsAtualEstoque.Fields("CD_CONTADOR").Value Then
+                                                            Nr_CD_Contador_OK = rsAtualEstoque.Fields("CD_CONTADOR").Value
                                                         End If
                                                     End If
                                                 End If
-                                                If RsVerifica3.State = 1 Then RsVerifica3.Close()
+                                                If rsAtualEstoque.State = ADODB.ObjectStateEnum.adStateOpen Then rsAtualEstoque.Close()
 
                                                 MudarLabeMenu("AUDITANDO MATERIAL: " &
                                                           rsEstoqueAuditoria.Fields("CD_MATERIAL").Value &
@@ -404,18 +391,18 @@ Partial Public Class frm_Principal
                                                             "'  ORDER BY CD_CONTADOR"
                                                 End If
 
-                                                RsVerifica3.Open(sSQL)
+                                                rsAtualEstoque.Open(sSQL)
                                                 sSQL = String.Empty
 
-                                                If RsVerifica3.RecordCount > 0 Then
-                                                    RsVerifica3.MoveFirst()
-                                                    If Not IsDBNull(RsVerifica3.Fields("CD_CONTADOR").Value) Then
-                                                        If Nr_CD_Contador_OK > RsVerifica3.Fields("CD_CONTADOR").Value Then
-                                                            Nr_CD_Contador_OK = RsVerifica3.Fields("CD_CONTADOR").Value
+                                                If rsAtualEstoque.RecordCount > 0 Then
+                                                    rsAtualEstoque.MoveFirst()
+                                                    If Not IsDBNull(rsAtualEstoque.Fields("CD_CONTADOR").Value) Then
+                                                        If Nr_CD_Contador_OK > rsAtualEstoque.Fields("CD_CONTADOR").Value Then
+                                                            Nr_CD_Contador_OK = rsAtualEstoque.Fields("CD_CONTADOR").Value
                                                         End If
                                                     End If
                                                 End If
-                                                If RsVerifica3.State = 1 Then RsVerifica3.Close()
+                                                If rsAtualEstoque.State = ADODB.ObjectStateEnum.adStateOpen Then rsAtualEstoque.Close()
 
                                                 '*** Procura Contador do Dia Minimo **************
                                                 MudarLabeMenu("AUDITANDO MATERIAL: " &
@@ -446,21 +433,16 @@ Partial Public Class frm_Principal
                                                             " ORDER BY CD_CONTADOR"
                                                 End If
 
-                                                RsVerifica3.Open(sSQL)
+                                                rsAtualEstoque.Open(sSQL)
                                                 sSQL = String.Empty
-                                                If RsVerifica3.RecordCount > 0 Then
-                                                    RsVerifica3.MoveFirst()
-                                                    If Not IsDBNull(RsVerifica3.Fields("CD_CONTADOR").Value) Then
-                                                        If Nr_CD_Contador_OK > RsVerifica3.Fields("CD_CONTADOR").Value Then
-                                                            Nr_CD_Contador_OK = RsVerifica3.Fields("CD_CONTADOR").Value
+                                                If rsAtualEstoque.RecordCount > 0 Then
+                                                    rsAtualEstoque.MoveFirst()
+                                                    If Not IsDBNull(rsAtualEstoque.Fields("CD_CONTADOR").Value) Then
+                                                        If Nr_CD_Contador_OK > rsAtualEstoque.Fields("CD_CONTADOR").Value Then
+                                                            Nr_CD_Contador_OK = rsAtualEstoque.Fields("CD_CONTADOR").Value
                                                         End If
                                                     End If
                                                 End If
-                                                ' This drops only the alias. rsAtualEstoque still
-                                                ' holds the recordset, possibly open, and the next
-                                                ' row closes it before reuse.
-                                                RsVerifica3 = Nothing
-
                                                 MudarLabeMenu("AUDITANDO MATERIAL: " &
                                                               .Fields("CD_MATERIAL").Value &
                                                               " - FILIAL: " &
@@ -552,7 +534,7 @@ Partial Public Class frm_Principal
                                             End Try
 
                                             '*** Processa Auditoria **************
-                                            Processar_Auditoria(.Fields("CD_EMPRESA").Value, .Fields("CD_MATERIAL").Value, .Fields("CD_FILIAL").Value, Nr_Contador_ORIGEM, nExisteAlteracao)
+                                            Processar_Auditoria(.Fields("CD_EMPRESA").Value, .Fields("CD_MATERIAL").Value, .Fields("CD_FILIAL").Value, Nr_Contador_ORIGEM, X_Saldo_Diferente)
                                             Salva_Material_Estoque_Auditado(.Fields("CD_EMPRESA").Value, .Fields("CD_MATERIAL").Value, .Fields("CD_FILIAL").Value)
 
                                         End If
@@ -574,8 +556,6 @@ Partial Public Class frm_Principal
                                 ' pairs of the same material still come round in this loop.
                                 conexaoBanco.Execute("DELETE dbo.TMP_MATERIAIS_MANUTENCAO_ESTOQUE_AUDITADO WHERE X_EXECUTOU_AUDITORIA = 1 AND CD_MATERIAL = " & Cd_Material_Auditado)
                             End If
-
-                            RsVerifica2 = Nothing
 
 
                             '***** Atualiza Almoxarifado Material
@@ -608,10 +588,9 @@ Partial Public Class frm_Principal
                     conexaoBanco.Execute("UPDATE dbo.TBL_CONFIGURACOES_SERVER_APP SET X_FINALIZOU_AUDITORIA = 1")
                 End If
 
-                If rsEstoqueAuditoria.State = 1 Then rsEstoqueAuditoria.Close()
-                If rsAtualEstoque.State = 1 Then rsAtualEstoque.Close()
-                RsVerifica1.Close()
-                RsVerifica1 = Nothing
+                If rsEstoqueAuditoria.State = ADODB.ObjectStateEnum.adStateOpen Then rsEstoqueAuditoria.Close()
+                If rsAtualEstoque.State = ADODB.ObjectStateEnum.adStateOpen Then rsAtualEstoque.Close()
+                rsCustoMinimoVerifica.Close()
 
             Catch ex As Exception
                 ' Reached for any failure outside the per-row Try, which ends the whole pass.

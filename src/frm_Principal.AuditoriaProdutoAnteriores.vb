@@ -32,9 +32,9 @@ Partial Public Class frm_Principal
             Dim Sql As String = String.Empty
             Dim CD_ALMOXARIFADO As String = String.Empty
             Dim Cd_Material As Long = 0
-            Dim Cd_Fornecedor As Long = 0
+            Dim Cd_Contador As Long = 0
             Dim Cd_FilialEstoque As Long = 0
-            Dim Sn_Consignado As Boolean = False
+            Dim X_Saldo_Diferente As Boolean = False
             Dim CD_LANCAMENTO As String = String.Empty
             Dim cd_origem As String = String.Empty
             Dim cd_filial_auditada As String = String.Empty
@@ -53,9 +53,8 @@ Partial Public Class frm_Principal
             Dim Cd_Material_Zerado As Boolean = False
 
             With recMateriais
-                ' State 1 means the recordset is already open. It must be closed before Open can
-                ' be called again.
-                If (.State = 1) Then .Close()
+                ' An open recordset must be closed before Open can be called again.
+                If (.State = ADODB.ObjectStateEnum.adStateOpen) Then .Close()
 
                 ' The date literal is written to match Ds_DateFormat, so both branches compare
                 ' against the same date under the session's date format.
@@ -110,7 +109,7 @@ Partial Public Class frm_Principal
                         ' Lets the form repaint the label while the audit runs on the UI thread.
                         System.Windows.Forms.Application.DoEvents()
 
-                        Processar_Auditoria_Anteriores(.Fields("CD_EMPRESA").Value, .Fields("CD_MATERIAL").Value, .Fields("CD_FILIAL").Value, Cd_Fornecedor, Sn_Consignado)
+                        Processar_Auditoria_Anteriores(.Fields("CD_EMPRESA").Value, .Fields("CD_MATERIAL").Value, .Fields("CD_FILIAL").Value, Cd_Contador, X_Saldo_Diferente)
 
                         .MoveNext()
                     Loop

@@ -32,14 +32,13 @@ Partial Public Class frm_Principal
     Private Sub VerificarNulosKardex(ByRef conexaoBanco As Connection)
         Try
             Dim sql As StringBuilder = New StringBuilder()
-            Dim rsKardex As Recordset = New Recordset()
-            Dim rsFilaEstoque As Recordset = New Recordset()
-            Dim itens = rsKardex
+            Dim itens As Recordset = New Recordset()
+            Dim filas As Recordset = New Recordset()
             Me.MudarLabeMenu("AGUARDE... AUDITORIA.")
             Application.DoEvents()
-            ' State 1 means open. The recordset is closed first because ADO rejects setting
-            ' ActiveConnection on an open recordset.
-            If itens.State = 1 Then
+            ' The recordset is closed first because ADO rejects setting ActiveConnection on an
+            ' open recordset.
+            If itens.State = ObjectStateEnum.adStateOpen Then
                 itens.Close()
             End If
 
@@ -77,8 +76,7 @@ Partial Public Class frm_Principal
                     ' The audit runs only after the stored procedure has recalculated stock, and
                     ' before the queue entries are marked.
                     Me.Auditoria_Produto_Anteriores(conexaoBanco, CType(itens("CD_MATERIAL").Value, String), CType(itens("CD_FILIAL").Value, Integer))
-                    Dim filas = rsFilaEstoque
-                    If filas.State = 1 Then
+                    If filas.State = ObjectStateEnum.adStateOpen Then
                         filas.Close()
                     End If
 
@@ -96,7 +94,6 @@ Partial Public Class frm_Principal
                     End If
 
                     filas.Close()
-                    filas = Nothing
                     Me.MudarLabeMenu("ATUALIZANDO NULOS FORA DA FILA. (<2015) ")
                     Application.DoEvents()
                     itens.MoveNext()
