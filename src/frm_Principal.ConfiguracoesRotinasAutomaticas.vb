@@ -168,7 +168,7 @@ Partial Public Class frm_Principal
 
                 ' The recordset is closed first if it is still open, because an open recordset
                 ' cannot be reopened.
-                If .State = 1 Then .Close()
+                If .State = ObjectStateEnum.adStateOpen Then .Close()
 
                 ' UNION drops rows that repeat across the five views, so each movement is
                 ' recalculated once. Rows are ordered by origin.
@@ -270,8 +270,8 @@ Partial Public Class frm_Principal
 
             End With
 
-            ' State 1 means open, and Close is only called then.
-            If rs.State = 1 Then rs.Close()
+            ' Close is only called on an open recordset.
+            If rs.State = ObjectStateEnum.adStateOpen Then rs.Close()
             rs = Nothing
 
             MudarLabeMenu("Pronto.")
@@ -281,7 +281,7 @@ Partial Public Class frm_Principal
             Application.DoEvents()
 
         Catch excecao As Exception
-            If rs IsNot Nothing AndAlso rs.State = 1 Then rs.Close()
+            If rs IsNot Nothing AndAlso rs.State = ObjectStateEnum.adStateOpen Then rs.Close()
             ' Single quotes are removed from the message so it cannot end the SQL string literal.
             ' If the connection itself failed, this insert throws out of the method.
             conexaoBanco.Execute("INSERT INTO DBO.TBL_HISTORICO_ERROS(CD_USUARIO, DS_FORM, DS_ERRO, DS_ERRO_ADICIONAL) VALUES (0, 'Server App - Pesquisa Estoque', '" & Replace(excecao.Message, "'", "") & " - Natureza do Evento: " & System.Reflection.MethodBase.GetCurrentMethod.Name & "','')")

@@ -382,7 +382,7 @@ Partial Public Class frm_Principal
             With TbAuditados
                 .ActiveConnection = ConexaoBd.CnBanco
                 .CursorLocation = ADODB.CursorLocationEnum.adUseClient
-                If .State = 1 Then .Close()
+                If .State = ADODB.ObjectStateEnum.adStateOpen Then .Close()
                 ' The join requires a cost entry and a stock entry with the same CD_CONTADOR. TOP
                 ' 1 with CD_CONTADOR DESC picks the highest counter, and the date only breaks
                 ' ties. If no counter matches in both tables, nothing is inserted.
@@ -445,7 +445,7 @@ Partial Public Class frm_Principal
             End With
             TbAuditados = Nothing
         Catch Ex As Exception
-            If TbAuditados IsNot Nothing AndAlso TbAuditados.State = 1 Then TbAuditados.Close()
+            If TbAuditados IsNot Nothing AndAlso TbAuditados.State = ADODB.ObjectStateEnum.adStateOpen Then TbAuditados.Close()
             ' Errors go to TBL_HISTORICO_ERROS with user 0 and the method name. Apostrophes are
             ' removed from the message rather than doubled. If this insert fails too, the
             ' exception leaves the method.

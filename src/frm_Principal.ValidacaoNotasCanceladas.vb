@@ -36,7 +36,7 @@ Partial Public Class frm_Principal
         Dim Dt_Lancamento As Date = Date.Now.Date
 
         With rsVerificacao
-            If .State = 1 Then .Close()
+            If .State = ObjectStateEnum.adStateOpen Then .Close()
             .ActiveConnection = conexaoBanco
             ' A client-side cursor makes RecordCount return the real row count. With a server-side
             ' forward-only cursor it returns -1, and the guard below would skip every row.
@@ -125,7 +125,7 @@ Partial Public Class frm_Principal
         Dim Dt_Lancamento As Date = Date.Now.Date
 
         With rsVerificacao
-            If .State = 1 Then .Close()
+            If .State = ObjectStateEnum.adStateOpen Then .Close()
             .ActiveConnection = conexaoBanco
             .CursorLocation = CursorLocationEnum.adUseClient
 
@@ -202,7 +202,7 @@ Partial Public Class frm_Principal
         Dim Dt_Lancamento As Date = Date.Now.Date
 
         With rsVerificacao
-            If .State = 1 Then .Close()
+            If .State = ObjectStateEnum.adStateOpen Then .Close()
             .ActiveConnection = conexaoBanco
             .CursorLocation = CursorLocationEnum.adUseClient
 
@@ -280,7 +280,7 @@ Partial Public Class frm_Principal
         Dim Dt_Lancamento As Date = Date.Now.Date
 
         With rsVerificacao
-            If .State = 1 Then .Close()
+            If .State = ObjectStateEnum.adStateOpen Then .Close()
             .ActiveConnection = conexaoBanco
             .CursorLocation = CursorLocationEnum.adUseClient
 

@@ -105,7 +105,7 @@ Partial Public Class frm_Principal
             Dim Cmd As String = String.Empty
 
             With RsExc
-                If .State = 1 Then
+                If .State = ADODB.ObjectStateEnum.adStateOpen Then
                     .Close()
                 End If
 
@@ -245,7 +245,7 @@ Partial Public Class frm_Principal
             Dim Cmd As String = String.Empty
 
             With RsExc
-                If .State = 1 Then
+                If .State = ADODB.ObjectStateEnum.adStateOpen Then
                     .Close()
                 End If
 

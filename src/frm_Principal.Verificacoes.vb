@@ -16,20 +16,20 @@ Partial Public Class frm_Principal
 
             Dim rs_Auxiliar As New ADODB.Recordset
 
-            Dim topCalculo As String = ""
+            Dim Ds_Sql As String = ""
 
-            Dim rsMaterial As New ADODB.Recordset
+            Dim rsFila As New ADODB.Recordset
 
             'snippet usando rs_auxiliar (que retorna linha por linha de uma auditoria inicial executada até o estagio 3 do frm_Auditoria) + select para verificar nulos fora de ordem
 
             With rs_Auxiliar
-                If .State = 1 Then .Close()
+                If .State = ADODB.ObjectStateEnum.adStateOpen Then .Close()
                 .ActiveConnection = conexaoBanco
                 ' A client-side cursor gives an exact RecordCount, which the If below relies on.
                 .CursorLocation = ADODB.CursorLocationEnum.adUseClient
-                topCalculo = "SELECT TOP 1 CD_ID, CD_MATERIAL, CD_FILIAL FROM DBO.TMP_MATERIAIS_AUDITORIA_AUXILIAR ORDER BY CD_FILIAL, CD_MATERIAL"
-                .Open(topCalculo, , 0, 1)
-                topCalculo = String.Empty
+                Ds_Sql = "SELECT TOP 1 CD_ID, CD_MATERIAL, CD_FILIAL FROM DBO.TMP_MATERIAIS_AUDITORIA_AUXILIAR ORDER BY CD_FILIAL, CD_MATERIAL"
+                .Open(Ds_Sql, , ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockReadOnly)
+                Ds_Sql = String.Empty
                 If .RecordCount > 0 Then
                     .MoveFirst()
                     While Not .EOF
@@ -70,17 +70,17 @@ Partial Public Class frm_Principal
                             MudarLabeMenu("AGUARDE... AUDITORIA.")
                             Application.DoEvents()
 
-                            If .State = 1 Then .Close()
+                            If .State = ADODB.ObjectStateEnum.adStateOpen Then .Close()
                             .ActiveConnection = conexaoBanco
                             .CursorLocation = ADODB.CursorLocationEnum.adUseClient
 
                             ' TOP 1 ordered by posting date and time, so only the earliest
                             ' uncounted cost entry goes to the calculation.
-                            topCalculo = " SELECT TOP 1  * FROM DBO.TBL_MATERIAIS_KARDEX_CUSTO C WHERE C.CD_FILIAL = " & rs_Auxiliar.Fields("CD_FILIAL").Value & " AND C.CD_CONTADOR IS NULL AND (C.CD_MATERIAL = " & rs_Auxiliar.Fields("CD_MATERIAL").Value & " )" &
+                            Ds_Sql = " SELECT TOP 1  * FROM DBO.TBL_MATERIAIS_KARDEX_CUSTO C WHERE C.CD_FILIAL = " & rs_Auxiliar.Fields("CD_FILIAL").Value & " AND C.CD_CONTADOR IS NULL AND (C.CD_MATERIAL = " & rs_Auxiliar.Fields("CD_MATERIAL").Value & " )" &
                             " ORDER BY C.DT_LANCAMENTO, DT_HORA_LCTO "
 
-                            .Open(topCalculo, , 0, 1)
-                            topCalculo = String.Empty
+                            .Open(Ds_Sql, , ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockReadOnly)
+                            Ds_Sql = String.Empty
                             If .RecordCount > 0 Then
                                 .MoveFirst()
                                 While Not .EOF
@@ -100,14 +100,14 @@ Partial Public Class frm_Principal
                                     Auditoria_Produto_Anteriores(conexaoBanco, .Fields("CD_MATERIAL").Value, .Fields("CD_FILIAL").Value)
 
                                     'fim paliativo nulos fora da fila
-                                    With rsMaterial
-                                        If .State = 1 Then .Close()
+                                    With rsFila
+                                        If .State = ADODB.ObjectStateEnum.adStateOpen Then .Close()
                                         .ActiveConnection = conexaoBanco
                                         .CursorLocation = ADODB.CursorLocationEnum.adUseClient
                                         'verificando se realmente não entrou na fila
-                                        topCalculo = "SELECT * FROM TBL_MATERIAIS_ESTOQUE_FILA WHERE CD_EMPRESA = " & rs.Fields("CD_EMPRESA").Value & " AND CD_FILIAL = " & rs.Fields("CD_FILIAL").Value & " AND CD_MATERIAL = " & rs.Fields("CD_MATERIAL").Value & " AND CD_ORIGEM = " & rs.Fields("CD_ORIGEM").Value & " AND CD_LANCAMENTO = " & rs.Fields("CD_LANCAMENTO").Value & " AND CD_ID_ITEM_LANCAMENTO = " & rs.Fields("CD_ITEM").Value & " AND DT_PROCESSAMENTO IS NULL"
-                                        .Open(topCalculo, , 0, 1)
-                                        topCalculo = String.Empty
+                                        Ds_Sql = "SELECT * FROM TBL_MATERIAIS_ESTOQUE_FILA WHERE CD_EMPRESA = " & rs.Fields("CD_EMPRESA").Value & " AND CD_FILIAL = " & rs.Fields("CD_FILIAL").Value & " AND CD_MATERIAL = " & rs.Fields("CD_MATERIAL").Value & " AND CD_ORIGEM = " & rs.Fields("CD_ORIGEM").Value & " AND CD_LANCAMENTO = " & rs.Fields("CD_LANCAMENTO").Value & " AND CD_ID_ITEM_LANCAMENTO = " & rs.Fields("CD_ITEM").Value & " AND DT_PROCESSAMENTO IS NULL"
+                                        .Open(Ds_Sql, , ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockReadOnly)
+                                        Ds_Sql = String.Empty
                                         If .RecordCount > 0 Then
                                             ' The calculation already ran for this entry above, so
                                             ' it is marked as processed with X_OK = 1 and the
@@ -135,8 +135,8 @@ Partial Public Class frm_Principal
                 End If
                 .Close()
             End With
-            If rs.State = 1 Then rs.Close()
-            If rsMaterial.State = 1 Then rsMaterial.Close()
+            If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
+            If rsFila.State = ADODB.ObjectStateEnum.adStateOpen Then rsFila.Close()
         Catch ex As Exception
             ' Single quotes are stripped so the message cannot end the SQL string literal.
             conexaoBanco.Execute("INSERT INTO DBO.TBL_HISTORICO_ERROS(CD_USUARIO, DS_FORM, DS_ERRO, DS_ERRO_ADICIONAL) VALUES (0, 'Server App - Pesquisa Estoque', '" & Replace(ex.Message, "'", "") & " - Natureza do Evento: " & System.Reflection.MethodBase.GetCurrentMethod().Name & "','')")
@@ -158,7 +158,7 @@ Partial Public Class frm_Principal
             ' GROUP BY HOSTNAME gives one count per client machine, so the row count is the number
             ' of distinct hosts on the default database.
             Dim strSql As String = "SELECT COUNT(*) FROM MASTER.DBO.SYSPROCESSES P JOIN MASTER.DBO.SYSDATABASES  D ON P.DBID = D.DBID WHERE D.NAME = '" & ConexaoBd.CnBanco.DefaultDatabase & "' GROUP BY HOSTNAME"
-            rsUsuarios.Open(strSql, , 0, 1)
+            rsUsuarios.Open(strSql, , ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockReadOnly)
             strSql = String.Empty
             rsUsuarios.Close()
         Catch ex As Exception
