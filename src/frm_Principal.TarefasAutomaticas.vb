@@ -57,32 +57,6 @@ Partial Public Class frm_Principal
         End Sub
     End Class
 
-    ''' <summary>
-    ''' Shared fields belong to the type, not to Instance, so all callers share one set, and each
-    ''' stays Nothing until assigned.
-    ''' </summary>
-    <Serializable>
-    Friend NotInheritable Class DelegateCache
-        Public Shared ReadOnly Instance As DelegateCache = New DelegateCache()
-        Public Shared SharedAction As Action
-        Public Shared ObjectPredicate As Func(Of Object, Boolean)
-        Public Shared ObjectPredicateAlternate As Func(Of Object, Boolean)
-        Public Shared StringToObjectSelector As Func(Of String, Object)
-        Public Shared KeyValueToStringSelector As Func(Of KeyValuePair(Of String, String), String)
-        Public Shared PedidoCodeSelector As Func(Of ObterPedidosCalculoImpostoRetornoDto, Integer)
-        Public Shared PedidoCodeConverter As Converter(Of ObterPedidosCalculoImpostoRetornoDto, Integer)
-        Public Shared AssemblyTypesSelector As Func(Of System.Reflection.Assembly, IEnumerable(Of Type))
-        Public Shared TypePredicate As Func(Of Type, Boolean)
-        Public Shared TypePredicateAlternate As Func(Of Type, Boolean)
-
-        ''' <summary>
-        ''' A Nothing argument throws NullReferenceException.
-        ''' </summary>
-        Friend Function SelectCodigoPedido(x As ObterPedidosCalculoImpostoRetornoDto) As Integer
-            Return x.CodigoPedido
-        End Function
-    End Class
-
     Friend NotInheritable Class AcceraIntegrationRunner
         Public AcceraGenerator As GeradorAccera
 
