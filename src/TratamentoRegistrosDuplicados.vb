@@ -8,7 +8,7 @@ Imports Mivorio.Empresarial.IntegracaoTributario
 ''' </summary>
 Public Class TratamentoRegistrosDuplicados
     Private _processo As Task
-    Private _textBox As TextBox
+    Private _labelStatus As TextBox
 
     Private Sub RemoverRegistrosDuplicados()
         Try
@@ -34,7 +34,7 @@ Public Class TratamentoRegistrosDuplicados
     Public Sub Tratar(ByRef labelStatus As TextBox)
         ' A call made while the previous task is still running is ignored.
         If _processo Is Nothing OrElse _processo.IsCompleted = True Then
-            _textBox = labelStatus
+            _labelStatus = labelStatus
 
             _processo = New Task(Sub()
                                      RemoverRegistrosDuplicados()

@@ -36,7 +36,7 @@ Partial Public Class frm_Principal
         ' WaitAsync(0) does not wait. If another run holds the semaphore, this call returns at
         ' once instead of queueing. The semaphore is released only in the Finally below, so each
         ' run that gets in releases it exactly once.
-        If (Await _semEstoque.WaitAsync(0)) = False Then Exit Function
+        If (Await _semaforoEstoque.WaitAsync(0)) = False Then Exit Function
 
         Dim cn As New ADODB.Connection
 
@@ -256,7 +256,7 @@ Partial Public Class frm_Principal
 
             If cn.State = ObjectStateEnum.adStateOpen Then cn.Close()
 
-            _semEstoque.Release()
+            _semaforoEstoque.Release()
 
         End Try
 
@@ -309,11 +309,11 @@ Partial Public Class frm_Principal
             ' exception.
             If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
 
-                Dim exceçãoTratável = ex.InnerException.InnerException
+                Dim excecaoInterna = ex.InnerException.InnerException
 
-                If TypeOf exceçãoTratável Is Net.Sockets.SocketException Then
+                If TypeOf excecaoInterna Is Net.Sockets.SocketException Then
 
-                    mensagemErro = exceçãoTratável.Message
+                    mensagemErro = excecaoInterna.Message
 
                 End If
 

@@ -362,8 +362,7 @@ Partial Public Class frm_Principal
 
                 If Not String.IsNullOrWhiteSpace(Busca_Campo_Tabela("DT_INTERVALO_GERACAO_ARQUIVOS", "TBL_CONFIGURACOES_PADRAO_SISTEMA", "")) Then
 
-                    Dim dataIntervalo As New Date
-                    dataIntervalo = Convert.ToDateTime(Busca_Campo_Tabela("DT_INTERVALO_GERACAO_ARQUIVOS", "TBL_CONFIGURACOES_PADRAO_SISTEMA", ""))
+                    Dim dataIntervalo As Date = Convert.ToDateTime(Busca_Campo_Tabela("DT_INTERVALO_GERACAO_ARQUIVOS", "TBL_CONFIGURACOES_PADRAO_SISTEMA", ""))
 
                     Dim intervaloArquivomilissegundos As Long
 
@@ -651,10 +650,10 @@ Partial Public Class frm_Principal
     ''' Formata e insere log de erros no banco de dados.
     ''' </summary>
     ''' <param name="mensagemBase">Concat uma mensagem personalizada em cada processo, para rastrear o processamento que gerou um registro errado.</param>
-    ''' <param name="exeption">Exeção lançada no processo</param>
+    ''' <param name="excecao">Exceção lançada no processo</param>
     ''' <param name="nomeMetodo">Nome do Método em que o bloco Try/Catch ocorreu o erro</param>
-    Private Sub InserirLogErroBanco(mensagemBase As String, erroAdicional As String, exeption As Exception, nomeMetodo As String)
-        Dim naturezaEvento As String = $"Natureza do Evento: {nomeMetodo} - {Replace(exeption.Message, "'", "")}"
+    Private Sub InserirLogErroBanco(mensagemBase As String, erroAdicional As String, excecao As Exception, nomeMetodo As String)
+        Dim naturezaEvento As String = $"Natureza do Evento: {nomeMetodo} - {Replace(excecao.Message, "'", "")}"
         ' erroAdicional is inserted without quoting. Callers must pass a ready SQL literal, such
         ' as 'text' in quotes or NULL.
         Dim sql As String = $"INSERT INTO DBO.TBL_HISTORICO_ERROS(CD_USUARIO, DS_FORM, DS_ERRO, DS_ERRO_ADICIONAL) VALUES (0, '{Replace(mensagemBase, "'", "''")}', '{Replace(naturezaEvento, "'", "''")}', {erroAdicional})"

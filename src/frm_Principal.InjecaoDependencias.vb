@@ -41,26 +41,25 @@ Partial Public Class frm_Principal
                     ' Which folders are configured picks the export. With both, the CT-e service
                     ' runs. With only the DANFE folder, the NFe export runs. With only the CT-e
                     ' folder, the authorized CT-e export runs. With neither, nothing starts.
-                    If diretorioGeracaoArquivosDanfe.ToString <> "" And diretorioXmlCte.ToString <> "" Then
+                    If diretorioGeracaoArquivosDanfe <> "" And diretorioXmlCte <> "" Then
                         _processoDownloadArquivos = New Task(Sub() exportarXmlCteServico.ExportarXmlCte(exportarXmlCteServico))
                         _processoDownloadArquivos.Start()
-                    ElseIf diretorioGeracaoArquivosDanfe.ToString <> "" And diretorioXmlCte.ToString = "" Then
+                    ElseIf diretorioGeracaoArquivosDanfe <> "" And diretorioXmlCte = "" Then
                         _processoDownloadArquivos = New Task(Sub() danfeServico.ExportarXmlNFe(danfeServico))
                         _processoDownloadArquivos.Start()
-                    ElseIf diretorioXmlCte.ToString <> "" Then
+                    ElseIf diretorioXmlCte <> "" Then
                         _processoDownloadArquivos = New Task(Sub() exportarXmlCteServico.ExportarXmlCteAutorizada(exportarXmlCteServico))
                         _processoDownloadArquivos.Start()
                     End If
                 Else
-                    Dim teste As Boolean = ValidarConfiguracaoHoraExportacao()
-                    If teste = True Then
-                        If diretorioGeracaoArquivosDanfe.ToString <> "" And diretorioXmlCte.ToString <> "" Then
+                    If ValidarConfiguracaoHoraExportacao() = True Then
+                        If diretorioGeracaoArquivosDanfe <> "" And diretorioXmlCte <> "" Then
                             _processoDownloadArquivos = New Task(Sub() exportarXmlCteServico.ExportarXmlEDanfeCteAutorizadas(exportarXmlCteServico, danfeServico))
                             _processoDownloadArquivos.Start()
-                        ElseIf diretorioGeracaoArquivosDanfe.ToString <> "" And diretorioXmlCte.ToString = "" Then
+                        ElseIf diretorioGeracaoArquivosDanfe <> "" And diretorioXmlCte = "" Then
                             _processoDownloadArquivos = New Task(Sub() danfeServico.ExportarXmlDanfeNFe(danfeServico))
                             _processoDownloadArquivos.Start()
-                        ElseIf diretorioXmlCte.ToString <> "" Then
+                        ElseIf diretorioXmlCte <> "" Then
                             _processoDownloadArquivos = New Task(Sub() exportarXmlCteServico.ExportarXmlCteAutorizadas(exportarXmlCteServico))
                             _processoDownloadArquivos.Start()
                         End If
@@ -161,10 +160,10 @@ Partial Public Class frm_Principal
             Dim implInterfaces = tipoImpl.GetInterfaces().Except(baseInterfaces)
 
             ' filtra para deixar de fora o marcador IAutoInjecao
-            Dim repoInterfaces = implInterfaces.Where(Function(i) Not i Is GetType(IAutoInjecao))
+            Dim interfacesParaRegistrar = implInterfaces.Where(Function(i) Not i Is GetType(IAutoInjecao))
 
             ' registra cada interface restante
-            For Each iface In repoInterfaces
+            For Each iface In interfacesParaRegistrar
                 ' Transient scope builds a new instance on every resolve. If two classes expose
                 ' the same interface, the one enumerated last keeps the binding.
                 IoC.Kernel.Rebind(iface).To(tipoImpl).InTransientScope()

@@ -210,7 +210,7 @@ Partial Public Class frm_Principal
                 Dim Rst_Lctos As Recordset = New Recordset
                 Dim Sql As String = String.Empty
                 Dim Nr_Saldo_Anterior As Double = 0
-                Dim Nr_Saldo_Atual As Double = 0
+                Dim Nr_Saida_Gravada As Double = 0
                 Dim Nr_Saldo_Calculado As Double = 0
                 Dim Nr_Entrada As Double = 0
                 Dim Nr_Saida As Double = 0
@@ -307,16 +307,16 @@ Partial Public Class frm_Principal
                             ' available stock: a previous balance of 30 and an entry of 100 count
                             ' as +100 - 30.
                             If Cod_Origem = 99 Then 'Saldo Inicial
-                                Nr_Saldo_Atual = Nr_Saldo_Anterior
+                                Nr_Saida_Gravada = Nr_Saldo_Anterior
                             Else
-                                Nr_Saldo_Atual = Nr_Saida
+                                Nr_Saida_Gravada = Nr_Saida
                             End If
 
                             MudarLabeMenu("ATUALIZANDO ESTOQUE.")
                             Application.DoEvents()
                             ' Doubles convert to text with the current culture, so a decimal comma
                             ' is swapped for a dot to keep the SQL valid: 12,5 becomes 12.5.
-                            conexaoBanco.Execute("UPDATE DBO.TBL_MATERIAIS_KARDEX_ESTOQUE SET CD_CONTADOR = " & Nr_Contador_Inicio + Nr_Contador_Calculado & ", NR_ANTERIOR = " & Replace(Nr_Saldo_Anterior, ",", ".") & ", NR_SAIDA = " & Replace(Nr_Saldo_Atual, ",", ".") & ", NR_SALDO = " & Replace(Nr_Saldo_Calculado, ",", ".") & " WHERE (CD_ID = " & .Fields("CD_ID").Value & ")")
+                            conexaoBanco.Execute("UPDATE DBO.TBL_MATERIAIS_KARDEX_ESTOQUE SET CD_CONTADOR = " & Nr_Contador_Inicio + Nr_Contador_Calculado & ", NR_ANTERIOR = " & Replace(Nr_Saldo_Anterior, ",", ".") & ", NR_SAIDA = " & Replace(Nr_Saida_Gravada, ",", ".") & ", NR_SALDO = " & Replace(Nr_Saldo_Calculado, ",", ".") & " WHERE (CD_ID = " & .Fields("CD_ID").Value & ")")
 
                             ' Each row's computed balance becomes the previous balance of the next
                             ' row.
@@ -391,7 +391,7 @@ Partial Public Class frm_Principal
                     Cd_Material = 0
                     Nr_Contador_Inicio = 0
                     Nr_Saldo_Anterior = 0
-                    Nr_Saldo_Atual = 0
+                    Nr_Saida_Gravada = 0
                     Nr_Saldo_Calculado = 0
                     Nr_Saldo_Calculado = 0
                     Sql = String.Empty

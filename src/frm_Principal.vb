@@ -49,7 +49,7 @@ Partial Public Class frm_Principal
     ''' must be matched by exactly one Release, because a surplus Release throws
     ''' SemaphoreFullException.
     ''' </summary>
-    Private _semEstoque As New SemaphoreSlim(1, 1)
+    Private _semaforoEstoque As New SemaphoreSlim(1, 1)
     Private _processoCalculoImpostoPedidoApi As Task
     Private _tratamentoRegistrosDuplicados As New TratamentoRegistrosDuplicados()
     ''' <summary>
@@ -178,7 +178,6 @@ Partial Public Class frm_Principal
             ' connection can re-enter here.
             Application.DoEvents()
             Dim Rst As New ADODB.Recordset
-            Dim c As New Cryptografia
             Dim Ds_Sql As String
             Dim Vl_Versao As String = ""
 
